@@ -1,4 +1,4 @@
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 
 Public Class DocumentoComercial
 
@@ -10,12 +10,12 @@ Public Class DocumentoComercial
         CodArtAjustes = ""
     End Sub
 
-    Public Function InsertFromVelvovoDoc(ByVal isidoc As VelvovoDocComercial, ByVal oDocOriginal As DataTable) As Result
+    Public Function InsertFromIsiDoc(ByVal isidoc As IsiDocComercial, ByVal oDocOriginal As DataTable) As Result
         Dim mResult As New Result(Result.EnumResultType.NoError, String.Empty)
         Dim mResultAux As New Result(Result.EnumResultType.NoError, String.Empty)
         Dim docCom As Object = Nothing
         Dim docComLin As Object = Nothing
-        Dim docLin As VelvovoDocComLine = Nothing
+        Dim docLin As IsiDocComLine = Nothing
         Dim strDocOriginal As String = String.Empty
         Dim criandoDoc As Boolean = False
         Try
@@ -246,7 +246,7 @@ Public Class DocumentoComercial
 
         Catch ex As Exception
             mResult.Tipo = Result.EnumResultType.Error
-            mResult.Mensagem = "DocumentoComercial::InsertFromVelvovoDoc Erro: " & ex.Message
+            mResult.Mensagem = "DocumentoComercial::InsertFromIsiDoc Erro: " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 mResult.Mensagem = mResult.Mensagem & vbNewLine & ex.InnerException.Message
             End If
@@ -373,7 +373,7 @@ Public Class DocumentoComercial
 
     End Sub
 
-    Private Function DocNxtLinArtAddXX(ByVal oDoc As Object, ByVal oLn As VelvovoDocComLine, ByRef iNxtNumLin As Integer) As Result
+    Private Function DocNxtLinArtAddXX(ByVal oDoc As Object, ByVal oLn As IsiDocComLine, ByRef iNxtNumLin As Integer) As Result
         Dim mRet As New Result(Result.EnumResultType.NoError, "")
         Dim docComLin As Object
         docComLin = mXGCOApi.DocComercialLinhaAlocar()
@@ -421,7 +421,7 @@ Public Class DocumentoComercial
     ''' receives the new line's number.
     ''' </summary>
     Private Function DocNxtLinArtAdd(ByVal oDoc As Object, ByVal tbLinsOrig As DataTable, _
-       ByVal oLn As VelvovoDocComLine, ByRef dQntToMov As Double, ByRef iNxtNumLin As Integer) As Result
+       ByVal oLn As IsiDocComLine, ByRef dQntToMov As Double, ByRef iNxtNumLin As Integer) As Result
 
         Dim mRet As New Result(Result.EnumResultType.NoError, "")
         Dim docComLin As Object
@@ -633,7 +633,7 @@ Public Class DocumentoComercial
     ''' total, and if rounding then leaves it short, a line covers the rest. For example, total 102
     ''' against 100 adds 2*100/102 ≈ 1.96 points.
     ''' </summary>
-    Private Function DocNxtAjustaTotais(ByVal oDoc As Object, ByVal isidoc As VelvovoDocComercial) As Result
+    Private Function DocNxtAjustaTotais(ByVal oDoc As Object, ByVal isidoc As IsiDocComercial) As Result
         Dim mRet As New Result(Result.EnumResultType.NoError, String.Empty)
         Try
             '******    ANTES DE VALIDAR O DOCUMENTO RECALCULA OS TOTAIS DE MODO A ACERTAR COM OS TOTAIS DO SAFT ********

@@ -61,6 +61,11 @@ Public Class IsiDocComercial
 End Class
 
 Public Class IsiDocComHeader
+    Public Enum EnumTipoTerceiro
+        Fornecedor = 1
+        Cliente = 2
+    End Enum
+
     Public Property ExternalId As String
     Public Property Alterado As Boolean
     Public Property Abatimentos As Double

@@ -1,5 +1,5 @@
 Imports elveVo
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 
 ''' <summary>
 ''' Imports one count file per document ID. Later steps depend on earlier ones:
@@ -69,7 +69,7 @@ Public Class DTCaltavoEncMatPrima
     Dim mApiXGCO As BaseXGCOApi
     Dim mDocToImport As DataTable
 
-    Dim mDocsEquival As New List(Of VelvovoDocComKeyPar)
+    Dim mDocsEquival As New List(Of IsiDocComKeyPar)
     Dim mDocCom As DocumentoComercial = Nothing
     Dim mDocOriginal As Object
     Dim mDocOriginalLines As DataTable
@@ -79,7 +79,7 @@ Public Class DTCaltavoEncMatPrima
     ''' Once set to True, DocumentoCancelarProcessamento adds quantities back to the original lines.
     ''' </summary>
     Dim mAlterouLinhasOriginal As Boolean = False
-    Dim mSysLog As velvovoXGCOCore2017.Logger = Nothing
+    Dim mSysLog As isiXGCOCore2017.Logger = Nothing
 
     ''' <summary>
     ''' Settings are write-only here; reading any of them throws.
@@ -355,7 +355,7 @@ Public Class DTCaltavoEncMatPrima
             Dim idx As Integer = 0
             Dim orig() As String
             Dim dest() As String
-            Dim docPar As VelvovoDocComKeyPar = Nothing
+            Dim docPar As IsiDocComKeyPar = Nothing
 
             mDocsEquival.Clear()
 
@@ -383,7 +383,7 @@ Public Class DTCaltavoEncMatPrima
                     Throw (New Exception("Documento destino do Conjunto " & idx.ToString & " de equivalência de documentos está mal definido."))
                 End If
 
-                docPar = New VelvovoDocComKeyPar
+                docPar = New IsiDocComKeyPar
                 docPar.Origem.TipoDocumento = orig(0).Trim
                 ' A blank series becomes 0, which is the value CustFile_Equivalencia falls back to
                 ' when no exact series matches.
@@ -405,7 +405,7 @@ Public Class DTCaltavoEncMatPrima
         End Set
     End Property
 
-    Public Function DocumentoEmProcessamento(id As String) As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.DocumentoEmProcessamento
+    Public Function DocumentoEmProcessamento(id As String) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoEmProcessamento
         Dim ret As New Result
         Dim d As DataRow = Nothing
 
@@ -432,8 +432,8 @@ Public Class DTCaltavoEncMatPrima
         Return ret
     End Function
 
-    Public Function DocumentoParaImportar(id As String) As elveVo.VelvovoDocComercial Implements lanreTo.IDataProvider.DocumentoParaImportar
-        Dim velvovoDoc As New VelvovoDocComercial
+    Public Function DocumentoParaImportar(id As String) As elveVo.IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+        Dim velvovoDoc As New IsiDocComercial
         Dim ret As New Result
         Dim d As DataRow = Nothing
 
@@ -449,7 +449,7 @@ Public Class DTCaltavoEncMatPrima
             velvovoDoc.Header.ExternalId = id
 
             If ret.Tipo = Result.EnumResultType.Ok Then
-                Dim docOrig As VelvovoDocComKey = CustFile_GetDocOriginal(d("FileName"))
+                Dim docOrig As IsiDocComKey = CustFile_GetDocOriginal(d("FileName"))
                 If docOrig.Tipo = Result.EnumResultType.Ok Then
                     velvovoDoc.DocsOriginais.Add(docOrig)
                 Else
@@ -485,7 +485,7 @@ Public Class DTCaltavoEncMatPrima
         Return velvovoDoc
     End Function
 
-    Public Function DocumentoProcessado(id As String) As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.DocumentoProcessado
+    Public Function DocumentoProcessado(id As String) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoProcessado
         Dim ret As New Result
         Dim d As DataRow = Nothing
 
@@ -501,7 +501,7 @@ Public Class DTCaltavoEncMatPrima
 
     End Function
 
-    Public Sub DocumentoPreProcessar(doc As elveVo.VelvovoDocComercial) Implements lanreTo.IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim ret As New Result
 
         Try
@@ -519,7 +519,7 @@ Public Class DTCaltavoEncMatPrima
                         doc.DocsOriginais(0).Data = mDocOriginal.cab.data
 
                         ' mDocOriginalLines supplies the warehouse and unit price in
-                        ' CustFile_ValidaLinhas and is passed to InsertFromVelvovoDoc.
+                        ' CustFile_ValidaLinhas and is passed to InsertFromIsiDoc.
                         mDocOriginalLines = GcHlpDb.DocGcLinGenericGet(doc.DocsOriginais(0).TipoDocumento, doc.DocsOriginais(0).Numero, doc.DocsOriginais(0).Serie, doc.DocsOriginais(0).Ano)
 
                         If ret.Tipo = Result.EnumResultType.Ok Then
@@ -550,10 +550,10 @@ Public Class DTCaltavoEncMatPrima
         End Try
     End Sub
 
-    Public Sub DocumentoImportar(velvovoDoc As elveVo.VelvovoDocComercial) Implements lanreTo.IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(velvovoDoc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoImportar
 
         Dim ret As New Result
-        Dim docPar As VelvovoDocComKeyPar = Nothing
+        Dim docPar As IsiDocComKeyPar = Nothing
 
         Try
             ' Throws if ExtraParam02 does not have exactly 5 fields; the Catch below turns that
@@ -581,7 +581,7 @@ Public Class DTCaltavoEncMatPrima
                     .Origem = BaseXGCOApi.NextOrigemDocumento.Transferencias
                 End With
 
-                For Each l As VelvovoDocComLine In velvovoDoc.Lines
+                For Each l As IsiDocComLine In velvovoDoc.Lines
                     l.TipoDeLinha = 1
                     l.UseDefaultDesconto = True
                     l.UseDefaultDescricao = True
@@ -593,7 +593,7 @@ Public Class DTCaltavoEncMatPrima
                 Next
 
                 'o velvovoDoc tem no final informação de retorno
-                ret = mDocCom.InsertFromVelvovoDoc(velvovoDoc, mDocOriginalLines)
+                ret = mDocCom.InsertFromIsiDoc(velvovoDoc, mDocOriginalLines)
 
             End If
 
@@ -610,7 +610,7 @@ Public Class DTCaltavoEncMatPrima
 
     End Sub
 
-    Public Sub DocumentoPosProcessar(velvovoDoc As elveVo.VelvovoDocComercial) Implements lanreTo.IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(velvovoDoc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim ret As New Result
         Dim tblOrigLns As DataTable = Nothing
         Dim lineOrig As DataRow = Nothing
@@ -624,7 +624,7 @@ Public Class DTCaltavoEncMatPrima
                 ' Each imported line's quantity is taken from the original lines of the same
                 ' article in row order. Example: original lines with QUANT 5 and 8 and an import
                 ' of 10 leave 0 and 3.
-                For Each lin As VelvovoDocComLine In velvovoDoc.Lines
+                For Each lin As IsiDocComLine In velvovoDoc.Lines
                     'escrever as linhas
                     Dim quantPorAfectar As Double = lin.QuantidadeOriginal
 
@@ -700,7 +700,7 @@ Public Class DTCaltavoEncMatPrima
             End If
 
             If ret.Tipo = Result.EnumResultType.Ok Then 'So atualiza stocks, se foi sucesso
-                For Each ln As VelvovoDocComLine In velvovoDoc.Lines
+                For Each ln As IsiDocComLine In velvovoDoc.Lines
                     'Actualizar a tabela especifica de localizações
                     GcHlpDb.CaltaVoLocalExistQuantUpd(ln.Artigo, ln.NossoLote, ln.VossoLote, ln.CaltaVoLocal, ln.CaltaVoRolo, ln.Armazem, -ln.QuantidadeOriginal)
                     GcHlpDb.CaltaVoLocalMovimIns(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano, ln.NumeroDaLinhaIns, ln.Artigo, ln.NossoLote, ln.VossoLote, ln.CaltaVoLocal, ln.CaltaVoRolo, -ln.QuantidadeOriginal)
@@ -720,7 +720,7 @@ Public Class DTCaltavoEncMatPrima
 
     End Sub
 
-    Public Function DocumentoCancelarProcessamento(velvovoDoc As elveVo.VelvovoDocComercial) As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(velvovoDoc As elveVo.IsiDocComercial) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim ret As New Result
         Dim d As DataRow = Nothing
         Dim tblOrigLns As DataTable = Nothing
@@ -739,7 +739,7 @@ Public Class DTCaltavoEncMatPrima
                 tblOrigLns = GcHlpDb.DocGcLinGenericGet(velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
                 If Not IsNothing(tblOrigLns) Then
                     Dim sel() As DataRow
-                    For Each lin As VelvovoDocComLine In velvovoDoc.Lines
+                    For Each lin As IsiDocComLine In velvovoDoc.Lines
                         'escrever as linhas
                         Dim quantPorAfectar As Double = lin.QuantidadeOriginal
 
@@ -799,7 +799,7 @@ Public Class DTCaltavoEncMatPrima
         Return ret
     End Function
 
-    Public Function ConnectionsOpen() As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.ConnectionsOpen
+    Public Function ConnectionsOpen() As isiXGCOCore2017.Result Implements IDataProvider.ConnectionsOpen
         ' These shared settings must be set before the Logger, because its connection string is
         ' built from them.
         GcHlpDb.mDbServer = mBDServer
@@ -813,11 +813,11 @@ Public Class DTCaltavoEncMatPrima
         Return ApiInicializar()
     End Function
 
-    Public Function ConnectionsClose() As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.ConnectionsClose
+    Public Function ConnectionsClose() As isiXGCOCore2017.Result Implements IDataProvider.ConnectionsClose
         Return ApiFinalizar()
     End Function
 
-    Public Sub SysLog(texto As String, tipo As velvovoXGCOCore2017.Logger.LogEntryType) Implements lanreTo.IDataProvider.SysLog
+    Public Sub SysLog(texto As String, tipo As isiXGCOCore2017.Logger.LogEntryType) Implements IDataProvider.SysLog
         ' Needs ConnectionsOpen to have created mSysLog first.
         mSysLog.WriteEntry(texto, tipo, True)
     End Sub
@@ -851,8 +851,8 @@ Public Class DTCaltavoEncMatPrima
 #Region "Funções customizadas"
 
     'validação  específica para os Caltavo
-    Private Function CustFile_GetDocOriginal(sFilename As String) As VelvovoDocComKey
-        Dim ret As New VelvovoDocComKey
+    Private Function CustFile_GetDocOriginal(sFilename As String) As IsiDocComKey
+        Dim ret As New IsiDocComKey
 
         Try
             Dim a() As String = sFilename.Split("\")
@@ -880,9 +880,9 @@ Public Class DTCaltavoEncMatPrima
         Return ret
     End Function
 
-    Public Function CustFile_GetLines(sFileName As String, Lns As List(Of VelvovoDocComLine)) As velvovoXGCOCore2017.Result
+    Public Function CustFile_GetLines(sFileName As String, Lns As List(Of IsiDocComLine)) As isiXGCOCore2017.Result
         Dim ret As New Result()
-        Dim line As VelvovoDocComLine = Nothing
+        Dim line As IsiDocComLine = Nothing
         Dim reader As IO.StreamReader
         Dim content As String
         Dim lines As String()
@@ -922,7 +922,7 @@ Public Class DTCaltavoEncMatPrima
                 ' remaining lines are still read, so every such error in the file is listed at
                 ' once.
                 If artigo.Rows.Count > 0 Then 'Só importa se o artigo estiver ACTIVO
-                    line = New VelvovoDocComLine
+                    line = New IsiDocComLine
                     line.Artigo = artigo.Rows(0).Item(0)
                     line.NossoLote = fields(1)
                     line.VossoLote = fields(2)
@@ -954,7 +954,7 @@ Public Class DTCaltavoEncMatPrima
         Return ret
     End Function
 
-    Private Function CustFile_ValidaLinhas(docimp As VelvovoDocComercial) As velvovoXGCOCore2017.Result
+    Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As isiXGCOCore2017.Result
         Dim ret As New Result
         Dim localizacoes As DataTable = Nothing
         Dim rows() As DataRow
@@ -964,7 +964,7 @@ Public Class DTCaltavoEncMatPrima
             'Localização é obrigática
             localizacoes = GcHlpDb.CaltavoLocalizacoesGet("", "")
 
-            For Each lin As VelvovoDocComLine In docimp.Lines
+            For Each lin As IsiDocComLine In docimp.Lines
                 rows = localizacoes.Select("LOCAL='" & lin.CaltaVoLocal & "' ")
                 If rows.Count = 0 Then
                     ret.Tipo = Result.EnumResultType.Err
@@ -1018,8 +1018,8 @@ Public Class DTCaltavoEncMatPrima
     End Function
 
     'Determina o documento a importar tendo em conta o tipo/serie/sector, direccao e finaliza, do documento
-    Private Function CustFile_Equivalencia(velvovoDoc As VelvovoDocComercial) As VelvovoDocComKeyPar
-        Dim var As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_Equivalencia(velvovoDoc As IsiDocComercial) As IsiDocComKeyPar
+        Dim var As IsiDocComKeyPar = Nothing
         Dim strTipo As String = String.Empty
         Dim numSerie As Integer = Nothing
         Dim strSector As String = String.Empty
@@ -1040,8 +1040,8 @@ Public Class DTCaltavoEncMatPrima
         Return var
     End Function
 
-    Private Function CustFile_DocACriar(param As String) As VelvovoDocComKeyPar
-        Dim var As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
+        Dim var As IsiDocComKeyPar = Nothing
         ' The fields are type, series, sector, then "S" to finalize and "S" to print. Any other
         ' count throws, and a Nothing parameter throws on Split.
         Dim campos() As String = param.Split(",")
@@ -1050,7 +1050,7 @@ Public Class DTCaltavoEncMatPrima
             Throw (New Exception("Documento destino para Saída de Consumo, está mal definido."))
         End If
 
-        var = New VelvovoDocComKeyPar
+        var = New IsiDocComKeyPar
         var.Destino.TipoDocumento = campos(0).Trim
         ' A blank series becomes 0.
         var.Destino.Serie = IIf(campos(1).Trim = "", 0, campos(1).Trim)
@@ -1086,14 +1086,14 @@ Public Class DTCaltavoEncMatPrima
 
 #Region "Inicializacao e Finalizacao do Motor da API"
 
-    Private Function ApiInicializar() As velvovoXGCOCore2017.Result
+    Private Function ApiInicializar() As isiXGCOCore2017.Result
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New BaseXGCOApi
         End If
         Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
-    Private Function ApiFinalizar() As velvovoXGCOCore2017.Result
-        Dim ret As New velvovoXGCOCore2017.Result
+    Private Function ApiFinalizar() As isiXGCOCore2017.Result
+        Dim ret As New isiXGCOCore2017.Result
         ' Always returns a new default Result, whatever Terminar does.
         mApiXGCO.Terminar()
         Return ret

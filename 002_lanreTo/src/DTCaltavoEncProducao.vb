@@ -1,4 +1,4 @@
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 Imports elveVo
 
 
@@ -56,9 +56,9 @@ Public Class DTCaltavoEncProducao
 #Region "Variaveis Internas"
     Private mApiXGCO As BaseXGCOApi
     Private mDocToImport As DataTable
-    Private mDocsEquival As New List(Of VelvovoDocComKeyPar)
+    Private mDocsEquival As New List(Of IsiDocComKeyPar)
     Private mDocCom As DocumentoComercial = Nothing
-    Private mCinDoc As VelvovoDocComercial
+    Private mCinDoc As IsiDocComercial
     Private mDocOriginal As Object
     Private mDocOriginalLines As DataTable
     Private mDocOriginalCpLiv As DataTable
@@ -351,7 +351,7 @@ Public Class DTCaltavoEncProducao
             Dim cab As String()
             Dim tmp As String()
             Dim iSeq As Integer = 0
-            Dim dq As VelvovoDocComKeyPar = Nothing
+            Dim dq As IsiDocComKeyPar = Nothing
 
             mDocsEquival.Clear()
             ' A primeira linha vai ser sempre o cabeçalho do CSV (Linha 0)
@@ -370,7 +370,7 @@ Public Class DTCaltavoEncProducao
                         Throw New Exception("Documento destino do Conjunto " & iSeq.ToString & " de equivalência de documentos está mal definido.")
                     End If
 
-                    dq = New VelvovoDocComKeyPar
+                    dq = New IsiDocComKeyPar
                     ' Origin type and sector are stored as written, but CustFile_Equivalencia
                     ' compares them with upper-cased document values. They only match when
                     ' configured in upper case.
@@ -427,8 +427,8 @@ Public Class DTCaltavoEncProducao
     ''' Failures are not thrown. They end up in velvovoDoc.Res, which is Information only when the
     ''' key was parsed and at least one line was read.
     ''' </summary>
-    Public Function DocumentoParaImportar(id As String) As VelvovoDocComercial Implements IDataProvider.DocumentoParaImportar
-        Dim velvovoDoc As New VelvovoDocComercial()
+    Public Function DocumentoParaImportar(id As String) As IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+        Dim velvovoDoc As New IsiDocComercial()
         Dim cRet As New Result(Result.EnumResultType.Information)
         Dim myRow As DataRow = Nothing
 
@@ -447,7 +447,7 @@ Public Class DTCaltavoEncProducao
 
             ' Obtem a identificação do Documento Original
             If cRet.Tipo = Result.EnumResultType.Information Then
-                Dim cRes As VelvovoDocComKey = CustFile_GetDocOriginal(CStr(myRow("FileName")))
+                Dim cRes As IsiDocComKey = CustFile_GetDocOriginal(CStr(myRow("FileName")))
                 If cRes.Tipo = Result.EnumResultType.Information Then
                     velvovoDoc.DocsOriginais.Add(cRes)
                 Else
@@ -505,7 +505,7 @@ Public Class DTCaltavoEncProducao
     ''' document, reads its lines and builds mDtcomp through validation. Only the first entry of
     ''' DocsOriginais is used.
     ''' </summary>
-    Public Sub DocumentoPreProcessar(doc As VelvovoDocComercial) Implements IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim myResult As Result = New Result()
 
         Try
@@ -561,13 +561,13 @@ Public Class DTCaltavoEncProducao
         End Try
     End Sub
 
-    Public Sub DocumentoImportar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoImportar
         Dim cRet As Result = New Result()
-        Dim docEquivCab As VelvovoDocComKeyPar = Nothing
+        Dim docEquivCab As IsiDocComKeyPar = Nothing
         Dim sErros As String
-        Dim velvovoLin As VelvovoDocComLine
+        Dim velvovoLin As IsiDocComLine
         Dim dt As DataTable
-        Dim docCriado As VelvovoDocComKey
+        Dim docCriado As IsiDocComKey
 
 
         ' CREATE Documentos
@@ -577,7 +577,7 @@ Public Class DTCaltavoEncProducao
         Try
             ' mCinDoc is kept in a field so DocumentoCancelarProcessamento can delete the
             ' consumption document if a later step fails.
-            mCinDoc = New VelvovoDocComercial
+            mCinDoc = New IsiDocComercial
 
             ' ExtraParam04 describes the consumption document and ExtraParam03 the finished-goods
             ' entry. Each is five comma-separated fields read by CustFile_DocACriar.
@@ -604,7 +604,7 @@ Public Class DTCaltavoEncProducao
             ' One consumption line is built per aggregated component, drawn from the ExtraParam02
             ' warehouse.
             For Each dr As DataRow In mDtcomp.Rows
-                velvovoLin = New VelvovoDocComLine
+                velvovoLin = New IsiDocComLine
                 velvovoLin.Artigo = dr.Item("Comp")
                 velvovoLin.NossoLote = ""
                 velvovoLin.VossoLote = ""
@@ -647,14 +647,14 @@ Public Class DTCaltavoEncProducao
                 cRet.Mensagem = sErros
             Else
                 ' Criação do documento com um API XGCO
-                cRet = mDocCom.InsertFromVelvovoDoc(mCinDoc, Nothing)
+                cRet = mDocCom.InsertFromIsiDoc(mCinDoc, Nothing)
 
 
                 ' Anota key do documento para posterior eliminação
                 If cRet.Tipo = Result.EnumResultType.Information Then
                     ' The created key goes into DocsCriados so the caller knows which document
                     ' this step produced.
-                    docCriado = New VelvovoDocComKey
+                    docCriado = New IsiDocComKey
                     docCriado.Ano = mCinDoc.Header.Ano
                     docCriado.Data = mCinDoc.Header.Data
                     docCriado.DirecaoMovimento = mCinDoc.Header.TipoMovimento
@@ -714,7 +714,7 @@ Public Class DTCaltavoEncProducao
                 Next
 
                 ' Criação do documento com um API XGCO
-                cRet = mDocCom.InsertFromVelvovoDoc(velvovoDoc, mDocOriginalLines)
+                cRet = mDocCom.InsertFromIsiDoc(velvovoDoc, mDocOriginalLines)
 
             Catch ex As Exception
                 cRet.Tipo = Result.EnumResultType.Erro
@@ -732,7 +732,7 @@ Public Class DTCaltavoEncProducao
     End Sub
 
 
-    Public Sub DocumentoPosProcessar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim cRet As Result = New Result()
         Dim dt As DataTable = Nothing
         Dim dr As DataRow = Nothing
@@ -866,7 +866,7 @@ Public Class DTCaltavoEncProducao
     ''' converted mark, releases the original and renames the file back from "_PROC" so the next
     ''' listing finds it again.
     ''' </summary>
-    Public Function DocumentoCancelarProcessamento(velvovoDoc As VelvovoDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(velvovoDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim myResult As Result = New Result()
         Dim myRow As DataRow = Nothing
         Dim tmp() As String
@@ -967,8 +967,8 @@ Public Class DTCaltavoEncProducao
 
     End Function
 
-    Private Function CustFile_GetDocOriginal(sFilename As String) As VelvovoDocComKey
-        Dim cReg As New VelvovoDocComKey
+    Private Function CustFile_GetDocOriginal(sFilename As String) As IsiDocComKey
+        Dim cReg As New IsiDocComKey
         Dim sTemp As String
         Dim tmp() As String
 
@@ -1001,9 +1001,9 @@ Public Class DTCaltavoEncProducao
     End Function
 
 
-    Public Function CustFile_GetLines(sFileName As String, Lns As List(Of VelvovoDocComLine)) As Result
+    Public Function CustFile_GetLines(sFileName As String, Lns As List(Of IsiDocComLine)) As Result
         Dim cRes As New Result(Result.EnumResultType.Information)
-        Dim cReg As VelvovoDocComLine = Nothing
+        Dim cReg As IsiDocComLine = Nothing
         Dim dtArt As DataTable = Nothing
 
         Try
@@ -1041,7 +1041,7 @@ Public Class DTCaltavoEncProducao
                 ' Only the first article matched by the barcode is used. Unknown barcodes are
                 ' reported without stopping, and the other lines are still added.
                 If dtArt.Rows.Count > 0 Then
-                    cReg = New VelvovoDocComLine
+                    cReg = New IsiDocComLine
                     cReg.Artigo = dtArt.Rows(0).Item(0)
                     cReg.NossoLote = val(1)
                     cReg.VossoLote = val(2)
@@ -1072,7 +1072,7 @@ Public Class DTCaltavoEncProducao
         Return cRes
     End Function
 
-    Private Function CustFile_ValidaLinhas(docimp As VelvovoDocComercial) As Result
+    Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As Result
         Dim myret As New Result(Result.EnumResultType.Information)
 
         Dim dtlocal As DataTable = Nothing
@@ -1158,8 +1158,8 @@ Public Class DTCaltavoEncProducao
         Return myret
     End Function
 
-    Private Function CustFile_DocACriar(param As String) As VelvovoDocComKeyPar
-        Dim dc As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
+        Dim dc As IsiDocComKeyPar = Nothing
         Dim cabdc() As String = param.Split(",")
 
         ' Exactly five fields are expected: type, series (empty means 0), sector, "S" to finalise
@@ -1168,7 +1168,7 @@ Public Class DTCaltavoEncProducao
             Throw New Exception("Documento destino para Saída de Consumo, está mal definido.")
         End If
 
-        dc = New VelvovoDocComKeyPar
+        dc = New IsiDocComKeyPar
         dc.Destino.TipoDocumento = cabdc(0).Trim
         dc.Destino.Serie = IIf(cabdc(1).Trim = "", 0, cabdc(1).Trim)
         dc.Destino.Sector = cabdc(2).Trim
@@ -1178,8 +1178,8 @@ Public Class DTCaltavoEncProducao
         Return dc
     End Function
 
-    Private Function CustFile_Equivalencia(velvovoDoc As VelvovoDocComercial) As VelvovoDocComKeyPar
-        Dim myCab As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_Equivalencia(velvovoDoc As IsiDocComercial) As IsiDocComKeyPar
+        Dim myCab As IsiDocComKeyPar = Nothing
         Dim tpDoc As String = String.Empty
         Dim serieDoc As Integer = 0
         Dim sectDoc As String = String.Empty

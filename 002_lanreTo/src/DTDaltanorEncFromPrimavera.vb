@@ -1,5 +1,5 @@
 Imports elveVo
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 Imports System.Data
 
 ''' <summary>
@@ -55,7 +55,7 @@ Public Class DTDaltanorEncFromPrimavera
 
     Private mApiXGCO As BaseXGCOApi
     Private mDocToImport As DataTable
-    Private mDocsEquival As New List(Of VelvovoDocComKeyPar)
+    Private mDocsEquival As New List(Of IsiDocComKeyPar)
     Private mDocCom As DocumentoComercial = Nothing
     Private mDocOriginal As Object
     Private mDocOriginalLines As DataTable
@@ -377,7 +377,7 @@ Public Class DTDaltanorEncFromPrimavera
             Dim pv() As String
             Dim pvs() As String
             Dim i As Integer = 0
-            Dim it As VelvovoDocComKeyPar = Nothing
+            Dim it As IsiDocComKeyPar = Nothing
 
             ' Setting this property replaces all previous equivalences.
             mDocsEquival.Clear()
@@ -411,7 +411,7 @@ Public Class DTDaltanorEncFromPrimavera
                     If ptDocDest.Length <> 5 Then
                         Throw New Exception("Documento destino do Conjunto " & i.ToString & " de equivalência de documentos está mal definido.")
                     End If
-                    it = New VelvovoDocComKeyPar
+                    it = New IsiDocComKeyPar
                     it.Origem.TipoDocumento = ptDocOrig(0).Trim
                     ' A blank series becomes 0. CustFile_BuildHeader requires series 0, and
                     ' CustFile_Equivalencia uses it as the fallback.
@@ -449,11 +449,11 @@ Public Class DTDaltanorEncFromPrimavera
         Try
             drow = DocToImportFindById(id)
             If IsNothing(drow) Then
-                res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                 res.Mensagem = String.Format(errDocIdInvalido, id)
             End If
         Catch ex As Exception
-            res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+            res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
             res.Mensagem = ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.Mensagem = res.Mensagem & vbCrLf & ex.InnerException.Message
@@ -462,15 +462,15 @@ Public Class DTDaltanorEncFromPrimavera
         Return res
     End Function
 
-    Public Function DocumentoParaImportar(id As String) As VelvovoDocComercial Implements IDataProvider.DocumentoParaImportar
-        Dim docimp As New VelvovoDocComercial
+    Public Function DocumentoParaImportar(id As String) As IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+        Dim docimp As New IsiDocComercial
         Dim res As New Result
         Dim drow As DataRow = Nothing
 
         Try
             drow = DocToImportFindById(id)
             If IsNothing(drow) Then
-                res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                 res.Mensagem = String.Format(errDocIdInvalido, id)
             End If
 
@@ -488,12 +488,12 @@ Public Class DTDaltanorEncFromPrimavera
             End If
             If res.Tipo = Result.EnumResultType.Clean Then
                 If docimp.Lines.Count = 0 Then
-                    res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                    res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                     res.Mensagem = String.Format(errNoValidLines, drow("DocOrAno") & "-" & drow("DocOrTipo") & "-" & drow("DocOrNumero"))
                 End If
             End If
         Catch ex As Exception
-            res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+            res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
             res.Mensagem = ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.Mensagem = res.Mensagem & vbCrLf & ex.InnerException.Message
@@ -517,7 +517,7 @@ Public Class DTDaltanorEncFromPrimavera
         Return res
     End Function
 
-    Public Sub DocumentoPreProcessar(doc As VelvovoDocComercial) Implements IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim res As New Result
 
         Try
@@ -536,12 +536,12 @@ Public Class DTDaltanorEncFromPrimavera
         End Try
     End Sub
 
-    Public Sub DocumentoImportar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoImportar
         Dim res As New Result
 
         Try
 
-            For Each lin As VelvovoDocComLine In velvovoDoc.Lines
+            For Each lin As IsiDocComLine In velvovoDoc.Lines
                 ' Price and discount come from the spreadsheet, so their defaults are switched
                 ' off; VAT rate and unit are left to the defaults.
                 lin.TipoDeLinha = 1
@@ -555,7 +555,7 @@ Public Class DTDaltanorEncFromPrimavera
             ' mDocCom is the instance created in DocumentoPreProcessar. If that step did not
             ' create one for this document, this call uses the previous instance or fails on
             ' Nothing, and the failure is reported on the document.
-            res = mDocCom.InsertFromVelvovoDoc(velvovoDoc, mDocOriginalLines)
+            res = mDocCom.InsertFromIsiDoc(velvovoDoc, mDocOriginalLines)
 
         Catch ex As Exception
             res.Tipo = Result.EnumResultType.UserError
@@ -568,7 +568,7 @@ Public Class DTDaltanorEncFromPrimavera
         velvovoDoc.Res.Mensagem = res.Mensagem
     End Sub
 
-    Public Sub DocumentoPosProcessar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim res As New Result(Result.EnumResultType.Clean)
         Dim drow As DataRow = Nothing
         Dim drowData As DataRow = Nothing
@@ -578,7 +578,7 @@ Public Class DTDaltanorEncFromPrimavera
 
             drow = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If IsNothing(drow) Then
-                res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                 res.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
             End If
 
@@ -599,7 +599,7 @@ Public Class DTDaltanorEncFromPrimavera
             ' Runs whenever the document ID was found, even if no rows matched in the header
             ' step above.
             If res.Tipo = Result.EnumResultType.Clean Then
-                For Each l As VelvovoDocComLine In velvovoDoc.Lines
+                For Each l As IsiDocComLine In velvovoDoc.Lines
                     ' Each line is matched to its spreadsheet row by NumLinha. Lines with no
                     ' matching row get no extension record, and when several rows share a
                     ' number only the first is used.
@@ -629,7 +629,7 @@ Public Class DTDaltanorEncFromPrimavera
         End Try
     End Sub
 
-    Public Function DocumentoCancelarProcessamento(velvovoDoc As VelvovoDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(velvovoDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim res As New Result
         Try
             ' Deletes only when a number was assigned and CriouDocumento is set.
@@ -707,10 +707,10 @@ Public Class DTDaltanorEncFromPrimavera
     ''' 0 is skipped, then come 3 characters of type, 2 of series, 6 of number and 4 of year.
     ''' Names shorter than 16 characters throw, and the message is placed on the key's result.
     ''' </summary>
-    Private Function CustFile_GetDocOriginal(sFilename As String) As VelvovoDocComKey
+    Private Function CustFile_GetDocOriginal(sFilename As String) As IsiDocComKey
         Dim part() As String
         Dim sName As String
-        Dim cKey As New VelvovoDocComKey
+        Dim cKey As New IsiDocComKey
 
         Try
             part = sFilename.Split("\")
@@ -732,12 +732,12 @@ Public Class DTDaltanorEncFromPrimavera
         Return cKey
     End Function
 
-    Private Function CustFile_BuildHeader(Data As String, TipoDoc As String, Numdoc As String, velvovoDoc As VelvovoDocComercial) As Result
+    Private Function CustFile_BuildHeader(Data As String, TipoDoc As String, Numdoc As String, velvovoDoc As IsiDocComercial) As Result
         Dim res As New Result(0, String.Empty)
         Dim pvienty As String = String.Empty
 
         Dim drow As DataRow
-        Dim pvdocequiv As VelvovoDocComKeyPar = Nothing
+        Dim pvdocequiv As IsiDocComKeyPar = Nothing
         Dim pvdtdocequiv As DataTable = Nothing
         Dim pvdrdocorig As DataRow = Nothing
 
@@ -769,7 +769,7 @@ Public Class DTDaltanorEncFromPrimavera
                     ' When no equivalence is found the rest of the header is still filled in,
                     ' but the error result stops the document.
                     If IsNothing(pvdocequiv) Then
-                        res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                        res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                         res.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
                     Else
                         'pretender o cliente inserido aqui?
@@ -819,12 +819,12 @@ Public Class DTDaltanorEncFromPrimavera
 
                 End With
             Else
-                res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                 res.Mensagem = "Não exite o documento Data = " & Data & " AND Tipo = " & TipoDoc & " Numero = " & Numdoc
             End If
 
         Catch ex As Exception
-            res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+            res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
             res.Mensagem = ex.Message
             If Not IsNothing(ex.InnerException) Then
                 res.Mensagem = res.Mensagem & vbCrLf & ex.InnerException.Message
@@ -837,9 +837,9 @@ Public Class DTDaltanorEncFromPrimavera
     ''' Lines are appended to Lns, which is not cleared here. Rows come in spreadsheet order,
     ''' not the sorted order used for the IDs.
     ''' </summary>
-    Public Function CustFile_GetLines(Data As String, TipoDoc As String, Numdoc As String, Lns As List(Of VelvovoDocComLine)) As Result
+    Public Function CustFile_GetLines(Data As String, TipoDoc As String, Numdoc As String, Lns As List(Of IsiDocComLine)) As Result
         Dim res As New Result(0, String.Empty)
-        Dim lin As VelvovoDocComLine = Nothing
+        Dim lin As IsiDocComLine = Nothing
         Dim dquant As Double = 0
         Dim dprec As Double = 0
         Dim desc As String = String.Empty
@@ -852,7 +852,7 @@ Public Class DTDaltanorEncFromPrimavera
             Dim arrDrow() As DataRow
             arrDrow = mXlsToImport.Select("Data='" & Data & "' AND TipoDoc='" & TipoDoc & "' AND NumDoc='" & Numdoc & "' ")
             For Each drow As DataRow In arrDrow
-                lin = New VelvovoDocComLine
+                lin = New IsiDocComLine
                 lin.Armazem = drow("Armazem").ToString
                 lin.Artigo = drow("Artigo").ToString
 
@@ -917,7 +917,7 @@ Public Class DTDaltanorEncFromPrimavera
     ''' Every failing check appends its own message on a new line, so one call reports all
     ''' problems. An exception replaces what was gathered with the exception message.
     ''' </summary>
-    Private Function CustFile_ValidaLinhas(docimp As VelvovoDocComercial) As Result
+    Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As Result
         Dim p1 As Integer
         Dim p2 As Integer
         Dim res As New Result
@@ -927,12 +927,12 @@ Public Class DTDaltanorEncFromPrimavera
         Try
             locs = GcHlpDb.CaltavoLocalizacoesGet("", "")
 
-            For Each lin As VelvovoDocComLine In docimp.Lines
+            For Each lin As IsiDocComLine In docimp.Lines
                 'Verifica se os locais usados nas linhas existem
 
                 arrDrow = locs.Select("LOCAL='" & lin.CaltaVoLocal & "' ")
                 If arrDrow.Count = 0 Then
-                    res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                    res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                     res.Mensagem = res.Mensagem & _
                         IIf(res.Mensagem.Length = 0, _
                         String.Format(errLocalNaoExiste, lin.CaltaVoLocal, lin.LinhaDeContagem), _
@@ -942,7 +942,7 @@ Public Class DTDaltanorEncFromPrimavera
                 If Not IsNothing(lin.CaltaVoLocalDest) Then
                     arrDrow = locs.Select("LOCAL='" & lin.CaltaVoLocalDest & "' ")
                     If arrDrow.Count = 0 Then
-                        res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                        res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                         res.Mensagem = res.Mensagem & _
                             IIf(res.Mensagem.Length = 0, _
                             String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), _
@@ -952,7 +952,7 @@ Public Class DTDaltanorEncFromPrimavera
 
                 'Apenas artigos sem composição são válidos para contagem
                 If GcHlpDb.ArtigoTemComposicao(lin.Artigo) Then
-                    res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                    res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                     res.Mensagem = res.Mensagem & _
                         IIf(res.Mensagem.Length = 0, _
                         String.Format(errNaoComposto, lin.Artigo, lin.LinhaDeContagem), _
@@ -962,7 +962,7 @@ Public Class DTDaltanorEncFromPrimavera
                 'VErifiica se o artigo existe no documento origem
                 arrDrow = mDocOriginalLines.Select("ARTIGO='" & lin.Artigo & "'")
                 If arrDrow.Count = 0 Then
-                    res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                    res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                     res.Mensagem = res.Mensagem & _
                         IIf(res.Mensagem.Length = 0, _
                         String.Format(errNoArtigo, lin.Artigo, lin.LinhaDeContagem), _
@@ -976,7 +976,7 @@ Public Class DTDaltanorEncFromPrimavera
 
                     'Verifica existencia suficiente
                     If Not GcHlpDb.ArtigoTemExistenciaSuficiente(lin.Artigo, lin.Quantidade, lin.Armazem) Then
-                        res.Tipo = velvovoXGCOCore2017.Result.EnumResultType.UserError
+                        res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                         res.Mensagem = res.Mensagem & _
                             IIf(res.Mensagem.Length = 0, _
                             String.Format(errNoStock, lin.Artigo, lin.LinhaDeContagem, lin.Armazem), _
@@ -1003,8 +1003,8 @@ Public Class DTDaltanorEncFromPrimavera
     ''' the fallback for any series. Returns Nothing when there is no original document or no
     ''' match.
     ''' </summary>
-    Private Function CustFile_Equivalencia(velvovoDoc As VelvovoDocComercial) As VelvovoDocComKeyPar
-        Dim pvdocequiv As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_Equivalencia(velvovoDoc As IsiDocComercial) As IsiDocComKeyPar
+        Dim pvdocequiv As IsiDocComKeyPar = Nothing
         Dim ptdirmov As String = String.Empty
         Dim t As String = String.Empty
         Dim ptsector As String = String.Empty
@@ -1040,8 +1040,8 @@ Public Class DTDaltanorEncFromPrimavera
     ''' param is not read. The destination comes from ExtraParam06 to ExtraParam08, so those
     ''' must be set before this is called.
     ''' </summary>
-    Private Function CustFile_DocACriar(param As String) As VelvovoDocComKeyPar
-        Dim pvdocequiv As New VelvovoDocComKeyPar
+    Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
+        Dim pvdocequiv As New IsiDocComKeyPar
 
         pvdocequiv.Destino.TipoDocumento = Me.mExtraParam06
         pvdocequiv.Destino.Serie = Me.mExtraParam07

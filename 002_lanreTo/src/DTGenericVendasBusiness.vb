@@ -1,4 +1,4 @@
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 Imports elveVo.GcHlpDb
 
 ''' <summary>
@@ -74,7 +74,7 @@ Public Class DTGenericVendasBusiness
     ''' This is filled only by the DocumentosEquivalencias setter. If it is empty, every
     ''' document fails with errNoEqvParaDoc.
     ''' </summary>
-    Private mDocsEquival As New List(Of elveVo.VelvovoDocComKeyPar)
+    Private mDocsEquival As New List(Of elveVo.IsiDocComKeyPar)
     Private mDocCom As elveVo.DocumentoComercial = Nothing
     ''' <summary>
     ''' These are per-document state shared by the PreProcessar, Importar and PosProcessar
@@ -84,7 +84,7 @@ Public Class DTGenericVendasBusiness
     Private mDocOriginalLines As DataTable
     Private mDocOriginalCpLiv As DataTable
     Private mAlterouLinhasOriginal As Boolean = False
-    Private mSysLog As velvovoXGCOCore2017.Logger = Nothing
+    Private mSysLog As isiXGCOCore2017.Logger = Nothing
 
 #End Region
 
@@ -333,7 +333,7 @@ Public Class DTGenericVendasBusiness
             Dim sDocOrigem() As String
             Dim sDocDestino() As String
             Dim iConj As Integer = 0
-            Dim x As elveVo.VelvovoDocComKeyPar = Nothing
+            Dim x As elveVo.IsiDocComKeyPar = Nothing
 
             ' Clearing first makes each assignment replace the previous sets rather than add
             ' to them.
@@ -361,7 +361,7 @@ Public Class DTGenericVendasBusiness
                 If aTropaDocDest.Length <> 4 Then
                     Throw New Exception("Documento destino do Conjunto " & iConj.ToString() & " de equivalência de documentos está mal definido.")
                 End If
-                x = New elveVo.VelvovoDocComKeyPar
+                x = New elveVo.IsiDocComKeyPar
                 x.Origem.TipoDocumento = aTropaDocOrig(0).Trim()
                 ' A blank series becomes 0, which is also the series used for the lookup key
                 ' when there is no original document.
@@ -404,8 +404,8 @@ Public Class DTGenericVendasBusiness
         End Get
     End Property
 
-    Public Function DocumentoEmProcessamento(ByVal id As String) As velvovoXGCOCore2017.Result Implements IDataProvider.DocumentoEmProcessamento
-        Dim resultado As New velvovoXGCOCore2017.Result(Result.EnumResultType.Exito, "")
+    Public Function DocumentoEmProcessamento(ByVal id As String) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoEmProcessamento
+        Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
         Dim rDoc As DataRow = Nothing
 
         Try
@@ -429,8 +429,8 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Public Function DocumentoParaImportar(ByVal id As String) As elveVo.VelvovoDocComercial Implements IDataProvider.DocumentoParaImportar
-        Dim velvovoDoc As New elveVo.VelvovoDocComercial
+    Public Function DocumentoParaImportar(ByVal id As String) As elveVo.IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+        Dim velvovoDoc As New elveVo.IsiDocComercial
         Dim resultJob As New Result(Result.EnumResultType.Exito, "")
         Dim rDoc As DataRow = Nothing
 
@@ -457,7 +457,7 @@ Public Class DTGenericVendasBusiness
             End If
 
             ' Verificar se existe quant suficiente em todos os artigos, nos armazens de origem
-            Dim impArtigo As elveVo.VelvovoDocComLine
+            Dim impArtigo As elveVo.IsiDocComLine
             ' The stock check runs whatever the earlier steps returned, and only for movement
             ' type "S". When a shortage is found, its message replaces any earlier message.
             If velvovoDoc.Header.TipoMovimento = "S" Then
@@ -498,7 +498,7 @@ Public Class DTGenericVendasBusiness
     ''' Unlike the other id-based methods, this one has no Try, so lookup or state-update
     ''' exceptions reach the caller.
     ''' </summary>
-    Public Function DocumentoProcessado(ByVal id As String) As velvovoXGCOCore2017.Result Implements IDataProvider.DocumentoProcessado
+    Public Function DocumentoProcessado(ByVal id As String) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoProcessado
         Dim rDoc As DataRow = Nothing
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
 
@@ -518,7 +518,7 @@ Public Class DTGenericVendasBusiness
     ''' document. Only the first entry of DocsOriginais is used. These fields hold one document
     ''' at a time until PosProcessar or cancel releases them.
     ''' </summary>
-    Public Sub DocumentoPreProcessar(doc As elveVo.VelvovoDocComercial) Implements IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
 
         Try
@@ -544,13 +544,13 @@ Public Class DTGenericVendasBusiness
         End Try
     End Sub
 
-    Public Sub DocumentoImportar(velvovoDoc As elveVo.VelvovoDocComercial) Implements IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(velvovoDoc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoImportar
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
 
         Try
             resultado = DocComercialBuildHeader(velvovoDoc)
 
-            For Each l As elveVo.VelvovoDocComLine In velvovoDoc.Lines
+            For Each l As elveVo.IsiDocComLine In velvovoDoc.Lines
                 ' With an original document, discount and unit price are not defaulted; they
                 ' come through the original lines passed to the insert. Description and VAT
                 ' rate are always defaulted, and the unit always comes from the reading.
@@ -565,7 +565,7 @@ Public Class DTGenericVendasBusiness
             If resultado.Tipo = Result.EnumResultType.Exito Then
                 ' mDocCom and mDocOriginalLines come from DocumentoPreProcessar. Without that
                 ' call first, mDocCom is Nothing and the failure comes back as a warning.
-                resultado = mDocCom.InsertFromVelvovoDoc(velvovoDoc, mDocOriginalLines)
+                resultado = mDocCom.InsertFromIsiDoc(velvovoDoc, mDocOriginalLines)
             End If
 
         Catch ex As Exception
@@ -581,7 +581,7 @@ Public Class DTGenericVendasBusiness
 
     End Sub
 
-    Public Sub DocumentoPosProcessar(velvovoDoc As elveVo.VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(velvovoDoc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
 
         Try
@@ -616,7 +616,7 @@ Public Class DTGenericVendasBusiness
         End Try
     End Sub
 
-    Public Function DocumentoCancelarProcessamento(velvovoDoc As elveVo.VelvovoDocComercial) As velvovoXGCOCore2017.Result Implements IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(velvovoDoc As elveVo.IsiDocComercial) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
         Dim rDoc As DataRow = Nothing
 
@@ -657,7 +657,7 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Public Function ConnectionsOpen() As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.ConnectionsOpen
+    Public Function ConnectionsOpen() As isiXGCOCore2017.Result Implements IDataProvider.ConnectionsOpen
         ' These are shared settings on GcHlpDb, so they affect every user of that helper in
         ' the process. mModulo must be set before ApiInicializar, which reads it.
         elveVo.GcHlpDb.mDbServer = mBDServer
@@ -668,12 +668,12 @@ Public Class DTGenericVendasBusiness
 
         ' The log uses the system connection built from the settings above. SysLog fails until
         ' this method has run.
-        mSysLog = New velvovoXGCOCore2017.Logger(elveVo.GcHlpDb.DbSysBuildConnectionString(), "Vendas Business", "Sistema")
+        mSysLog = New isiXGCOCore2017.Logger(elveVo.GcHlpDb.DbSysBuildConnectionString(), "Vendas Business", "Sistema")
 
         Return ApiInicializar()
     End Function
 
-    Public Function ConnectionsClose() As velvovoXGCOCore2017.Result Implements lanreTo.IDataProvider.ConnectionsClose
+    Public Function ConnectionsClose() As isiXGCOCore2017.Result Implements IDataProvider.ConnectionsClose
         ' Clearing here means the equivalence sets must be assigned again before the next run.
         If Not IsNothing(mDocsEquival) Then
             mDocsEquival.Clear()
@@ -682,7 +682,7 @@ Public Class DTGenericVendasBusiness
         Return ApiFinalizar()
     End Function
 
-    Public Sub SysLog(texto As String, tipo As velvovoXGCOCore2017.Logger.LogEntryType) Implements lanreTo.IDataProvider.SysLog
+    Public Sub SysLog(texto As String, tipo As isiXGCOCore2017.Logger.LogEntryType) Implements IDataProvider.SysLog
         mSysLog.WriteEntry(texto, tipo, True)
     End Sub
 
@@ -711,9 +711,9 @@ Public Class DTGenericVendasBusiness
         Return dtDocuments
     End Function
 
-    Private Function DocComercialBuildHeader(velvovoDoc As elveVo.VelvovoDocComercial) As velvovoXGCOCore2017.Result
+    Private Function DocComercialBuildHeader(velvovoDoc As elveVo.IsiDocComercial) As isiXGCOCore2017.Result
         Dim resultado As New Result(Result.EnumResultType.Exito, "")
-        Dim par As elveVo.VelvovoDocComKeyPar = Nothing
+        Dim par As elveVo.IsiDocComKeyPar = Nothing
         Dim docOriTipoDoc As String = String.Empty
         Dim docOriSerie As Integer = 0
         Dim docOriSector As String = String.Empty
@@ -801,7 +801,7 @@ Public Class DTGenericVendasBusiness
                                 .DTPRESTACAO = mDocOriginal.cab.DtPrestacao
                             End If
                         Else
-                            If .TipoTerceiro = elveVo.VelvovoDocComHeader.EnumTipoTerceiro.Fornecedor Then
+                            If .TipoTerceiro = elveVo.IsiDocComHeader.EnumTipoTerceiro.Fornecedor Then
                                 ' Quotes in the code are doubled so the value stays inside the
                                 ' quoted filter literal. If no record is found, discount and
                                 ' taxpayer number keep their previous values.
@@ -816,7 +816,7 @@ Public Class DTGenericVendasBusiness
                                     .NumeroContribuinte = drTerceiro.Item("NCONTRIB")
                                 End If
 
-                            ElseIf .TipoTerceiro = elveVo.VelvovoDocComHeader.EnumTipoTerceiro.Cliente Then
+                            ElseIf .TipoTerceiro = elveVo.IsiDocComHeader.EnumTipoTerceiro.Cliente Then
                                 dtTerceiro = ClientesGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", Atributos.Nenhum)
                                 If dtTerceiro.Rows.Count > 0 Then
                                     drTerceiro = dtTerceiro.Rows(0)
@@ -857,11 +857,11 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Public Function CustFile_GetLines(ByVal sTerminal As String, ByVal sDataSync As String, velvovoDoc As elveVo.VelvovoDocComercial) As velvovoXGCOCore2017.Result
+    Public Function CustFile_GetLines(ByVal sTerminal As String, ByVal sDataSync As String, velvovoDoc As elveVo.IsiDocComercial) As isiXGCOCore2017.Result
         Dim resultJob As New Result(Result.EnumResultType.Exito, "")
-        Dim impArtigo As elveVo.VelvovoDocComLine = Nothing
+        Dim impArtigo As elveVo.IsiDocComLine = Nothing
         Dim dtLeituras As DataTable = Nothing
-        Dim doc As New elveVo.VelvovoDocComKey
+        Dim doc As New elveVo.IsiDocComKey
         Dim nRow As Integer = 0
 
         Try
@@ -873,7 +873,7 @@ Public Class DTGenericVendasBusiness
             ' DocumentoParaImportar then reports errNoValidLines.
             For Each rLeitura As DataRow In dtLeituras.Rows
                 nRow += 1
-                impArtigo = New elveVo.VelvovoDocComLine
+                impArtigo = New elveVo.IsiDocComLine
                 With impArtigo
                     .Armazem = NotNull(rLeitura.Item("Armazem"), "")
                     .Artigo = NotNull(rLeitura.Item("Artigo"), "")
@@ -976,8 +976,8 @@ Public Class DTGenericVendasBusiness
         Return rDoc
     End Function
 
-    Private Function ApiInicializar() As velvovoXGCOCore2017.Result
-        Dim resultado As velvovoXGCOCore2017.Result
+    Private Function ApiInicializar() As isiXGCOCore2017.Result
+        Dim resultado As isiXGCOCore2017.Result
 
         ' The API object is created once and reused on later openings.
         If IsNothing(mApiXGCO) Then mApiXGCO = New elveVo.BaseXGCOApi
@@ -994,8 +994,8 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Private Function ApiFinalizar() As velvovoXGCOCore2017.Result
-        Dim resultado As New velvovoXGCOCore2017.Result(Result.EnumResultType.Exito, "")
+    Private Function ApiFinalizar() As isiXGCOCore2017.Result
+        Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
 
         ' This throws if ConnectionsOpen never created the API. Otherwise the result is always
         ' Exito, whatever Terminar does.
@@ -1004,8 +1004,8 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Private Function LibertarEstruturasEntreDocumentos() As velvovoXGCOCore2017.Result
-        Dim resultado As New velvovoXGCOCore2017.Result(Result.EnumResultType.Exito, "")
+    Private Function LibertarEstruturasEntreDocumentos() As isiXGCOCore2017.Result
+        Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
         ' This is called after each document, on success and on cancel. The tables are cleared
         ' and disposed but the fields still reference them.
         If Not IsNothing(mDocOriginal) Then
@@ -1022,9 +1022,9 @@ Public Class DTGenericVendasBusiness
         Return resultado
     End Function
 
-    Private Function LibertarEstruturasEntreExecucoes() As velvovoXGCOCore2017.Result
+    Private Function LibertarEstruturasEntreExecucoes() As isiXGCOCore2017.Result
         Const nomeDaFuncao As String = "LibertarEstruturasEntreDataProviders"
-        Dim resultado As New velvovoXGCOCore2017.Result(Result.EnumResultType.Exito, "")
+        Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
 
         Return resultado
     End Function

@@ -1,5 +1,5 @@
 Imports elveVo
-Imports velvovoXGCOCore2017
+Imports isiXGCOCore2017
 
 ''' <summary>
 ''' Data provider that imports supplier olive-oil deliveries from a spreadsheet as purchase
@@ -58,7 +58,7 @@ Public Class DTMeldenoControl
     Private mApiXGCO As BaseXGCOApi
 
     Private mDocToImport As DataTable
-    Private mDocsEquival As New List(Of VelvovoDocComKeyPar)
+    Private mDocsEquival As New List(Of IsiDocComKeyPar)
     Private mDocCom As DocumentoComercial = Nothing
 
     Private mDocOriginal As Object
@@ -344,7 +344,7 @@ Public Class DTMeldenoControl
         Set(value As String())
             Dim arr, arrPars As String()
             Dim x As Integer = 0
-            Dim xVelvovoEqv As VelvovoDocComKeyPar = Nothing
+            Dim xVelvovoEqv As IsiDocComKeyPar = Nothing
             mDocsEquival.Clear()
 
             arr = value
@@ -365,7 +365,7 @@ Public Class DTMeldenoControl
                     If arrDest.Length <> 5 Then
                         Throw New Exception("Documento destino do Conjunto " & x.ToString & " de equivalência de documentos está mal definido.")
                     End If
-                    xVelvovoEqv = New VelvovoDocComKeyPar
+                    xVelvovoEqv = New IsiDocComKeyPar
                     xVelvovoEqv.Origem.TipoDocumento = arrOrigem(0).Trim
                     ' An empty series becomes 0, which CustFile_Equivalencia uses as the match for
                     ' any series.
@@ -399,8 +399,8 @@ Public Class DTMeldenoControl
     ''' returned in Res rather than thrown, and the header keeps the ID as ExternalId so later calls
     ''' can find the list row again.
     ''' </summary>
-    Public Function DocumentoParaImportar(id As String) As VelvovoDocComercial Implements IDataProvider.DocumentoParaImportar
-        Dim xVelvovoDoc As New VelvovoDocComercial
+    Public Function DocumentoParaImportar(id As String) As IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+        Dim xVelvovoDoc As New IsiDocComercial
         Dim xResult As Result = New Result(Result.EnumResultType.NoError, "")
         Dim xDr As DataRow = Nothing
 
@@ -444,7 +444,7 @@ Public Class DTMeldenoControl
     Public Function DocumentoProcessado(id As String) As Result Implements IDataProvider.DocumentoProcessado
         Return New Result(Result.EnumResultType.NoError, "")
     End Function
-    Public Sub DocumentoPreProcessar(doc As VelvovoDocComercial) Implements IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
         Try
             If Not IsNothing(doc) Then
@@ -464,7 +464,7 @@ Public Class DTMeldenoControl
             End If
         End Try
     End Sub
-    Public Sub DocumentoImportar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoImportar
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
 
         Try
@@ -520,7 +520,7 @@ Public Class DTMeldenoControl
             Next
 
             ' Inserir Documento
-            xResult = mDocCom.InsertFromVelvovoDoc(velvovoDoc, mDocOriginalLines)
+            xResult = mDocCom.InsertFromIsiDoc(velvovoDoc, mDocOriginalLines)
 
 
         Catch ex As Exception
@@ -538,7 +538,7 @@ Public Class DTMeldenoControl
     ''' fields. Lines must not be empty; DocumentoParaImportar already reports an error when no
     ''' lines were produced.
     ''' </summary>
-    Public Sub DocumentoPosProcessar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(velvovoDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
 
         Try
@@ -574,7 +574,7 @@ Public Class DTMeldenoControl
             End If
         End Try
     End Sub
-    Public Function DocumentoCancelarProcessamento(velvovoDoc As VelvovoDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(velvovoDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
 
         Try
@@ -649,8 +649,8 @@ Public Class DTMeldenoControl
     ''' skipped, then 1–3 give the type, 4–5 the series, 6–11 the number and 12–15 the year. Shorter
     ''' names throw.
     ''' </summary>
-    Private Function CustFile_GetDocOriginal(sFilename As String) As VelvovoDocComKey
-        Dim xVelvovoDocKey As New VelvovoDocComKey
+    Private Function CustFile_GetDocOriginal(sFilename As String) As IsiDocComKey
+        Dim xVelvovoDocKey As New IsiDocComKey
         Try
             Dim arrStr() As String = sFilename.Split("\")
             Dim str As String = arrStr(UBound(arrStr))
@@ -675,10 +675,10 @@ Public Class DTMeldenoControl
     ''' loaded by DocumentosParaImportar. Any exception stops the loop, and Lns keeps the lines
     ''' added up to that point.
     ''' </summary>
-    Public Function CustFile_GetLines(Fornecedor As String, Numdoc As String, Lns As List(Of VelvovoDocComLine)) As Result
+    Public Function CustFile_GetLines(Fornecedor As String, Numdoc As String, Lns As List(Of IsiDocComLine)) As Result
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
 
-        Dim xLn As VelvovoDocComLine = Nothing
+        Dim xLn As IsiDocComLine = Nothing
         Dim xQt As Double = 0
         Dim xArtigo As String = String.Empty
         Dim xTara As String = String.Empty
@@ -710,7 +710,7 @@ Public Class DTMeldenoControl
                 ' Rows with zero quantity or no article are skipped, and xNumLinha counts only the
                 ' lines actually added.
                 If xQt <> 0 And xArtigo <> "" Then
-                    xLn = New VelvovoDocComLine
+                    xLn = New IsiDocComLine
                     xNumLinha += 1
 
                     Dim pvpnovo As Double = 0
@@ -771,7 +771,7 @@ Public Class DTMeldenoControl
                     ' line it corrects and gets its own line number.
                     If pvpnovo > 0 Then
 
-                        Dim xLnE As New VelvovoDocComLine
+                        Dim xLnE As New IsiDocComLine
                         xNumLinha += 1
                         xLnE.Armazem = Right("000" & xArmazem, 3)
                         xLnE.Artigo = mExtraParam03
@@ -891,14 +891,14 @@ Public Class DTMeldenoControl
     ''' Collects every problem across all lines, one per message line, instead of stopping at the
     ''' first. An exception replaces the accumulated message with the exception text.
     ''' </summary>
-    Private Function CustFile_ValidaLinhas(docimp As VelvovoDocComercial) As Result
+    Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As Result
         Dim xResult As New Result(Result.EnumResultType.NoError, "")
         Dim xDt As DataTable = Nothing
         Dim arrDrs() As DataRow
 
         Try
             xDt = GcHlpDb.CaltavoLocalizacoesGet("", "")
-            For Each xLin As VelvovoDocComLine In docimp.Lines
+            For Each xLin As IsiDocComLine In docimp.Lines
                 arrDrs = xDt.Select("LOCAL='" & xLin.CaltaVoLocal & "' ")
                 If arrDrs.Count = 0 Then
                     xResult.Tipo = Result.EnumResultType.Error
@@ -949,8 +949,8 @@ Public Class DTMeldenoControl
     ''' wins, and one configured with series 0 is the fallback. Returns Nothing when there are no
     ''' originals or no entry matches.
     ''' </summary>
-    Private Function CustFile_Equivalencia(velvovoDoc As VelvovoDocComercial) As VelvovoDocComKeyPar
-        Dim xVelvovoEqv As VelvovoDocComKeyPar = Nothing
+    Private Function CustFile_Equivalencia(velvovoDoc As IsiDocComercial) As IsiDocComKeyPar
+        Dim xVelvovoEqv As IsiDocComKeyPar = Nothing
         Dim xOldTd As String = String.Empty
         Dim xOldSr As Integer = 0
         Dim xOldSc As String = String.Empty
@@ -979,8 +979,8 @@ Public Class DTMeldenoControl
     ''' The destination comes only from ExtraParam06 to ExtraParam08 and is never finalized or
     ''' printed.
     ''' </summary>
-    Private Function CustFile_DocACriar(param As String) As VelvovoDocComKeyPar
-        Dim xVelvovoEqv As New VelvovoDocComKeyPar
+    Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
+        Dim xVelvovoEqv As New IsiDocComKeyPar
         With xVelvovoEqv.Destino
             .TipoDocumento = mExtraParam06
             .Serie = mExtraParam07

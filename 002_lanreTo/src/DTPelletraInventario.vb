@@ -709,7 +709,7 @@ Public Class DTPelletraInventario
                                 .UseDefaultPrecoUnitario = False
                                 .UseDefaultTaxaIva = True
                                 .UseDefaultUnidade = True
-                                .TipoDeLinha = IsiDocComLine.TipoLinhas.Artigo
+                                .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                                 Double.TryParse(lnart(mExtraParam02).ToString, .Quantidade)
                                 .UseDefaultDesconto = False
                                 .TaxaDesconto = 0
@@ -734,7 +734,7 @@ Public Class DTPelletraInventario
                         .UseDefaultPrecoUnitario = False
                         .UseDefaultTaxaIva = True
                         .UseDefaultUnidade = True
-                        .TipoDeLinha = IsiDocComLine.TipoLinhas.Artigo
+                        .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         Double.TryParse(lnart(mExtraParam02).ToString, .Quantidade)
                         .UseDefaultDesconto = False
                         .TaxaDesconto = 0

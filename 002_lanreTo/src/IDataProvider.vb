@@ -1,4 +1,4 @@
-Imports quaveToCore2017
+Imports isiXGCOCore2017
 Imports System.Data
 Imports elveVo
 ''' <summary>

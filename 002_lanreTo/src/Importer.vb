@@ -1,5 +1,5 @@
 Imports elveVo
-Imports quaveToCore2017
+Imports isiXGCOCore2017
 Public Class Importer
 
     ''' <summary>

@@ -1,0 +1,78 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Threading
+Imports Npgsql
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The test database: settings from the environment with loopback defaults, the schema files
+''' loaded once per run, and small helpers to put rows in and read them back.
+''' </summary>
+Public Module TestDb
+
+    Private mLoaded As Boolean = False
+
+    Public ReadOnly Property Root As String
+        Get
+            Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            While Not File.Exists(Path.Combine(d.FullName, "lanreTo.sln"))
+                d = d.Parent
+            End While
+            Return d.FullName
+        End Get
+    End Property
+
+    Private Function Env(name As String, defaultValue As String) As String
+        Dim v As String = Environment.GetEnvironmentVariable(name)
+        Return If(String.IsNullOrEmpty(v), defaultValue, v)
+    End Function
+
+    ''' <summary>
+    ''' Points GcHlpDb at the test database, runs under pt-PT as the users do, and loads the
+    ''' schema files into an empty database on the first call of the run.
+    ''' </summary>
+    Public Sub Prepare()
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-PT")
+        elveVo.GcHlpDb.mDbServer = Env("PGHOST", "localhost")
+        elveVo.GcHlpDb.mDbDataBase = Env("PGDATABASE", "xgco_test")
+        elveVo.GcHlpDb.mDbUserId = Env("PGUSER", "xgco")
+        elveVo.GcHlpDb.mDbPassword = Env("PGPASSWORD", "xgco")
+        If mLoaded Then Return
+        Exec("drop schema public cascade; create schema public;")
+        For Each f As String In SchemaFiles
+            Exec(File.ReadAllText(Path.Combine(Root, f)))
+        Next
+        mLoaded = True
+    End Sub
+
+    Public ReadOnly SchemaFiles As String() = {"001_elveVo/sql/schema.sql"}
+
+    Public Sub Exec(sql As String, ParamArray values As Object())
+        Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Public Function Query(sql As String, ParamArray values As Object()) As DataTable
+        Dim dt As New DataTable
+        Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                Next
+                dt.Load(cmd.ExecuteReader())
+            End Using
+        End Using
+        Return dt
+    End Function
+
+End Module
