@@ -30,8 +30,8 @@ Public Module TestDb
     End Function
 
     ''' <summary>
-    ''' Points GcHlpDb at the test database, runs under pt-PT as the users do, and loads the
-    ''' schema files into an empty database on the first call of the run.
+    ''' Points GcHlpDb at the test database, runs under pt-PT as the users do, loads the schema
+    ''' files into an empty database on the first call of the run and empties every table.
     ''' </summary>
     Public Sub Prepare()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-PT")
@@ -39,15 +39,24 @@ Public Module TestDb
         elveVo.GcHlpDb.mDbDataBase = Env("PGDATABASE", "xgco_test")
         elveVo.GcHlpDb.mDbUserId = Env("PGUSER", "xgco")
         elveVo.GcHlpDb.mDbPassword = Env("PGPASSWORD", "xgco")
-        If mLoaded Then Return
-        Exec("drop schema public cascade; create schema public;")
-        For Each f As String In SchemaFiles
-            Exec(File.ReadAllText(Path.Combine(Root, f)))
-        Next
-        mLoaded = True
+        If Not mLoaded Then
+            Exec("drop schema public cascade; create schema public;")
+            For Each f As String In SchemaFiles
+                Exec(File.ReadAllText(Path.Combine(Root, f)))
+            Next
+            mLoaded = True
+        End If
+        Exec("do $$ begin execute (select 'truncate ' || string_agg(quote_ident(tablename), ', ') || ' restart identity' from pg_tables where schemaname = 'public'); end $$")
     End Sub
 
-    Public ReadOnly SchemaFiles As String() = {"001_elveVo/sql/schema.sql"}
+    Public ReadOnly SchemaFiles As String() = {"stubs/XGCO/xgco.sql", "001_elveVo/sql/schema.sql"}
+
+    ''' <summary>An API session opened as the providers open it.</summary>
+    Public Function NovaApi() As elveVo.BaseXGCOApi
+        Dim api As New elveVo.BaseXGCOApi
+        Assert.Equal(isiXGCOCore2017.Result.EnumResultType.NoError, api.Inicializar("", "", "", "", "", "", "").Tipo)
+        Return api
+    End Function
 
     Public Sub Exec(sql As String, ParamArray values As Object())
         Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())

@@ -124,7 +124,7 @@ Public Class DocumentoComercial
                 If isidoc.DocsOriginais.Count > 0 Then
                     ' Sorting makes lines of the same article and warehouse adjacent, which the
                     ' merge below depends on.
-                    isidoc.Ordena("NumeroDaLinha")
+                    isidoc.Ordena("NumeroLinha")
                 Else
                     isidoc.Ordena("NumeroOriginal")
                 End If
