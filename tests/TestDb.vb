@@ -63,7 +63,7 @@ Public Module TestDb
             cn.Open()
             Using cmd As New NpgsqlCommand(sql, cn)
                 For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                    cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
                 Next
                 cmd.ExecuteNonQuery()
             End Using
@@ -76,7 +76,7 @@ Public Module TestDb
             cn.Open()
             Using cmd As New NpgsqlCommand(sql, cn)
                 For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                    cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
                 Next
                 dt.Load(cmd.ExecuteReader())
             End Using

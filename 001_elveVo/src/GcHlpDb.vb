@@ -1,3 +1,4 @@
+Imports isiXGCOCore2017
 Imports Npgsql
 
 ''' <summary>
@@ -29,6 +30,18 @@ Public Module GcHlpDb
         Todos = 1
         TodosAtributos = 1
         CLI_ALL = 1
+    End Enum
+
+    ''' <summary>The import state of a batch of readings; names for one state share its value.</summary>
+    Public Enum EstadoLeitura
+        Importar = 0
+        aprovada = 0
+        Obtido = 0
+        Processamento = 1
+        EmProcessamento = 1
+        Importando = 1
+        Processado = 2
+        Importado = 2
     End Enum
 
     Public Function DbSysBuildConnectionString() As String
@@ -64,6 +77,29 @@ Public Module GcHlpDb
         Return dt
     End Function
 
+    ''' <summary>Runs a statement on the ERP database; a failure comes back as an error Result.</summary>
+    Private Function Executa(sql As String, ParamArray valores As Object()) As Result
+        Try
+            Using cn As New NpgsqlConnection(DbSysBuildConnectionString())
+                cn.Open()
+                Using cmd As NpgsqlCommand = Comando(cn, sql, valores)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            Return New Result()
+        Catch ex As Exception
+            Return New Result(Result.EnumResultType.Error, ex.Message)
+        End Try
+    End Function
+
+    ''' <summary>Inserts the row's values into the table, a column for each of the row's columns.</summary>
+    Private Function InsereLinha(tabela As String, row As DataRow) As Result
+        Dim colunas As List(Of String) = (From c As DataColumn In row.Table.Columns Select c.ColumnName).ToList()
+        Dim marcas As IEnumerable(Of String) = Enumerable.Range(0, colunas.Count).Select(Function(i) "@p" & i)
+        Return Executa("insert into " & tabela & " (" & String.Join(", ", colunas) & ") values (" & String.Join(", ", marcas) & ")",
+                       colunas.Select(Function(c) row(c)).ToArray())
+    End Function
+
     Private Function Comando(cn As NpgsqlConnection, sql As String, valores As Object()) As NpgsqlCommand
         Dim cmd As New NpgsqlCommand(sql, cn)
         For i As Integer = 0 To valores.Length - 1
@@ -86,6 +122,65 @@ Public Module GcHlpDb
 
     Public Function SeriesGenericQuery(where As String, order As String) As DataTable
         Return GenericQuery("series", where, order)
+    End Function
+
+    Public Function ClientesGenericQuery(where As String, Optional order As String = "", Optional atributos As Atributos = Atributos.Nenhum) As DataTable
+        Return GenericQuery("clientes", where, order)
+    End Function
+
+    Public Function FornecedoresGenericQuery(where As String, order As String, atributos As Atributos) As DataTable
+        Return GenericQuery("fornecedores", where, order)
+    End Function
+
+    Public Function TiposDocumentoGet(where As String, order As String) As DataTable
+        Return GenericQuery("tiposdoc", where, order)
+    End Function
+
+    ''' <summary>The document's lines in line order, unchanged, so that later edits show as changes.</summary>
+    Public Function DocGcLinGenericGet(tipo As String, numero As Long, serie As Integer, ano As Integer) As DataTable
+        Return Consulta("select * from gc_lin where tpdocum = @p0 and nnumdoc = @p1 and serie = @p2 and ano = @p3 order by numlinha", tipo, numero, serie, ano)
+    End Function
+
+    ''' <summary>The document's header free fields: every column, even when the document has no row.</summary>
+    Public Function DocGcCabCpLivresGet(tipo As String, numero As Long, serie As Integer, ano As Integer) As DataTable
+        Return Consulta("select * from gc_cab_cplivres where tipodoc = @p0 and ndoc = @p1 and serie = @p2 and ano = @p3", tipo, numero, serie, ano)
+    End Function
+
+    Public Function DocGcCabCpLivresAdd(row As DataRow) As Result
+        Return InsereLinha("gc_cab_cplivres", row)
+    End Function
+
+    Public Function DocGcCabCpLivresDel(tipo As String, numero As Long, serie As Integer, ano As Integer) As Result
+        Return Executa("delete from gc_cab_cplivres where tipodoc = @p0 and ndoc = @p1 and serie = @p2 and ano = @p3", tipo, numero, serie, ano)
+    End Function
+
+    ''' <summary>
+    ''' The batches of terminal readings in the given state whose movement type is in the list
+    ''' (a quoted SQL list such as 'S','E'): one row each, Id unique per batch, DataSync as text.
+    ''' </summary>
+    Public Function GenericBusinessLeiturasNotImportedGet(tiposMovimento As String, estado As EstadoLeitura) As DataTable
+        Return Consulta("select min(l.id)::text as id, null::text as filename, l.terminal, l.datasync::text as datasync, " &
+                        "min(l.terceiro) as terceiro, min(coalesce(c.nome, f.nome)) as terceironome, " &
+                        "min(l.docorigtipo) as docortipo, min(l.docorigserie)::text as docorserie, " &
+                        "min(l.docorignumero)::text as docornumero, min(l.docorigano)::text as docorano, min(l.estadoimportacao) as estado " &
+                        "from leituras l left join clientes c on l.tpterc = 2 and c.codigo = l.terceiro " &
+                        "left join fornecedores f on l.tpterc = 1 and f.codigo = l.terceiro " &
+                        "where l.tipomov in (" & tiposMovimento & ") and l.estadoimportacao = @p0 " &
+                        "group by l.terminal, l.datasync order by min(l.id)", CInt(estado))
+    End Function
+
+    ''' <summary>The readings of one batch in the order they were read; DataValidade as yyyy-mm-dd text.</summary>
+    Public Function GenericBusinessLeiturasGet(terminal As String, dataSync As String) As DataTable
+        Return Consulta("select id, terminal, datasync::text as datasync, estado, numerolinha, ordenaca, tipomov, tpterc, terceiro, " &
+                        "armazem, artigo, descricao, quantidade, precounitario, desclin, desclintxt, desccab, tplinha, unidade, " &
+                        "nossolote, vossolote, to_char(datavalidade, 'YYYY-MM-DD') as datavalidade, numeroserie, unembalagem, " &
+                        "untransporte, factoremb, factortrp, stockarm, ctrlstock, artoudesc, artassoc, docorigtipo, docorigserie, " &
+                        "docorignumero, docorigano, dest_tpdoc, dest_serie, dest_sector, dest_finaliza, dest_geractb, dest_imprime " &
+                        "from leituras l where l.terminal = @p0 and l.datasync = cast(@p1 as timestamp) order by l.id", terminal, dataSync)
+    End Function
+
+    Public Function GenericBusinessLeiturasEstadoSet(terminal As String, dataSync As String, estado As EstadoLeitura) As Result
+        Return Executa("update leituras set estadoimportacao = @p2 where terminal = @p0 and datasync = cast(@p1 as timestamp)", terminal, dataSync, CInt(estado))
     End Function
 
 End Module

@@ -35,10 +35,13 @@ create table if not exists fornecedores (
     regiva varchar(10) not null default ''
 );
 
--- Document types: a credit note gets a reference and a reason.
+-- Document types: a credit note gets a reference and a reason; EMISSAO1 is the print model and
+-- TPFSTC the stock movement (2 takes stock out).
 create table if not exists tiposdoc (
     codigo varchar(10) primary key,
-    notacredito boolean not null default false
+    notacredito boolean not null default false,
+    emissao1 varchar(50),
+    tpfstc integer
 );
 
 -- Series: ORIGEM '1' marks a certified series.
@@ -150,6 +153,17 @@ create table if not exists gc_lin_numseries (
     armazem varchar(10) not null default '',
     noserie varchar(50) not null,
     tipolinha integer not null default 0
+);
+
+-- Header free fields of commercial documents.
+create table if not exists gc_cab_cplivres (
+    tipodoc varchar(10) not null,
+    serie integer not null,
+    ndoc bigint not null,
+    ano integer not null,
+    cl01 varchar(100),
+    cl02 varchar(100),
+    primary key (tipodoc, serie, ndoc, ano)
 );
 
 -- Accounting entries made from commercial documents.
