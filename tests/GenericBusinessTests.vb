@@ -31,15 +31,7 @@ Public Class GenericBusinessTests
 
     ''' <summary>An order ECL 1/1 of this year: line 1 of A1, 5 at 7.5, with the free field CL01.</summary>
     Private Shared Sub Encomenda()
-        Dim api As BaseXGCOApi = NovaApi()
-        Dim enc As New IsiDocComercial
-        With enc.Header
-            .TipoDocumento = "ECL" : .Serie = 1 : .Data = Today.ToString("dd-MM-yyyy") : .TipoTerceiro = 2 : .Terceiro = "C1"
-        End With
-        enc.Lines.Add(New IsiDocComLine With {.TipoDeLinha = 1, .Artigo = "A1", .Armazem = "W1", .Quantidade = 5, .PrecoUnitario = 7.5,
-                      .UseDefaultDescricao = True, .UseDefaultTaxaIva = True, .UseDefaultUnidade = True})
-        Assert.True(Sucesso(New DocumentoComercial(api).InsertFromIsiDoc(enc, Nothing)))
-        api.Terminar()
+        Grava("ECL", 2, "C1", LinhaDe("A1", "W1", 5, 7.5))
         Exec("insert into gc_cab_cplivres (tipodoc, serie, ndoc, ano, cl01) values ('ECL', 1, 1, @p0, 'Obra 7')", Today.Year)
     End Sub
 

@@ -58,6 +58,38 @@ Public Module TestDb
         Return api
     End Function
 
+    ''' <summary>A document of today saved through DocumentoComercial and the ERP stand-in, as an order is.</summary>
+    Public Function Grava(tipo As String, tipoTerceiro As Integer, terceiro As String, ParamArray linhas As elveVo.IsiDocComLine()) As elveVo.IsiDocComercial
+        Dim api As elveVo.BaseXGCOApi = NovaApi()
+        Dim doc As New elveVo.IsiDocComercial
+        With doc.Header
+            .TipoDocumento = tipo : .Serie = 1 : .Data = Today.ToString("dd-MM-yyyy") : .TipoTerceiro = tipoTerceiro : .Terceiro = terceiro
+        End With
+        doc.Lines.AddRange(linhas)
+        Dim res As isiXGCOCore2017.Result = New elveVo.DocumentoComercial(api).InsertFromIsiDoc(doc, Nothing)
+        api.Terminar()
+        Assert.True(res.Tipo = isiXGCOCore2017.Result.EnumResultType.NoError, res.Mensagem)
+        Return doc
+    End Function
+
+    ''' <summary>An article line with its own price and the article's description, VAT and unit.</summary>
+    Public Function LinhaDe(artigo As String, armazem As String, quantidade As Double, preco As Double) As elveVo.IsiDocComLine
+        Return New elveVo.IsiDocComLine With {.TipoDeLinha = 1, .Artigo = artigo, .Armazem = armazem, .Quantidade = quantidade, .PrecoUnitario = preco,
+            .UseDefaultDescricao = True, .UseDefaultTaxaIva = True, .UseDefaultUnidade = True}
+    End Function
+
+    ''' <summary>A new empty folder for a provider's files.</summary>
+    Public Function Pasta() As String
+        Dim p As String = Path.Combine(Path.GetTempPath(), "lanreTo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(p)
+        Return p
+    End Function
+
+    ''' <summary>The names of the files in the folder, sorted.</summary>
+    Public Function Ficheiros(pasta As String) As String()
+        Return Directory.GetFiles(pasta).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+    End Function
+
     Public Sub Exec(sql As String, ParamArray values As Object())
         Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())
             cn.Open()

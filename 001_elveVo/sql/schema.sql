@@ -55,3 +55,37 @@ create table if not exists leituras (
     dest_geractb varchar(1),
     dest_imprime varchar(1)
 );
+
+-- Caltavo: the locations, the stock per article, lots, location, roll and warehouse, and the
+-- location movements of the documents made from the count files.
+create table if not exists caltavo_localizacoes (
+    local varchar(20) primary key,
+    armazem varchar(10) not null default ''
+);
+
+create table if not exists caltavo_local_exist (
+    artigo varchar(30) not null,
+    nossolote varchar(30) not null default '',
+    vossolote varchar(30) not null default '',
+    local varchar(20) not null default '',
+    rolo varchar(20) not null default '',
+    armazem varchar(10) not null default '',
+    quantidade double precision not null default 0,
+    primary key (artigo, nossolote, vossolote, local, rolo, armazem)
+);
+
+create table if not exists caltavo_local_movim (
+    id serial primary key,
+    tpdoc varchar(10) not null,
+    serie integer not null,
+    nnumdoc bigint not null,
+    ano integer not null,
+    numlinha integer not null,
+    artigo varchar(30) not null,
+    nossolote varchar(30) not null default '',
+    vossolote varchar(30) not null default '',
+    local varchar(20) not null default '',
+    rolo varchar(20) not null default '',
+    quantidade double precision not null default 0,
+    datahora timestamp not null default now()
+);

@@ -183,4 +183,63 @@ Public Module GcHlpDb
         Return Executa("update leituras set estadoimportacao = @p2 where terminal = @p0 and datasync = cast(@p1 as timestamp)", terminal, dataSync, CInt(estado))
     End Function
 
+    ''' <summary>The active articles with that barcode; column 0 is the article's code.</summary>
+    Public Function ArtigosByCodBarrasActivo(codBarras As String) As DataTable
+        Return Consulta("select a.codigo from codbarras b join artigos a on a.codigo = b.artigo where b.codbarras = @p0 and a.activo order by a.codigo", codBarras)
+    End Function
+
+    Public Function ArtigoTemComposicao(artigo As String) As Boolean
+        Return Consulta("select 1 from composicoes where artigo = @p0", artigo).Rows.Count > 0
+    End Function
+
+    ''' <summary>The article's components: FACTOR the component's code, QUANTIDA per unit, CUSTOTEO its cost.</summary>
+    Public Function ArtigoComponentes(artigo As String) As DataTable
+        Return Consulta("select c.componente as factor, c.quantidade as quantida, a.custoteo from composicoes c " &
+                        "join artigos a on a.codigo = c.componente where c.artigo = @p0 order by c.componente", artigo)
+    End Function
+
+    Public Function ArtigoTemLotes(artigo As String) As Boolean
+        Return Consulta("select 1 from artigos where codigo = @p0 and lotes", artigo).Rows.Count > 0
+    End Function
+
+    ''' <summary>The oldest lot of the article in the warehouse that holds the quantity (CODLOTE, VOSSLOTE).</summary>
+    Public Function ArtigoLoteMaisAntigo(artigo As String, armazem As String, quantidade As Double) As DataTable
+        Return Consulta("select codlote, vosslote from lotes where artigo = @p0 and armazem = @p1 and quantidade >= @p2 " &
+                        "order by dataentrada, codlote limit 1", artigo, armazem, quantidade)
+    End Function
+
+    Public Function ArtigoTemExistenciaSuficiente(artigo As String, quantidade As Double, armazem As String) As Boolean
+        Return Consulta("select 1 from stocks where artigo = @p0 and armazem = @p1 and quantidade >= @p2", artigo, armazem, quantidade).Rows.Count > 0
+    End Function
+
+    Public Function DocGcLinQuantUpd(tipo As String, numero As Long, serie As Integer, ano As Integer, numLinha As Integer, quantidade As Double) As Result
+        Return Executa("update gc_lin set quant = @p5 where tpdocum = @p0 and nnumdoc = @p1 and serie = @p2 and ano = @p3 and numlinha = @p4",
+                       tipo, numero, serie, ano, numLinha, quantidade)
+    End Function
+
+    ''' <summary>Marks the document converted (-1) or not (0).</summary>
+    Public Function DocGcCabConvertidoUpd(tipo As String, numero As Long, serie As Integer, ano As Integer, convertido As Integer) As Result
+        Return Executa("update gc_cab set convertido = @p4 where tpdoc = @p0 and nnumdoc = @p1 and serie = @p2 and ano = @p3", tipo, numero, serie, ano, convertido)
+    End Function
+
+    ''' <summary>The Caltavo locations, filtered by location and warehouse where these are given.</summary>
+    Public Function CaltavoLocalizacoesGet(local As String, armazem As String) As DataTable
+        Return Consulta("select * from caltavo_localizacoes where (@p0 = '' or local = @p0) and (@p1 = '' or armazem = @p1) order by local", local, armazem)
+    End Function
+
+    ''' <summary>Adds the quantity to the stock of that article, lots, location, roll and warehouse; a missing row is created.</summary>
+    Public Function CaltaVoLocalExistQuantUpd(artigo As String, nossoLote As String, vossoLote As String, local As String, rolo As String, armazem As String, quantidade As Double) As Result
+        Return Executa("insert into caltavo_local_exist (artigo, nossolote, vossolote, local, rolo, armazem, quantidade) " &
+                       "values (@p0, coalesce(@p1, ''), coalesce(@p2, ''), coalesce(@p3, ''), coalesce(@p4, ''), coalesce(@p5, ''), @p6) " &
+                       "on conflict (artigo, nossolote, vossolote, local, rolo, armazem) do update set quantidade = caltavo_local_exist.quantidade + excluded.quantidade",
+                       artigo, nossoLote, vossoLote, local, rolo, armazem, quantidade)
+    End Function
+
+    Public Function CaltaVoLocalMovimIns(tipo As String, numero As Long, serie As Integer, ano As Integer, numLinha As Integer, artigo As String, nossoLote As String,
+                                         vossoLote As String, local As String, rolo As String, quantidade As Double) As Result
+        Return Executa("insert into caltavo_local_movim (tpdoc, nnumdoc, serie, ano, numlinha, artigo, nossolote, vossolote, local, rolo, quantidade) " &
+                       "values (@p0, @p1, @p2, @p3, @p4, @p5, coalesce(@p6, ''), coalesce(@p7, ''), coalesce(@p8, ''), coalesce(@p9, ''), @p10)",
+                       tipo, numero, serie, ano, numLinha, artigo, nossoLote, vossoLote, local, rolo, quantidade)
+    End Function
+
 End Module

@@ -10,21 +10,21 @@ Public Class IsiDocComLine
     End Enum
 
     Public Property TipoDeLinha As Integer
-    Public Property Armazem As String = ""
-    Public Property Artigo As String = ""
-    Public Property Descricao As String = ""
-    Public Property Unidade As String = ""
+    Public Property Armazem As String
+    Public Property Artigo As String
+    Public Property Descricao As String
+    Public Property Unidade As String
     Public Property Quantidade As Double
     Public Property QuantidadeOriginal As Double
     Public Property PrecoUnitario As Double
-    Public Property Desconto As String = ""
+    Public Property Desconto As String
     Public Property DescontoValor As Double
     Public Property TaxaDesconto As Double
     Public Property ValorDescontoLinha As Double
     Public Property TaxaIva As Double
-    Public Property MotivoIsencao As String = ""
-    Public Property Factor As Double = 1
-    Public Property Vendedor As String = ""
+    Public Property MotivoIsencao As String
+    Public Property Factor As Double
+    Public Property Vendedor As String
     Public Property Estado As Integer
     Public Property EcotaxaProcessada As Boolean
 
@@ -34,12 +34,12 @@ Public Class IsiDocComLine
     Public Property UseDefaultTaxaIva As Boolean
     Public Property UseDefaultDesconto As Boolean
 
-    Public Property NossoLote As String = ""
-    Public Property VossoLote As String = ""
-    Public Property DataValidadeLote As String = ""
-    Public Property NumeroSerie As String = ""
+    Public Property NossoLote As String
+    Public Property VossoLote As String
+    Public Property DataValidadeLote As String
+    Public Property NumeroSerie As String
 
-    Public Property OrDoc As String = ""
+    Public Property OrDoc As String
     Public Property OrSerie As Integer
     Public Property OrNum As Integer
     Public Property OrAno As Integer
@@ -51,14 +51,14 @@ Public Class IsiDocComLine
     Public Property NumeroOriginal As Integer
     Public Property LinhaDeContagem As Integer
 
-    Public Property CaltaVoRolo As String = ""
-    Public Property CaltaVoLocal As String = ""
-    Public Property CaltaVoLocalDest As String = ""
+    Public Property CaltaVoRolo As String
+    Public Property CaltaVoLocal As String
+    Public Property CaltaVoLocalDest As String
 
-    Public Property StkUnEmbalagem As String = ""
-    Public Property StkUnTransporte As String = ""
-    Public Property StkFactorEmb As Double = 1
-    Public Property StkFactorTrp As Double = 1
+    Public Property StkUnEmbalagem As String
+    Public Property StkUnTransporte As String
+    Public Property StkFactorEmb As Double
+    Public Property StkFactorTrp As Double
     Public Property StkArm As Double
     Public Property StkCtrlStock As Integer
     Public Property StkArtOuDesc As Integer

@@ -414,7 +414,7 @@ Public Class DTCaltavoEncMatPrima
             If Not IsNothing(d) Then
                 ' RenameFile takes only the new name, not a path, so the last path segment is
                 ' taken. The file keeps its folder and becomes "<name>_PROC".
-                Dim aSplited As String() = Split(CType(d(1), String), ("\"))
+                Dim aSplited As String() = Split(CType(d(1), String), (IO.Path.DirectorySeparatorChar))
                 My.Computer.FileSystem.RenameFile(CType(d("FileName"), String), aSplited(UBound(aSplited)) & "_PROC")
             Else
                 ret.Tipo = Result.EnumResultType.Err
@@ -491,7 +491,7 @@ Public Class DTCaltavoEncMatPrima
 
         d = DocToImportFindById(id)
         If Not IsNothing(d) Then
-            Dim aSplited As String() = Split(d(1), ("\"))
+            Dim aSplited As String() = Split(d(1), (IO.Path.DirectorySeparatorChar))
             ' This turns "<name>_PROC" into "<name>_BAK". Because it is not in a Try, a missing
             ' "_PROC" file throws to the caller.
             My.Computer.FileSystem.RenameFile(d(1) & "_PROC", aSplited(UBound(aSplited)) & "_BAK")
@@ -778,7 +778,7 @@ Public Class DTCaltavoEncMatPrima
 
             d = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(d) Then
-                Dim aSplited As String() = Split(d("FileName"), ("\"))
+                Dim aSplited As String() = Split(d("FileName"), (IO.Path.DirectorySeparatorChar))
                 ' Renaming "<name>_PROC" back to the bare name puts the file back in the next
                 ' DocumentosParaImportar listing.
                 My.Computer.FileSystem.RenameFile(d("FileName") & "_PROC", aSplited(UBound(aSplited)))
@@ -855,7 +855,7 @@ Public Class DTCaltavoEncMatPrima
         Dim ret As New IsiDocComKey
 
         Try
-            Dim a() As String = sFilename.Split("\")
+            Dim a() As String = sFilename.Split(IO.Path.DirectorySeparatorChar)
             Dim nome As String = a(UBound(a))
 
             ' The parts of the document key are taken from fixed positions in the file name.

@@ -402,7 +402,7 @@ Public Class DTCaltavoEncProducao
             myRow = DocToImportFindById(id)
             If Not IsNothing(myRow) Then
                 Dim tmp() As String
-                tmp = Split(CStr(myRow(1)), "\", -1)
+                tmp = Split(CStr(myRow(1)), IO.Path.DirectorySeparatorChar, -1)
                 ' RenameFile takes a bare name, hence the last path segment. The file becomes
                 ' "<name>_PROC" in the same folder, and every later step opens it by that name.
                 My.Computer.FileSystem.RenameFile(CStr(myRow("FileName")), tmp(UBound(tmp)) & "_PROC")
@@ -491,7 +491,7 @@ Public Class DTCaltavoEncProducao
         myRow = DocToImportFindById(id)
         If Not IsNothing(myRow) Then
             Dim tmp() As String
-            tmp = Split(CStr(myRow(1)), "\", -1)
+            tmp = Split(CStr(myRow(1)), IO.Path.DirectorySeparatorChar, -1)
             ' "<name>_PROC" becomes "<name>_BAK". There is no handler here, so a rename failure
             ' reaches the caller.
             My.Computer.FileSystem.RenameFile(CStr(myRow(1) & "_PROC"), tmp(UBound(tmp)) & "_BAK")
@@ -904,7 +904,7 @@ Public Class DTCaltavoEncProducao
             ' restabele estado do ficheiro
             myRow = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(myRow) Then
-                tmp = Split(CStr(myRow("FileName")), "\", -1)
+                tmp = Split(CStr(myRow("FileName")), IO.Path.DirectorySeparatorChar, -1)
                 ' The "_PROC" file gets its original bare name back in the same folder.
                 My.Computer.FileSystem.RenameFile(CStr(myRow("FileName") & "_PROC"), tmp(UBound(tmp)))
             Else
@@ -973,7 +973,7 @@ Public Class DTCaltavoEncProducao
         Dim tmp() As String
 
         Try
-            tmp = sFilename.Split("\")
+            tmp = sFilename.Split(IO.Path.DirectorySeparatorChar)
             sTemp = tmp(UBound(tmp))
             ' The name after the last backslash is read by position. Its first character is
             ' skipped, characters 2-4 give the document type, 5-6 the series, 7-12 the number and

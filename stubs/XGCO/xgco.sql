@@ -13,7 +13,38 @@ create table if not exists artigos (
     preco double precision not null default 0,
     iva double precision not null default 23,
     desconto double precision not null default 0,
-    armazem varchar(10) not null default ''
+    armazem varchar(10) not null default '',
+    custoteo double precision not null default 0,
+    activo boolean not null default true,
+    lotes boolean not null default false
+);
+
+create table if not exists codbarras (
+    codbarras varchar(50) not null,
+    artigo varchar(30) not null
+);
+
+-- Bills of materials: the components of a composed article and their quantity per unit.
+create table if not exists composicoes (
+    artigo varchar(30) not null,
+    componente varchar(30) not null,
+    quantidade double precision not null
+);
+
+create table if not exists stocks (
+    artigo varchar(30) not null,
+    armazem varchar(10) not null,
+    quantidade double precision not null default 0,
+    primary key (artigo, armazem)
+);
+
+create table if not exists lotes (
+    artigo varchar(30) not null,
+    codlote varchar(30) not null,
+    vosslote varchar(30) not null default '',
+    armazem varchar(10) not null,
+    dataentrada date not null,
+    quantidade double precision not null default 0
 );
 
 create table if not exists clientes (
@@ -95,6 +126,7 @@ create table if not exists gc_cab (
     motivo varchar(100) not null default '',
     origem integer not null default 0,
     finalizado boolean not null default false,
+    convertido integer not null default 0,
     totaldoc double precision not null default 0,
     primary key (tpdoc, serie, nnumdoc, ano)
 );

@@ -1,0 +1,111 @@
+Imports System.IO
+Imports elveVo
+Imports lanreTo
+Imports Xunit
+
+''' <summary>The two providers that turn Caltavo count files into ERP documents against an order.</summary>
+Public Class CaltavoTests
+
+    Private ReadOnly mPasta As String = Pasta()
+    Private ReadOnly mFicheiro As String = "XENC01000001" & Today.Year & ".TXT"
+
+    Public Sub New()
+        Prepare()
+        Exec("insert into caltavo_localizacoes (local) values ('2T-08-01')")
+        Exec("insert into series (tipodoc, serie) values ('ENC', 1), ('GT', 1), ('SCO', 1), ('EPA', 1)")
+    End Sub
+
+    ''' <summary>The count file for order ENC 1/1: a header, then barcode|our lot|their lot|roll|location|quantity.</summary>
+    Private Sub Contagem(ParamArray linhas As String())
+        File.WriteAllText(Path.Combine(mPasta, mFicheiro), "Cod|N_Lote|V_Lote|Rolo|Local|Quant" & vbCrLf & String.Join(vbCrLf, linhas) & vbCrLf)
+    End Sub
+
+    Private Function Abre(dp As IDataProvider) As IDataProvider
+        Liga(dp)
+        dp.DataSource = mPasta
+        dp.InitialCatalog = "*.TXT"
+        Assert.True(Sucesso(dp.ConnectionsOpen()))
+        Return dp
+    End Function
+
+    Private Function ImportaFicheiro(dp As IDataProvider) As IsiDocComercial
+        Dim lista As DataTable = dp.DocumentosParaImportar
+        Assert.Equal(1, lista.Rows.Count)
+        Dim doc As IsiDocComercial = Importa(dp, lista.Rows(0)("Id"))
+        dp.ConnectionsClose()
+        Return doc
+    End Function
+
+    Private Shared Function MateriaPrima() As IDataProvider
+        Dim dp As New DTCaltavoEncMatPrima
+        dp.ExtraParam01 = "F1"
+        dp.ExtraParam02 = "GT,1,PROD,S,N"
+        Return dp
+    End Function
+
+    <Fact>
+    Public Sub MateriaPrima_MakesTheDocumentFromTheOrderAndMovesTheLocationStock()
+        Exec("insert into artigos (codigo, nome, preco) values ('P1', 'Fio', 1)")
+        Exec("insert into codbarras (codbarras, artigo) values ('2280301', 'P1')")
+        Exec("insert into stocks (artigo, armazem, quantidade) values ('P1', 'W1', 100)")
+        Grava("ENC", 1, "F1", LinhaDe("P1", "W1", 10, 4))
+        Contagem("2280301|USI_1510|VL|1|2T-08-01|6")
+
+        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(MateriaPrima()))
+
+        Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
+        Assert.Equal(1, Query("select 1 from gc_lin where tpdocum = 'GT' and artigo = 'P1' and quant = 6 and prunit = 4 and armazem = 'W1'").Rows.Count)
+        Assert.Equal(1, Query("select 1 from gc_lin_lotes where tpdocum = 'GT' and codlote = 'USI_1510' and quantidade = 6").Rows.Count)
+        Assert.Equal(4.0, Query("select quant from gc_lin where tpdocum = 'ENC'").Rows(0)(0))
+        Assert.Equal(0, Query("select convertido from gc_cab where tpdoc = 'ENC'").Rows(0)(0))
+        Assert.Equal(-6.0, Query("select quantidade from caltavo_local_exist where artigo = 'P1' and nossolote = 'USI_1510' and local = '2T-08-01' and rolo = '1' and armazem = 'W1'").Rows(0)(0))
+        Assert.Equal(1, Query("select 1 from caltavo_local_movim where tpdoc = 'GT' and nnumdoc = 1 and numlinha = 2 and quantidade = -6").Rows.Count)
+        Assert.Equal({mFicheiro & "_BAK"}, Ficheiros(mPasta))
+    End Sub
+
+    <Fact>
+    Public Sub MateriaPrima_ABarcodeWithoutArticleIsAnErrorAndCancellingRenamesTheFileBack()
+        Grava("ENC", 1, "F1")
+        Contagem("999|L|VL|1|2T-08-01|6")
+
+        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(MateriaPrima()))
+
+        Assert.Equal("Código de Barras < 999 > sem artigo associado. Na linha 2 do ficheiro de Contagens", doc.Res.Mensagem)
+        Assert.Equal({mFicheiro}, Ficheiros(mPasta))
+        Assert.Equal(1, Query("select 1 from gc_cab").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Producao_MakesTheConsumptionAndTheEntryAndConvertsTheServedOrder()
+        Exec("insert into artigos (codigo, nome, preco, custoteo, lotes) values ('PA', 'Peça A', 0, 0, false), ('PB', 'Peça B', 0, 0, false), " &
+             "('C1', 'Chapa', 3, 3, false), ('C2', 'Cola', 10, 10, true)")
+        Exec("insert into codbarras (codbarras, artigo) values ('222', 'PA'), ('333', 'PB')")
+        Exec("insert into composicoes (artigo, componente, quantidade) values ('PA', 'C1', 2), ('PA', 'C2', 0.5), ('PB', 'C1', 1)")
+        Exec("insert into stocks (artigo, armazem, quantidade) values ('C1', 'W2', 100), ('C2', 'W2', 100)")
+        Exec("insert into lotes (artigo, codlote, vosslote, armazem, dataentrada, quantidade) values " &
+             "('C2', 'NOVO', 'VN', 'W2', '2026-02-01', 50), ('C2', 'VELHO', 'VV', 'W2', '2026-01-01', 50)")
+        Grava("ENC", 2, "C9", LinhaDe("PA", "W1", 3, 0), LinhaDe("PB", "W1", 2, 0))
+        Contagem("222|L1||1|2T-08-01|3", "333|L2||1|2T-08-01|2")
+        Dim dp As New DTCaltavoEncProducao
+        dp.ExtraParam01 = "W1"
+        dp.ExtraParam02 = "W2"
+        dp.ExtraParam03 = "EPA,1,PROD,S,N"
+        dp.ExtraParam04 = "SCO,1,PROD,S,N"
+
+        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(dp))
+
+        Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
+        Dim consumo As DataTable = Query("select artigo, quant, armazem from gc_lin where tpdocum = 'SCO' order by numlinha")
+        Assert.Equal({"C1", "C2"}, consumo.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("artigo"))).ToArray())
+        Assert.Equal({8.0, 1.5}, consumo.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("quant"))).ToArray())
+        Assert.Equal(1, Query("select 1 from gc_lin_lotes where tpdocum = 'SCO' and artigo = 'C2' and codlote = 'VELHO' and quantidade = 1.5").Rows.Count)
+        Assert.Equal(1, Query("select 1 from gc_lin where tpdocum = 'EPA' and artigo = 'PA' and quant = 3 and prunit = 11 and armazem = 'W1'").Rows.Count)
+        Assert.Equal(1, Query("select 1 from gc_lin where tpdocum = 'EPA' and artigo = 'PB' and quant = 2 and prunit = 3").Rows.Count)
+        Assert.Equal(0, Query("select 1 from gc_lin where tpdocum = 'ENC' and quant <> 0").Rows.Count)
+        Assert.Equal(-1, Query("select convertido from gc_cab where tpdoc = 'ENC'").Rows(0)(0))
+        Assert.Equal(3.0, Query("select quantidade from caltavo_local_exist where artigo = 'PA' and armazem = 'W1'").Rows(0)(0))
+        Assert.Equal(2, Query("select 1 from caltavo_local_movim where tpdoc = 'EPA' and quantidade > 0").Rows.Count)
+        Assert.Equal({mFicheiro & "_BAK"}, Ficheiros(mPasta))
+    End Sub
+
+End Class
