@@ -158,18 +158,19 @@ Public Class DocumentoComercialTests
 
     <Fact>
     Public Sub Delete_RemovesTheDocument_AndLoadOfAMissingOneGivesTheReason()
-        Dim doc As IsiDocComercial = NovoDoc("15-03-2026", Linha("A1", 2))
-        Importa(doc)
-        Dim carregado As Object = mDocCom.Load("FT", 1, 1, 2026, New Result())
-        Assert.Equal("C1", carregado.Cab.Terceiro)
+        Importa(NovoDoc("15-03-2026", Linha("A1", 2)))
+        Importa(NovoDoc("15-03-2026", Linha("A2", 1)))
+        Dim carregado As Object = mDocCom.Load("FT", 2, 1, 2026, New Result())
+        Assert.Equal("A2", carregado.Linhas(1).Artigo)
         mDocCom.Release(carregado)
 
-        Assert.Equal(Result.EnumResultType.NoError, mDocCom.Delete("FT", 1, 1, 2026).Tipo)
+        Assert.Equal(Result.EnumResultType.NoError, mDocCom.Delete("FT", 2, 1, 2026).Tipo)
 
-        Assert.Equal(0, Query("select 1 from gc_cab").Rows.Count)
-        Assert.Equal(0, Linhas(1).Rows.Count)
+        Assert.Equal(1, Query("select 1 from gc_cab where nnumdoc = 1").Rows.Count)
+        Assert.Equal(0, Query("select 1 from gc_cab where nnumdoc = 2").Rows.Count)
+        Assert.Equal(0, Linhas(2).Rows.Count)
         Dim res As New Result()
-        Assert.Null(mDocCom.Load("FT", 1, 1, 2026, res))
+        Assert.Null(mDocCom.Load("FT", 2, 1, 2026, res))
         Assert.NotEqual(Result.EnumResultType.NoError, res.Tipo)
         Assert.Contains("não existe", res.Mensagem)
     End Sub

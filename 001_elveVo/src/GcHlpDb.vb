@@ -80,25 +80,29 @@ Public Module GcHlpDb
     ''' <summary>Runs a statement on the ERP database; a failure comes back as an error Result.</summary>
     Private Function Executa(sql As String, ParamArray valores As Object()) As Result
         Try
-            Using cn As New NpgsqlConnection(DbSysBuildConnectionString())
-                cn.Open()
-                Using cmd As NpgsqlCommand = Comando(cn, sql, valores)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+            ExecutaSql(sql, valores)
             Return New Result()
         Catch ex As Exception
             Return New Result(Result.EnumResultType.Error, ex.Message)
         End Try
     End Function
 
+    Private Sub ExecutaSql(sql As String, valores As Object())
+        Using cn As New NpgsqlConnection(DbSysBuildConnectionString())
+            cn.Open()
+            Using cmd As NpgsqlCommand = Comando(cn, sql, valores)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Inserts the row's values into the table, a column for each of the row's columns.</summary>
-    Private Function InsereLinha(tabela As String, row As DataRow) As Result
+    Private Sub InsereLinha(tabela As String, row As DataRow)
         Dim colunas As List(Of String) = (From c As DataColumn In row.Table.Columns Select c.ColumnName).ToList()
         Dim marcas As IEnumerable(Of String) = Enumerable.Range(0, colunas.Count).Select(Function(i) "@p" & i)
-        Return Executa("insert into " & tabela & " (" & String.Join(", ", colunas) & ") values (" & String.Join(", ", marcas) & ")",
-                       colunas.Select(Function(c) row(c)).ToArray())
-    End Function
+        ExecutaSql("insert into " & tabela & " (" & String.Join(", ", colunas) & ") values (" & String.Join(", ", marcas) & ")",
+                   colunas.Select(Function(c) row(c)).ToArray())
+    End Sub
 
     Private Function Comando(cn As NpgsqlConnection, sql As String, valores As Object()) As NpgsqlCommand
         Dim cmd As New NpgsqlCommand(sql, cn)
@@ -132,6 +136,30 @@ Public Module GcHlpDb
         Return GenericQuery("fornecedores", where, order)
     End Function
 
+    ''' <summary>The highest client (or supplier) number, in column MAXIMO.</summary>
+    Public Function TerceirosUltimoNumero(isCliente As Boolean) As DataTable
+        Return Consulta("select max(numero) as maximo from " & If(isCliente, "clientes", "fornecedores"))
+    End Function
+
+    ''' <summary>Inserts a client (or supplier) row, such as a copy of a base record with a new number and code.</summary>
+    Public Sub TerceirosInsereNovo(row As DataRow, isCliente As Boolean)
+        InsereLinha(If(isCliente, "clientes", "fornecedores"), row)
+    End Sub
+
+    ''' <summary>The highest article number, in column MAXIMO.</summary>
+    Public Function ArtigosUltimoNumero() As DataTable
+        Return Consulta("select max(numero) as maximo from artigos")
+    End Function
+
+    ''' <summary>Inserts an article row, such as a copy of a base article with a new number and code.</summary>
+    Public Sub ArtigosInsereNovo(row As DataRow)
+        InsereLinha("artigos", row)
+    End Sub
+
+    Public Function DocGcCabGenericQuery(where As String, order As String) As DataTable
+        Return GenericQuery("gc_cab", where, order)
+    End Function
+
     Public Function TiposDocumentoGet(where As String, order As String) As DataTable
         Return GenericQuery("tiposdoc", where, order)
     End Function
@@ -147,7 +175,12 @@ Public Module GcHlpDb
     End Function
 
     Public Function DocGcCabCpLivresAdd(row As DataRow) As Result
-        Return InsereLinha("gc_cab_cplivres", row)
+        Try
+            InsereLinha("gc_cab_cplivres", row)
+            Return New Result()
+        Catch ex As Exception
+            Return New Result(Result.EnumResultType.Error, ex.Message)
+        End Try
     End Function
 
     Public Function DocGcCabCpLivresDel(tipo As String, numero As Long, serie As Integer, ano As Integer) As Result

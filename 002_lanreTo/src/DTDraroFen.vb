@@ -408,7 +408,7 @@ Public Class DTDraroFen
 
             If Not IsNothing(drDocToImp) Then
                 'Mudar nome ao ficheiro, para o identificar que está em processamento 
-                Dim sBufferFileNameSplited() = Split(drDocToImp(1), "\")
+                Dim sBufferFileNameSplited() = Split(drDocToImp(1), IO.Path.DirectorySeparatorChar)
                 ' RenameFile takes a bare file name, not a path, so only the last segment after
                 ' "\" is passed. The file stays in its folder and gains the "_PROC" suffix. Its
                 ' name then no longer ends in "XML", so a new listing skips it.
@@ -494,7 +494,7 @@ Public Class DTDraroFen
         'far o rename associado do ficheiro XML
         drDocToImp = DocToImportFindById(id)
         If Not IsNothing(drDocToImp) Then
-            Dim sBufferFileNameSplited() = Split(drDocToImp(1), "\")
+            Dim sBufferFileNameSplited() = Split(drDocToImp(1), IO.Path.DirectorySeparatorChar)
             ' The "_PROC" file becomes "<name>_BAK" in the same folder, and that suffix keeps it
             ' out of later listings.
             My.Computer.FileSystem.RenameFile(drDocToImp(1) & "_PROC", sBufferFileNameSplited(UBound(sBufferFileNameSplited)) & "_BAK")
@@ -601,7 +601,7 @@ Public Class DTDraroFen
             drDocToImp = DocToImportFindById(isiDoc.Header.ExternalId)
 
             If Not IsNothing(drDocToImp) Then
-                Dim sBufferFileNameSplited() = Split(drDocToImp("FileName"), "\")
+                Dim sBufferFileNameSplited() = Split(drDocToImp("FileName"), IO.Path.DirectorySeparatorChar)
                 ' The "_PROC" file gets its original name back, so the next listing picks it up
                 ' again.
                 My.Computer.FileSystem.RenameFile(drDocToImp("FileName") & "_PROC", sBufferFileNameSplited(UBound(sBufferFileNameSplited)))
@@ -743,7 +743,7 @@ Public Class DTDraroFen
                     CustFile_GetTerceiro(xmlProcFile, dtDadosTrc)
 
                     If dtDadosTrc.Rows.Count > 0 Then
-                        Dim drdadosTrc As DataRow = dtDadosTrc(0)
+                        Dim drdadosTrc As DataRow = dtDadosTrc.Rows(0)
                         drTrc("NOME") = drdadosTrc("Nome")
                         drTrc("TELEF") = drdadosTrc("Telefone")
                         drTrc("MORADA") = drdadosTrc("Morada")
@@ -783,7 +783,7 @@ Public Class DTDraroFen
                         Dim nNumeroTrc As Integer = 0
                         ' The new customer number is the current maximum plus one, so MAXIMO 41
                         ' gives 42. No row, or a value that does not parse, gives 1.
-                        If table.Rows.Count > 0 Then Integer.TryParse(table(0).Item("MAXIMO").ToString, nNumeroTrc)
+                        If table.Rows.Count > 0 Then Integer.TryParse(table.Rows(0).Item("MAXIMO").ToString, nNumeroTrc)
                         nNumeroTrc += 1
                         drTrc("Numero") = nNumeroTrc
                         ' The code from the file replaces the base customer's code, so the insert
@@ -831,12 +831,12 @@ Public Class DTDraroFen
                     res.Mensagem = "CustFile_ValidarArtigos Erro: " & _
                         "O artigo base <" & mExtraParam01 & ">. Não existe."
                 Else
-                    Dim drArt As DataRow = table(0)
+                    Dim drArt As DataRow = table.Rows(0)
                     ' se tem que criar ai obter o ultimo número de artigo e criar um novo
                     Dim vTable As DataTable = GcHlpDb.ArtigosUltimoNumero
                     Dim nNumArt As Integer = 0
                     If vTable.Rows.Count > 0 Then
-                        Integer.TryParse(vTable(0).Item("MAXIMO").ToString, nNumArt)
+                        Integer.TryParse(vTable.Rows(0).Item("MAXIMO").ToString, nNumArt)
                     End If
                     ' The new article number is the maximum plus one, so 120 gives 121; no row
                     ' gives 1.
@@ -1428,7 +1428,7 @@ Public Class DTDraroFen
                 If dh.DocReference <> "" Then
                     Dim dt As DataTable = GcHlpDb.DocGcCabGenericQuery("PROCESSO='" & dh.DocReference.Replace("'", "''") & "'", "")
                     If dt.Rows.Count > 0 Then
-                        Dim dr As DataRow = dt(0)
+                        Dim dr As DataRow = dt.Rows(0)
                         dh.DocReference = dr("TPDOC").ToString & "-" & dr("SERIE").ToString & "-" & dr("NNUMDOC").ToString & "-" & dr("ANO").ToString & "  Origem: " & dh.DocReference
                     End If
 
@@ -1479,8 +1479,7 @@ Public Class DTDraroFen
             End If
 
             dh.DataCarga = dh.Data
-            ' "hh" is the 12-hour clock, so thirty minutes after 14:40 is written "03:10".
-            dh.HoraCarga = Format(DateAdd("n", 30, Now), "hh:mm")
+            dh.HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
 
             dh.TipoPreco = 6
             dh.Moeda = "EUR"
@@ -1505,7 +1504,7 @@ Public Class DTDraroFen
                 dh.Serie = found.Destino.Serie
                 dh.Sector = found.Destino.Sector
                 dh.Finaliza = found.Destino.Finaliza
-                dh.TipoMovimento = found.Origem.Tipo
+                dh.TipoMovimento = found.Origem.DirecaoMovimento
                 dh.GeraMovContabilistico = found.Destino.GeraMovContabilisticos
             End If
 

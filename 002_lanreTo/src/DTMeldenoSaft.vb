@@ -467,9 +467,7 @@ Public Class DTMeldenoSaft
             ' Invoice elements.
             importNsMgr.AddNamespace("ab", "urn:OECD:StandardAuditFile-Tax:PT_1.04_01")
 
-            ' contains() is a substring test. Every Invoice whose InvoiceNo includes this text is
-            ' selected, and the header and line readers process all of them.
-            Dim xmlInvoiceNodes As XmlNodeList = mxmlProcFile.SelectNodes("descendant::ab:Invoice[contains(ab:InvoiceNo,'" + nRow("Filename").ToString() + "')]", importNsMgr)
+            Dim xmlInvoiceNodes As XmlNodeList = mxmlProcFile.SelectNodes("descendant::ab:Invoice[ab:InvoiceNo='" + nRow("Filename").ToString() + "']", importNsMgr)
             ' Order matters. The header sets Terceiro from CustomerID, which the customer XPath
             ' below uses. CustFile_ValidarTerceiro then replaces it with our own customer code.
             ' The lines come last.
@@ -695,7 +693,7 @@ Public Class DTMeldenoSaft
 
 
             CustFile_CustomerGet(nodes, terceiroBase)
-            customerRow = terceiroBase(0)
+            customerRow = terceiroBase.Rows(0)
             ' Customers are matched by tax number (NCONTRIB), with apostrophes doubled for the SQL
             ' text. The file's CustomerID is not used for the match.
             terc02Tbl = GcHlpDb.ClientesGenericQuery("NCONTRIB='" & customerRow("NIF").ToString.Replace("'", "''") & "'", "", GcHlpDb.Atributos.CLI_ALL)
@@ -715,7 +713,7 @@ Public Class DTMeldenoSaft
                     CustFile_CustomerGet(nodes, terceiroBase)
 
                     If terceiroBase.Rows.Count > 0 Then
-                        customerRow = terceiroBase(0)
+                        customerRow = terceiroBase.Rows(0)
 
                         ' Only the template row in this local table is overwritten with the file
                         ' data. The document gets the base customer code and the file's NIF.
@@ -793,14 +791,14 @@ Public Class DTMeldenoSaft
                     res.Tipo = Result.EnumResultType.Erro
                     res.Mensagem = "CustFile_ValidarArtigos Erro: O artigo base <" & mExtraParam01 & ">. Não existe."
                 Else
-                    Dim artRow As DataRow = artTable(0)
+                    Dim artRow As DataRow = artTable.Rows(0)
                     Dim maxTable As DataTable = GcHlpDb.ArtigosUltimoNumero
                     Dim maxNum As Integer = 0
 
                     If maxTable.Rows.Count > 0 Then
                         ' The new number is the current maximum plus one. A MAXIMO of 57 gives 58.
                         ' An empty table or a non-numeric value gives 1.
-                        Integer.TryParse(maxTable(0)("MAXIMO").ToString, maxNum)
+                        Integer.TryParse(maxTable.Rows(0)("MAXIMO").ToString, maxNum)
                     End If
                     maxNum += 1
 
@@ -1255,8 +1253,8 @@ Public Class DTMeldenoSaft
             Next
 
             dh.DataCarga = dh.Data
-            ' Load time is now plus 30 minutes. "hh" is a 12-hour clock, so 14:10 gives "02:40".
-            dh.HoraCarga = Format(DateAdd("n", 30, Now), "hh:mm")
+            ' Load time is now plus 30 minutes.
+            dh.HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
             dh.TipoPreco = 6
             dh.Moeda = "EUR"
             dh.IVAIncluido = 0
@@ -1355,7 +1353,7 @@ Public Class DTMeldenoSaft
                                             Case "TaxType"
                                             Case "TaxCountryRegion"
                                             Case "TaxCode"
-                                            Case "TaxPercentage" : Double.TryParse(taxChild.InnerText, taxRate)
+                                            Case "TaxPercentage" : Double.TryParse(taxChild.InnerText.Replace(".", ","), taxRate)
                                         End Select
                                     Next
                                 Case "SettlementAmount"
@@ -1763,7 +1761,7 @@ Public Class DTMeldenoSaft
 
 
             dh.DataCarga = dh.Data
-            dh.HoraCarga = Format(DateAdd("n", 30, Now), "hh:mm")
+            dh.HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
             dh.TipoPreco = 6
             dh.Moeda = "EUR"
             dh.IVAIncluido = 0

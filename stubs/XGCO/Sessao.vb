@@ -69,7 +69,7 @@ Public Class Sessao
     End Sub
 
     Private Shared Function Chave(tabela As String) As String
-        Return If(tabela = "gc_cab", "tpdoc", "tpdocum") & "=@p0 and serie=@p1 and nnumdoc=@p2 and ano=@p3"
+        Return If(tabela = "gc_cab", "tpdoc", "tpdocum") & "=@p0 and nnumdoc=@p1 and serie=@p2 and ano=@p3"
     End Function
 
     Public Function NovoDocumento() As DocComercial
@@ -116,8 +116,8 @@ Public Class Sessao
             If criando AndAlso cab.NossoNoDocumento = 0 Then
                 cab.NossoNoDocumento = Consulta("select coalesce(max(nnumdoc), 0) + 1 from gc_cab where tpdoc=@p0 and serie=@p1 and ano=@p2", cab.TipoDocumento, cab.Serie, cab.Ano).Rows(0)(0)
             End If
-            Dim chaveDoc As Object() = {cab.TipoDocumento, cab.Serie, cab.NossoNoDocumento, cab.Ano}
-            Dim colunas As New List(Of String) From {"tpdoc", "serie", "nnumdoc", "ano", "data", "origem", "finalizado", "totaldoc"}
+            Dim chaveDoc As Object() = {cab.TipoDocumento, cab.NossoNoDocumento, cab.Serie, cab.Ano}
+            Dim colunas As New List(Of String) From {"tpdoc", "nnumdoc", "serie", "ano", "data", "origem", "finalizado", "totaldoc"}
             Dim valores As New List(Of Object)(chaveDoc.Concat({data, origem, finaliza, doc.TotalDocumentoComIVA}))
             For i As Integer = 0 To CamposCab.GetUpperBound(0)
                 colunas.Add(CamposCab(i, 0))
@@ -127,7 +127,7 @@ Public Class Sessao
             Insere(tx, "gc_cab", colunas, valores)
 
             For Each lin As LinhaDocComercial In doc.TodasLinhas.Skip(doc.LinhasGravadas)
-                colunas = New List(Of String) From {"tpdocum", "serie", "nnumdoc", "ano", "numlinha"}
+                colunas = New List(Of String) From {"tpdocum", "nnumdoc", "serie", "ano", "numlinha"}
                 valores = New List(Of Object)(chaveDoc.Concat({lin.NumeroDaLinha}))
                 For i As Integer = 0 To CamposLin.GetUpperBound(0)
                     colunas.Add(CamposLin(i, 0))
@@ -137,12 +137,12 @@ Public Class Sessao
             Next
             For Each lote As LoteLinhaDocComercial In doc.Lotes
                 With lote.Campos
-                    Insere(tx, "gc_lin_lotes", New List(Of String) From {"tpdocum", "serie", "nnumdoc", "ano", "numlinha", "artigo", "codlote", "vosslote", "armazem", "dataentrada", "fornecedor", "datavalidade", "quantidade"},
+                    Insere(tx, "gc_lin_lotes", New List(Of String) From {"tpdocum", "nnumdoc", "serie", "ano", "numlinha", "artigo", "codlote", "vosslote", "armazem", "dataentrada", "fornecedor", "datavalidade", "quantidade"},
                            New List(Of Object)(chaveDoc.Concat({lote.NumeroLinhaDocComercial, .Artigo, .CodigoLote, .VossoLote, .Armazem, .DataEntrada, .Fornecedor, .DataValidade, lote.QuantidadeMovimentada})))
                 End With
             Next
             For Each ns As NumSerieLinhaDocComercial In doc.NumerosSerie
-                Insere(tx, "gc_lin_numseries", New List(Of String) From {"tpdocum", "serie", "nnumdoc", "ano", "numlinha", "artigo", "armazem", "noserie", "tipolinha"},
+                Insere(tx, "gc_lin_numseries", New List(Of String) From {"tpdocum", "nnumdoc", "serie", "ano", "numlinha", "artigo", "armazem", "noserie", "tipolinha"},
                        New List(Of Object)(chaveDoc.Concat({ns.NumeroLinhaDocComercial, ns.Campos.Artigo, ns.Campos.Armazem, ns.Campos.Noserie, ns.TipoDeLinha})))
             Next
             tx.Commit()

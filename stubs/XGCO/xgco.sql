@@ -4,19 +4,19 @@
 create table if not exists artigos (
     numero integer,
     codigo varchar(30) primary key,
-    nome varchar(80) not null default '',
-    unidade varchar(10) not null default 'UN',
-    unemb varchar(10) not null default '',
-    factemb double precision not null default 1,
-    untrans varchar(10) not null default '',
-    facttra double precision not null default 1,
-    preco double precision not null default 0,
-    iva double precision not null default 23,
-    desconto double precision not null default 0,
-    armazem varchar(10) not null default '',
-    custoteo double precision not null default 0,
-    activo boolean not null default true,
-    lotes boolean not null default false
+    nome varchar(80) default '',
+    unidade varchar(10) default 'UN',
+    unemb varchar(10) default '',
+    factemb double precision default 1,
+    untrans varchar(10) default '',
+    facttra double precision default 1,
+    preco double precision default 0,
+    iva double precision default 23,
+    desconto double precision default 0,
+    armazem varchar(10) default '',
+    custoteo double precision default 0,
+    activo boolean default true,
+    lotes boolean default false
 );
 
 create table if not exists codbarras (
@@ -50,20 +50,26 @@ create table if not exists lotes (
 create table if not exists clientes (
     numero integer,
     codigo varchar(30) primary key,
-    nome varchar(100) not null default '',
-    ncontrib varchar(20) not null default '',
-    vendedor varchar(30) not null default '',
-    desccomp double precision not null default 0,
-    regiva varchar(10) not null default ''
+    nome varchar(100) default '',
+    ncontrib varchar(20) default '',
+    telef varchar(30) default '',
+    morada varchar(150) default '',
+    local varchar(100) default '',
+    cdpostal varchar(20) default '',
+    pais varchar(50) default '',
+    contacto varchar(100) default '',
+    vendedor varchar(30) default '',
+    desccomp double precision default 0,
+    regiva varchar(10) default ''
 );
 
 create table if not exists fornecedores (
     numero integer,
     codigo varchar(30) primary key,
-    nome varchar(100) not null default '',
-    ncontrib varchar(20) not null default '',
-    desccom double precision not null default 0,
-    regiva varchar(10) not null default ''
+    nome varchar(100) default '',
+    ncontrib varchar(20) default '',
+    desccom double precision default 0,
+    regiva varchar(10) default ''
 );
 
 -- Document types: a credit note gets a reference and a reason; EMISSAO1 is the print model and
