@@ -221,6 +221,11 @@ Public Module GcHlpDb
         Return Consulta("select a.codigo from codbarras b join artigos a on a.codigo = b.artigo where b.codbarras = @p0 and a.activo order by a.codigo", codBarras)
     End Function
 
+    ''' <summary>The articles that the supplier knows by that reference; column 0 is the article's code.</summary>
+    Public Function ArtigosByRefFornecedor(fornecedor As String, referencia As String) As DataTable
+        Return Consulta("select artigo from refsfornecedor where fornecedor = @p0 and referencia = @p1 order by artigo", fornecedor, referencia)
+    End Function
+
     Public Function ArtigoTemComposicao(artigo As String) As Boolean
         Return Consulta("select 1 from composicoes where artigo = @p0", artigo).Rows.Count > 0
     End Function

@@ -64,3 +64,8 @@ Public Class IsiDocComLine
     Public Property StkArtOuDesc As Integer
 
 End Class
+
+''' <summary>The state of a line read from a source: Estado1 is a read line.</summary>
+Public Enum EstadoLinha
+    Estado1 = 1
+End Enum

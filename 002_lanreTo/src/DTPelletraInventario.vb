@@ -685,9 +685,7 @@ Public Class DTPelletraInventario
 
             For Each artRow As DataRow In artigos.Rows
 
-                ' The filter always uses the column "Codigo Artigo", whatever ExtraParam01
-                ' names, so both must refer to the same column.
-                Dim lnsArt() As DataRow = xcl.Select("[Codigo Artigo]='" & artRow(mExtraParam01).ToString & "' ")
+                Dim lnsArt() As DataRow = xcl.Select("[" & mExtraParam01 & "]='" & artRow(mExtraParam01).ToString & "' ")
                 ' When an article has several rows, the first row only supplies the unit price
                 ' and is not imported. Each later row becomes a line at that price. For
                 ' example, three rows for one article give two lines, both priced from row
@@ -715,8 +713,6 @@ Public Class DTPelletraInventario
                                 .TaxaDesconto = 0
                                 .NossoLote = lnart(mExtraParam05).ToString
                                 .VossoLote = lnart(mExtraParam06).ToString
-                                ' Here the expiry goes through Format with a date pattern. The
-                                ' single-row branch takes the cell text unchanged.
                                 .DataValidadeLote = Format(lnart(mExtraParam07), "yyyy-MM-dd")
                             End With
                             Lns.Add(ln)
@@ -740,7 +736,7 @@ Public Class DTPelletraInventario
                         .TaxaDesconto = 0
                         .NossoLote = lnart(mExtraParam05).ToString
                         .VossoLote = lnart(mExtraParam06).ToString
-                        .DataValidadeLote = lnart(mExtraParam07).ToString
+                        .DataValidadeLote = Format(lnart(mExtraParam07), "yyyy-MM-dd")
                     End With
                     Lns.Add(ln)
                 End If

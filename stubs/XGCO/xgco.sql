@@ -24,6 +24,13 @@ create table if not exists codbarras (
     artigo varchar(30) not null
 );
 
+-- The references by which suppliers know the articles.
+create table if not exists refsfornecedor (
+    fornecedor varchar(30) not null,
+    referencia varchar(50) not null,
+    artigo varchar(30) not null
+);
+
 -- Bills of materials: the components of a composed article and their quantity per unit.
 create table if not exists composicoes (
     artigo varchar(30) not null,
