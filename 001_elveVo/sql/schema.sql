@@ -89,3 +89,28 @@ create table if not exists caltavo_local_movim (
     quantidade double precision not null default 0,
     datahora timestamp not null default now()
 );
+
+-- Daltanor: extensions of the documents made from the order sheets: the header's CONTRAMARCA,
+-- and for each line the order line (date, type, number, line) it came from.
+create table if not exists daltanor_cab_ext (
+    tpdoc varchar(10) not null,
+    serie integer not null,
+    nnumdoc bigint not null,
+    ano integer not null,
+    contramarca varchar(50) not null default '',
+    primary key (tpdoc, serie, nnumdoc, ano)
+);
+
+create table if not exists daltanor_lin_ext (
+    tpdoc varchar(10) not null,
+    serie integer not null,
+    nnumdoc bigint not null,
+    ano integer not null,
+    numlinha integer not null,
+    dataorigem date,
+    tipodocorigem varchar(10),
+    numdocorigem varchar(20),
+    numlinhaorigem varchar(10),
+    contramarca varchar(50),
+    primary key (tpdoc, serie, nnumdoc, ano, numlinha)
+);

@@ -280,4 +280,16 @@ Public Module GcHlpDb
                        tipo, numero, serie, ano, numLinha, artigo, nossoLote, vossoLote, local, rolo, quantidade)
     End Function
 
+    ''' <summary>Daltanor: the extension of a document's header, with its CONTRAMARCA.</summary>
+    Public Function DaltanorDocGcCabExtInsert(tipo As String, numero As Long, serie As Integer, ano As Integer, contraMarca As String) As Result
+        Return Executa("insert into daltanor_cab_ext (tpdoc, nnumdoc, serie, ano, contramarca) values (@p0, @p1, @p2, @p3, @p4)", tipo, numero, serie, ano, contraMarca)
+    End Function
+
+    ''' <summary>Daltanor: the extension of a document's line, with the order line of the sheet row it came from.</summary>
+    Public Function DaltanorDocGcLinExtInsert(tipo As String, numero As Long, serie As Integer, ano As Integer, numLinha As Integer, linha As DataRow) As Result
+        Return Executa("insert into daltanor_lin_ext (tpdoc, nnumdoc, serie, ano, numlinha, dataorigem, tipodocorigem, numdocorigem, numlinhaorigem, contramarca) " &
+                       "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)", tipo, numero, serie, ano, numLinha, linha("Data"),
+                       Convert.ToString(linha("TipoDoc")), Convert.ToString(linha("NumDoc")), Convert.ToString(linha("NumLinha")), Convert.ToString(linha("CONTRAMARCA")))
+    End Function
+
 End Module
