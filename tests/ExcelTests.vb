@@ -10,7 +10,8 @@ Public Class ExcelTests
         Prepare()
         Exec("insert into artigos (codigo, nome) values ('A1', 'Artigo 1'), ('A2', 'Artigo 2'), ('X1', 'Parafuso'), ('Y1', 'Porca')")
         Exec("insert into refsfornecedor (fornecedor, referencia, artigo) values ('F1', 'REF-B', 'A2')")
-        Exec("insert into series (tipodoc, serie) values ('VFA', 1), ('INV', 1)")
+        Exec("insert into series (tipodoc, serie) values ('VFA', 1), ('INV', 1), ('FT', 1), ('VFC', 1)")
+        Exec("insert into clientes (codigo, nome, vendedor, ncontrib) values ('C1', 'Cliente 1', 'V1', '501')")
     End Sub
 
     Private Shared Function Livro(nome As String) As String
@@ -75,6 +76,46 @@ Public Class ExcelTests
                                      "join gc_lin_lotes t on t.tpdocum = l.tpdocum and t.nnumdoc = l.nnumdoc and t.numlinha = l.numlinha order by l.numlinha")
         Assert.Equal({"X1 W1 5 2,5 L1 LF1 31-01-2027", "Y1 W1 3 7 LY1 LFY1 28-02-2027", "Y1 W2 4 7 LY2 LFY2 31-03-2027"},
                      lns.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Daltanor_ImportsEachOrderWithItsNumberAndWritesTheExtensions()
+        Dim dp As New DTDaltanorEncFromPrimavera With {.DocumentosEquivalencias = {"", "ECL,,,S;FT,1,LOJA,S,N"}}
+        Abre(dp, Livro("daltanor.xlsx"), "")
+
+        Dim docs As List(Of IsiDocComercial) = (From r As DataRow In dp.DocumentosParaImportar.Rows Select Importa(dp, r("Id"))).ToList()
+        dp.ConnectionsClose()
+
+        Assert.Equal(3, docs.Count)
+        Assert.True(Sucesso(docs(0).Res), docs(0).Res.Mensagem)
+        Assert.True(Sucesso(docs(1).Res), docs(1).Res.Mensagem)
+        Assert.Equal("Documento com ID 3 não tem documento de equivalência. Não foi processado.", docs(2).Res.Mensagem)
+        Dim cab As DataTable = Query("select nnumdoc, data, vossonodoc, vendedor, ncontrib from gc_cab where tpdoc = 'FT' order by nnumdoc")
+        Assert.Equal({"15 05/03/2026 00:00:00 ECL-15 V1 501", "16 06/03/2026 00:00:00 ECL-16 V1 501"},
+                     cab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal(4, Query("select 1 from gc_lin where tpdocum = 'FT'").Rows.Count)
+        Assert.Equal({"15 CM-15", "16 "}, Query("select nnumdoc, contramarca from daltanor_cab_ext order by nnumdoc").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal({"15 1 ECL 15 1", "15 2 ECL 15 2", "16 1 ECL 16 1", "16 2 ECL 16 2"},
+                     Query("select nnumdoc, numlinha, tipodocorigem, numdocorigem, numlinhaorigem from daltanor_lin_ext order by nnumdoc, numlinha").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MeldenoControl_ImportsADeliveryWithTheCorrectionLineTheLotAndTheFreeFields()
+        Exec("insert into artigos (codigo, nome) values ('AZ', 'Azeitona'), ('ACERTO', 'Acerto')")
+        Dim dp As New DTMeldenoControl With {.ExtraParam01 = "VFC,1", .ExtraParam02 = "LAGAR", .ExtraParam03 = "ACERTO"}
+        Abre(dp, Livro("meldeno.xlsx"), "")
+
+        Dim doc As IsiDocComercial = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
+        dp.ConnectionsClose()
+
+        Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
+        Assert.Equal(1, Query("select 1 from gc_cab where tpdoc = 'VFC' and nnumdoc = 101 and data = '2026-03-05' and terceiro = '00042' and sector = 'LAGAR'").Rows.Count)
+        Dim lns As DataTable = Query("select artigo, armazem, unidade, quant, prunit from gc_lin where tpdocum = 'VFC' order by numlinha")
+        Assert.Equal("AZ 001 KG 300 0,033", String.Join(" ", lns.Rows(0).ItemArray))
+        Assert.Equal("ACERTO", lns.Rows(1)("artigo"))
+        Assert.Equal(10.0, 300 * 0.033 + CDbl(lns.Rows(1)("prunit")), 6)
+        Assert.Equal(1, Query("select 1 from gc_lin_lotes where tpdocum = 'VFC' and numlinha = 1 and codlote = '0,3' and vosslote = '45,5' and quantidade = 300").Rows.Count)
+        Assert.Equal(1, Query("select 1 from gc_cab_cplivres where tipodoc = 'VFC' and ndoc = 101 and cl01 = '0,3' and cl02 = '45,5'").Rows.Count)
     End Sub
 
 End Class

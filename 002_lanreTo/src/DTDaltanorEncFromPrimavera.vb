@@ -754,6 +754,8 @@ Public Class DTDaltanorEncFromPrimavera
                     .TipoMovimento = "S"
                     .TipoTerceiro = 2
                     pvienty = velvovoDoc.Header.TipoMovimento.ToUpper
+                    'pretender o cliente inserido aqui?
+                    .Terceiro = drow("Entidade").ToString
 
                     ' TipoMovimento was just fixed to "S", so only equivalences whose origin
                     ' has series 0 (blank in the configuration), an empty sector and direction
@@ -772,8 +774,6 @@ Public Class DTDaltanorEncFromPrimavera
                         res.Tipo = isiXGCOCore2017.Result.EnumResultType.UserError
                         res.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
                     Else
-                        'pretender o cliente inserido aqui?
-                        .Terceiro = drow("Entidade").ToString
                         .TipoDocumento = pvdocequiv.Destino.TipoDocumento
                         .Serie = pvdocequiv.Destino.Serie
                         .Sector = pvdocequiv.Destino.Sector
