@@ -114,3 +114,18 @@ create table if not exists daltanor_lin_ext (
     contramarca varchar(50),
     primary key (tpdoc, serie, nnumdoc, ano, numlinha)
 );
+
+-- Tellelio: the shop documents imported, with the ERP document made from each
+-- (GcHlpDb.TellelioCriarHistoricoDocumentos creates it too when missing).
+create table if not exists tellelio_historico (
+    tipo varchar(10) not null,
+    serie integer not null,
+    numero integer not null,
+    estado integer not null,
+    dttipo varchar(10),
+    dtserie integer,
+    dtano integer,
+    dtnumero bigint,
+    datahora timestamp not null default now(),
+    primary key (tipo, serie, numero)
+);

@@ -32,6 +32,20 @@ Public Module GcHlpDb
         CLI_ALL = 1
     End Enum
 
+    Public Enum GcEnumTiposTerceiros
+        Fornecedor = 1
+        Cliente = 2
+    End Enum
+
+    Public Enum GcEnumTipoPreco
+        PrecoBase = 0
+    End Enum
+
+    ''' <summary>Line types of a commercial document: Produto is the article line.</summary>
+    Public Enum DocGcLinType
+        Produto = 1
+    End Enum
+
     ''' <summary>The import state of a batch of readings; names for one state share its value.</summary>
     Public Enum EstadoLeitura
         Importar = 0
@@ -48,6 +62,11 @@ Public Module GcHlpDb
         Return BuildConnectionString(mDbServer, mDbDataBase, mDbUserId, mDbPassword)
     End Function
 
+    ''' <summary>The connection string of the second database that a provider reads (the ...Source settings).</summary>
+    Public Function DbSourceBuildConnectionString() As String
+        Return BuildConnectionString(mDbServerSource, mDbDataBaseSource, mDbUserIdSource, mDbPasswordSource)
+    End Function
+
     Private Function BuildConnectionString(server As String, dataBase As String, userId As String, password As String) As String
         Dim csb As New NpgsqlConnectionStringBuilder()
         csb.Host = server
@@ -60,15 +79,19 @@ Public Module GcHlpDb
     ''' <summary>
     ''' The value itself unless it is Nothing or DBNull; nothing is converted to the default's type.
     ''' </summary>
-    Public Function NotNull(value As Object, defaultValue As Object) As Object
+    Public Function NotNull(Of T)(value As T, defaultValue As T) As T
         If IsNothing(value) OrElse IsDBNull(value) Then Return defaultValue
         Return value
     End Function
 
     ''' <summary>The rows of a query on the ERP database; values go in as @p0, @p1, ...</summary>
     Private Function Consulta(sql As String, ParamArray valores As Object()) As DataTable
+        Return ConsultaEm(DbSysBuildConnectionString(), sql, valores)
+    End Function
+
+    Private Function ConsultaEm(connectionString As String, sql As String, ParamArray valores As Object()) As DataTable
         Dim dt As New DataTable
-        Using cn As New NpgsqlConnection(DbSysBuildConnectionString())
+        Using cn As New NpgsqlConnection(connectionString)
             cn.Open()
             Using cmd As NpgsqlCommand = Comando(cn, sql, valores)
                 dt.Load(cmd.ExecuteReader())
@@ -290,6 +313,71 @@ Public Module GcHlpDb
         Return Executa("insert into daltanor_lin_ext (tpdoc, nnumdoc, serie, ano, numlinha, dataorigem, tipodocorigem, numdocorigem, numlinhaorigem, contramarca) " &
                        "values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)", tipo, numero, serie, ano, numLinha, linha("Data"),
                        Convert.ToString(linha("TipoDoc")), Convert.ToString(linha("NumDoc")), Convert.ToString(linha("NumLinha")), Convert.ToString(linha("CONTRAMARCA")))
+    End Function
+
+    ''' <summary>Tellelio: the import history, in the ERP database; created when missing.</summary>
+    Public Sub TellelioCriarHistoricoDocumentos()
+        ExecutaSql(HistoricoTellelio, {})
+    End Sub
+
+    Private Const HistoricoTellelio As String =
+        "create table if not exists tellelio_historico (tipo varchar(10) not null, serie integer not null, numero integer not null, " &
+        "estado integer not null, dttipo varchar(10), dtserie integer, dtano integer, dtnumero bigint, " &
+        "datahora timestamp not null default now(), primary key (tipo, serie, numero))"
+
+    ''' <summary>
+    ''' Tellelio: the shop documents of those types and series (an empty list, or "", takes all)
+    ''' dated from desde (dd-MM-yyyy; "" takes all) that the history does not hold; the columns
+    ''' Estado and DocDt* are for the caller to fill.
+    ''' </summary>
+    Public Function TellelioDocumentosParaImportar(tipos As String(), series As String(), desde As String) As DataTable
+        Dim dt As DataTable = ConsultaEm(DbSourceBuildConnectionString(),
+            "select tipo || '-' || serie || '-' || numero as id, data as datasync, tipo as docortipo, serie::text as docorserie, " &
+            "numero::text as docornumero, desconto_linhas as descontolinhas, desconto_cab as descontocab, 0 as estado, " &
+            "null::text as docdttipo, null::text as docdtserie, null::text as docdtnumero, null::text as docdtano from documentos " &
+            "where (cardinality(@p0) = 0 or tipo = any(@p0)) and (cardinality(@p1) = 0 or serie::text = any(@p1)) " &
+            "and (cast(@p2 as timestamp) is null or data >= @p2) order by data, tipo, serie, numero",
+            Preenchidos(tipos), Preenchidos(series), If(String.IsNullOrEmpty(desde), Nothing, CObj(CDate(desde))))
+        Dim historico As New HashSet(Of String)(From r As DataRow In Consulta("select tipo || '-' || serie || '-' || numero from tellelio_historico").Rows Select CStr(r(0)))
+        For Each r As DataRow In dt.Select()
+            If historico.Contains(r("id")) Then dt.Rows.Remove(r)
+        Next
+        For Each c As DataColumn In dt.Columns
+            c.ReadOnly = False
+            c.MaxLength = -1
+        Next
+        Return dt
+    End Function
+
+    Private Function Preenchidos(valores As String()) As String()
+        Return valores.Select(Function(v) v.Trim()).Where(Function(v) v <> "").ToArray()
+    End Function
+
+    ''' <summary>Tellelio: the lines of a shop document, with its type (doc) and customer (cliente) and the season's initial.</summary>
+    Public Function TellelioLeiturasGet(tipo As String, serie As String, numero As String) As DataTable
+        Return ConsultaEm(DbSourceBuildConnectionString(),
+            "select d.tipo as doc, l.ref, l.ref_fabricante, l.descritivo, l.cor, l.estacao, l.coleccao, l.pr_unit, l.quant, l.txiva, " &
+            "left(l.estacao, 1) as iniestacao, l.codintrastat, d.cliente from linhas l " &
+            "join documentos d on d.tipo = l.tipo and d.serie = l.serie and d.numero = l.numero " &
+            "where l.tipo = @p0 and l.serie = cast(@p1 as integer) and l.numero = cast(@p2 as integer) order by l.linha", tipo, serie, numero)
+    End Function
+
+    Public Function TellelioArtigoExGet(ref As String) As DataTable
+        Return ConsultaEm(DbSourceBuildConnectionString(), "select ref, ref_fabricante from amostrastodasestacoes where ref = @p0", ref)
+    End Function
+
+    Public Function TellelioTerceiroGet(codigo As String) As DataTable
+        Return ConsultaEm(DbSourceBuildConnectionString(), "select * from terceiros where codigo = @p0", codigo)
+    End Function
+
+    ''' <summary>Tellelio: records the state of a shop document and the ERP document made from it.</summary>
+    Public Function TellelioDocumentoSetEstado(orTipo As String, orSerie As String, orNumero As String, estado As Integer,
+                                               dtTipo As String, dtSerie As String, dtAno As String, dtNumero As String) As Result
+        Return Executa("insert into tellelio_historico (tipo, serie, numero, estado, dttipo, dtserie, dtano, dtnumero) " &
+                       "values (@p0, cast(@p1 as integer), cast(@p2 as integer), @p3, @p4, cast(@p5 as integer), cast(@p6 as integer), cast(@p7 as bigint)) " &
+                       "on conflict (tipo, serie, numero) do update set estado = excluded.estado, dttipo = excluded.dttipo, dtserie = excluded.dtserie, " &
+                       "dtano = excluded.dtano, dtnumero = excluded.dtnumero, datahora = now()",
+                       orTipo, orSerie, orNumero, estado, dtTipo, dtSerie, dtAno, dtNumero)
     End Function
 
 End Module

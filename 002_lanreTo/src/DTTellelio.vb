@@ -867,7 +867,7 @@ Public Class DTTellelio
                     'Ir buscar dados da tabela de terceiros criada para guardar os fixos das lojas
                     Dim dtTerceiro As DataTable = GcHlpDb.TellelioTerceiroGet(docheader.Terceiro)
                     If dtTerceiro.Rows.Count > 0 Then
-                        Dim rwTerceiro As DataRow = dtTerceiro(0)
+                        Dim rwTerceiro As DataRow = dtTerceiro.Rows(0)
                         row.Item("NOME") = rwTerceiro.Item("NOME")
                         row.Item("TELEF") = rwTerceiro.Item("TELEFONE")
                         row.Item("FAX") = rwTerceiro.Item("FAX")
@@ -883,7 +883,7 @@ Public Class DTTellelio
                     Dim dtNumero As DataTable = GcHlpDb.TerceirosUltimoNumero(isVenda)
                     Dim num As Integer = 0
                     If dtNumero.Rows.Count > 0 Then
-                        Dim r2 As DataRow = dtNumero(0)
+                        Dim r2 As DataRow = dtNumero.Rows(0)
                         Integer.TryParse(r2.Item("MAXIMO").ToString, num)
                     End If
                     num = num + 1
@@ -937,12 +937,12 @@ Public Class DTTellelio
                     r.Tipo = Result.EnumResultType.Erro
                     r.Mensagem = "CustFile_ValidarArtigos Erro: " & "O artigo base de " & IIf(isVenda, "Vendas <" + mExtraParam07 + "> ", "Compras <" + mExtraParam08 + "> ") & ". Não existe."
                 Else
-                    Dim rwArtEx As DataRow = dtArt(0)
+                    Dim rwArtEx As DataRow = dtArt.Rows(0)
                     'Número de Artigo (isto baseia-se no máximo Numero a ARTIGO + 1)
                     Dim dtNumero As DataTable = GcHlpDb.ArtigosUltimoNumero()
                     Dim num As Integer = 0
                     If dtNumero.Rows.Count > 0 Then
-                        Dim rwNum As DataRow = dtNumero(0)
+                        Dim rwNum As DataRow = dtNumero.Rows(0)
                         Integer.TryParse(rwNum.Item("MAXIMO").ToString, num)
                     End If
                     num = num + 1
