@@ -49,7 +49,7 @@ Public Module TestDb
         Exec("do $$ begin execute (select 'truncate ' || string_agg(quote_ident(tablename), ', ') || ' restart identity' from pg_tables where schemaname = 'public'); end $$")
     End Sub
 
-    Public ReadOnly SchemaFiles As String() = {"stubs/XGCO/xgco.sql", "001_elveVo/sql/schema.sql"}
+    Public ReadOnly SchemaFiles As String() = {"stubs/XGCO/xgco.sql", "stubs/Tellelio/tellelio.sql", "001_elveVo/sql/schema.sql"}
 
     ''' <summary>An API session opened as the providers open it.</summary>
     Public Function NovaApi() As elveVo.BaseXGCOApi
