@@ -48,6 +48,26 @@ Public Class DTQuavivoVendas
    Dim mAlterouLinhasOriginal As Boolean = False
    Dim mSysLog As Logger = Nothing
 
+   ''' <summary>The type of the A record's third party: a customer (2). DTQuavivoCompras makes it a supplier.</summary>
+   Protected Overridable ReadOnly Property TipoTerceiro As Integer
+      Get
+         Return 2
+      End Get
+   End Property
+
+   ''' <summary>The movement of the documents, which their equivalences name: a sale, "S".</summary>
+   Protected Overridable ReadOnly Property TipoMovimento As String
+      Get
+         Return "S"
+      End Get
+   End Property
+
+   ''' <summary>The third parties of the A record's type that the filter selects.</summary>
+   Private Function TerceirosGenericQuery(filtro As String) As DataTable
+      If TipoTerceiro = 1 Then Return GcHlpDb.FornecedoresGenericQuery(filtro, "", 0)
+      Return GcHlpDb.ClientesGenericQuery(filtro, "", 0)
+   End Function
+
 #Region "Propriedades"
 
    Private Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
@@ -404,7 +424,7 @@ Public Class DTQuavivoVendas
       Try
          row = DocToImportFindById(id)
          If Not IsNothing(row) Then
-            flnamesplit = Split(row(1), "\")
+            flnamesplit = Split(row(1), IO.Path.DirectorySeparatorChar)
             ' RenameFile takes only a new name, not a path, so the last path segment is taken.
             ' Once it ends in "_PROC" the file no longer ends in TXT and is left out of later
             ' listings.
@@ -441,6 +461,15 @@ Public Class DTQuavivoVendas
          ' The external id is set even when the id is not found, so the error result can be traced
          ' back to it.
          isiDoc.Header.ExternalId = id
+         If res.Tipo = Result.EnumResultType.Sucesso Then
+            Dim docOrig As IsiDocComKey = CustFile_GetDocOriginal(drow("FileName"))
+            If docOrig.Tipo = Result.EnumResultType.Sucesso Then
+               isiDoc.DocsOriginais.Add(docOrig)
+            Else
+               res.Tipo = Result.EnumResultType.Erro
+               res.Mensagem = errDocOrigId & vbCrLf & docOrig.Mensagem
+            End If
+         End If
 
          If res.Tipo = Result.EnumResultType.Sucesso Then
             res = Me.CustFile_LoadToIsiDoc(drow("Filename"), isiDoc)
@@ -475,7 +504,7 @@ Public Class DTQuavivoVendas
 
       drow = DocToImportFindById(id)
       If Not IsNothing(drow) Then
-         flnamesplit = Split(drow(1), "\")
+         flnamesplit = Split(drow(1), IO.Path.DirectorySeparatorChar)
          ' Moves the file from "_PROC" to "_BAK" in the same folder. There is no Try here, so a
          ' failed rename reaches the caller. The result is success even when the id is not found.
          My.Computer.FileSystem.RenameFile(drow(1) & "_PROC", flnamesplit(UBound(flnamesplit)) & "_BAK")
@@ -706,7 +735,7 @@ Public Class DTQuavivoVendas
 
          row = DocToImportFindById(isiDoc.Header.ExternalId)
          If Not IsNothing(row) Then
-            filesplit = Split(row("FileName"), "\")
+            filesplit = Split(row("FileName"), IO.Path.DirectorySeparatorChar)
             ' Restores the original file name so the file is listed again on the next read of
             ' DocumentosParaImportar.
             My.Computer.FileSystem.RenameFile(row("FileName") & "_PROC", filesplit(UBound(filesplit)))
@@ -811,7 +840,7 @@ Public Class DTQuavivoVendas
                tFinalizaDoc = CustFile_GetLinesTipo(tLinhas, "E", 1)
             End If
 
-            Dim movtoequival As String = "S"
+            Dim movtoequival As String = TipoMovimento
 
             ' The source document type is field 1 of the first "T" line, matched only against
             ' equivalences whose direction is "S". With no "T" line, the indexing throws and is
@@ -823,8 +852,8 @@ Public Class DTQuavivoVendas
             Else
                With resdoc.Header
 
-                  .TipoMovimento = "S"
-                  .TipoTerceiro = 2
+                  .TipoMovimento = Me.TipoMovimento
+                  .TipoTerceiro = Me.TipoTerceiro
                   .Terceiro = tCabFields(9)
                   .TipoDocumento = eq.Destino.TipoDocumento
                   .Serie = eq.Destino.Serie
@@ -910,7 +939,7 @@ Public Class DTQuavivoVendas
                      End If
 
                      .DataCarga = Now.ToString("dd-MM-yyyy")
-                     .HoraCarga = Format(DateAdd("n", 30, Now()), "hh:mm")
+                     .HoraCarga = Format(DateAdd("n", 30, Now()), "HH:mm")
                      .TipoPreco = 6
                      .Moeda = "EUR"
                      .IVAIncluido = 0
@@ -1035,7 +1064,7 @@ Public Class DTQuavivoVendas
    Private Function CustFile_ClienteExists(codigo As String, nif As String) As Result
       Dim res As New Result(Result.EnumResultType.Sucesso, "")
       Try
-         Dim dtClientes As DataTable = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(codigo, "'", "''") & "' OR NCONTRIB='" & Replace(nif, "'", "''") & "' ", "", 0)
+         Dim dtClientes As DataTable = TerceirosGenericQuery("CODIGO='" & Replace(codigo, "'", "''") & "' OR NCONTRIB='" & Replace(nif, "'", "''") & "' ")
          If dtClientes.Rows.Count > 0 Then
             Dim drow As DataRow = dtClientes.Rows(0)
             ' Accepts the customer only when the first row returned matches both code and NIF. A
@@ -1068,7 +1097,7 @@ Public Class DTQuavivoVendas
       Dim intUltimoCliente As Integer
 
       Try
-         dtClientes = GcHlpDb.ClientesGenericQuery("CODIGO='" + mExtraParam02 + "'", "", 0)
+         dtClientes = TerceirosGenericQuery("CODIGO='" + mExtraParam02 + "'")
          If dtClientes.Rows.Count = 0 Then
             res.Tipo = Result.EnumResultType.Erro
             res.Mensagem = "CustFile_CriarCliente Erro: Não foi possivel criar o Cliente <" & cli(9) & ">. Não existe o Cliente Base <" + mExtraParam02 + ">."
@@ -1106,16 +1135,16 @@ Public Class DTQuavivoVendas
             If res.Tipo = Result.EnumResultType.Sucesso Then
                ' The new customer number is the current maximum plus one. For example, MAXIMO 120
                ' gives 121, and no row or an unparsable value gives 1.
-               Dim dtUltimoCliente As DataTable = GcHlpDb.TerceirosUltimoNumero(True)
+               Dim dtUltimoCliente As DataTable = GcHlpDb.TerceirosUltimoNumero(TipoTerceiro = 2)
                intUltimoCliente = 0
                If dtUltimoCliente.Rows.Count > 0 Then
-                  Int32.TryParse(dtUltimoCliente(0)("MAXIMO").ToString, intUltimoCliente)
+                  Int32.TryParse(dtUltimoCliente.Rows(0)("MAXIMO").ToString, intUltimoCliente)
                End If
                intUltimoCliente += 1
                drow.Item("Numero") = intUltimoCliente
 
                drow.Item("CODIGO") = cli(9)
-               GcHlpDb.TerceirosInsereNovo(drow, True)
+               GcHlpDb.TerceirosInsereNovo(drow, TipoTerceiro = 2)
             End If
          End If
 
@@ -1163,11 +1192,11 @@ Public Class DTQuavivoVendas
             ' The new article is a copy of the base article's row. Only number, code, name and
             ' sale unit are replaced, and the number is the current maximum plus one, as for
             ' customers.
-            drow = dtArtBase(0)
+            drow = dtArtBase.Rows(0)
             Dim dtUltimoArtigo As DataTable = GcHlpDb.ArtigosUltimoNumero()
             Dim intUltimoArtigo = 0
             If dtUltimoArtigo.Rows.Count > 0 Then
-               Int32.TryParse(dtUltimoArtigo(0)("MAXIMO").ToString, intUltimoArtigo)
+               Int32.TryParse(dtUltimoArtigo.Rows(0)("MAXIMO").ToString, intUltimoArtigo)
             End If
             intUltimoArtigo += 1
             drow.Item("NUMERO") = intUltimoArtigo
@@ -1226,7 +1255,7 @@ Public Class DTQuavivoVendas
       Dim rKey As New IsiDocComKey
 
       Try
-         avar = sFilename.Split("\")
+         avar = sFilename.Split(IO.Path.DirectorySeparatorChar)
          Dim auxstr As String
          auxstr = avar(UBound(avar))
          ' The file name is read by position: the first character is skipped, then 3 characters of
