@@ -1,5 +1,6 @@
 Imports System.IO
 Imports elveVo
+Imports Exemplo.Program
 Imports lanreTo
 Imports Xunit
 
@@ -20,12 +21,8 @@ Public Class CaltavoTests
         File.WriteAllText(Path.Combine(mPasta, mFicheiro), "Cod|N_Lote|V_Lote|Rolo|Local|Quant" & vbCrLf & String.Join(vbCrLf, linhas) & vbCrLf)
     End Sub
 
-    Private Function Abre(dp As IDataProvider) As IDataProvider
-        Liga(dp)
-        dp.DataSource = mPasta
-        dp.InitialCatalog = "*.TXT"
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Return dp
+    Private Function AbreNaPasta(tipo As Importer.CustumerProviders, ParamArray definicoes As String()) As IDataProvider
+        Return Abre(tipo, {"DataSource=" & mPasta, "InitialCatalog=*.TXT"}.Concat(definicoes).ToArray())
     End Function
 
     Private Function ImportaFicheiro(dp As IDataProvider) As IsiDocComercial
@@ -36,11 +33,8 @@ Public Class CaltavoTests
         Return doc
     End Function
 
-    Private Shared Function MateriaPrima() As IDataProvider
-        Dim dp As New DTCaltavoEncMatPrima
-        dp.ExtraParam01 = "F1"
-        dp.ExtraParam02 = "GT,1,PROD,S,N"
-        Return dp
+    Private Function MateriaPrima() As IDataProvider
+        Return AbreNaPasta(Importer.CustumerProviders.CaltaVoEncMateriaPrima, "ExtraParam01=F1", "ExtraParam02=GT,1,PROD,S,N")
     End Function
 
     <Fact>
@@ -51,7 +45,7 @@ Public Class CaltavoTests
         Grava("ENC", 1, "F1", LinhaDe("P1", "W1", 10, 4))
         Contagem("2280301|USI_1510|VL|1|2T-08-01|6")
 
-        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(MateriaPrima()))
+        Dim doc As IsiDocComercial = ImportaFicheiro(MateriaPrima())
 
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Assert.Equal(1, Query("select 1 from gc_lin where tpdocum = 'GT' and artigo = 'P1' and quant = 6 and prunit = 4 and armazem = 'W1'").Rows.Count)
@@ -68,7 +62,7 @@ Public Class CaltavoTests
         Grava("ENC", 1, "F1")
         Contagem("999|L|VL|1|2T-08-01|6")
 
-        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(MateriaPrima()))
+        Dim doc As IsiDocComercial = ImportaFicheiro(MateriaPrima())
 
         Assert.Equal("Código de Barras < 999 > sem artigo associado. Na linha 2 do ficheiro de Contagens", doc.Res.Mensagem)
         Assert.Equal({mFicheiro}, Ficheiros(mPasta))
@@ -86,13 +80,10 @@ Public Class CaltavoTests
              "('C2', 'NOVO', 'VN', 'W2', '2026-02-01', 50), ('C2', 'VELHO', 'VV', 'W2', '2026-01-01', 50)")
         Grava("ENC", 2, "C9", LinhaDe("PA", "W1", 3, 0), LinhaDe("PB", "W1", 2, 0))
         Contagem("222|L1||1|2T-08-01|3", "333|L2||1|2T-08-01|2")
-        Dim dp As New DTCaltavoEncProducao
-        dp.ExtraParam01 = "W1"
-        dp.ExtraParam02 = "W2"
-        dp.ExtraParam03 = "EPA,1,PROD,S,N"
-        dp.ExtraParam04 = "SCO,1,PROD,S,N"
+        Dim dp As IDataProvider = AbreNaPasta(Importer.CustumerProviders.CaltaVoEncProducao, "ExtraParam01=W1", "ExtraParam02=W2",
+                                              "ExtraParam03=EPA,1,PROD,S,N", "ExtraParam04=SCO,1,PROD,S,N")
 
-        Dim doc As IsiDocComercial = ImportaFicheiro(Abre(dp))
+        Dim doc As IsiDocComercial = ImportaFicheiro(dp)
 
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Dim consumo As DataTable = Query("select artigo, quant, armazem from gc_lin where tpdocum = 'SCO' order by numlinha")

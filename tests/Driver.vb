@@ -1,50 +1,20 @@
 Imports elveVo
-Imports isiXGCOCore2017
 Imports lanreTo
+Imports Xunit
 
 ''' <summary>
-''' Plays the calling program: connection settings on a provider, and one listed document driven
-''' through the IDataProvider steps in the program's order.
+''' Providers as the example program makes them: built with Importer.Create, set from
+''' Property=Value lines through the program's Configura, pointed at the test database and opened.
 ''' </summary>
 Public Module Driver
 
-    ''' <summary>Points the provider at the test database, as the program's settings do.</summary>
-    Public Sub Liga(dp As IDataProvider)
-        dp.BDServer = GcHlpDb.mDbServer
-        dp.BDDataBase = GcHlpDb.mDbDataBase
-        dp.BDUser = GcHlpDb.mDbUserId
-        dp.BDPassword = GcHlpDb.mDbPassword
-        For Each p As String In {"XGCOPercWin", "XGCOPercLog", "XGCOEmpresa", "XGCOLogin", "XGCOPassword", "XGCOLoginAlt", "XGCOPasswordAlt"}
-            CallByName(dp, p, CallType.Let, "")
-        Next
-    End Sub
-
-    Public Function Sucesso(r As Result) As Boolean
-        Return r.Tipo = Result.EnumResultType.Sucesso
-    End Function
-
-    ''' <summary>
-    ''' The steps for one document, each while the document is still a success; then Processado
-    ''' on success or CancelarProcessamento otherwise. Returns the document with its result.
-    ''' </summary>
-    Public Function Importa(dp As IDataProvider, id As String) As IsiDocComercial
-        Dim res As Result = dp.DocumentoEmProcessamento(id)
-        If Not Sucesso(res) Then
-            Dim falhado As New IsiDocComercial
-            falhado.Res.Tipo = res.Tipo
-            falhado.Res.Mensagem = res.Mensagem
-            Return falhado
-        End If
-        Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
-        If Sucesso(doc.Res) Then dp.DocumentoPreProcessar(doc)
-        If Sucesso(doc.Res) Then dp.DocumentoImportar(doc)
-        If Sucesso(doc.Res) Then dp.DocumentoPosProcessar(doc)
-        If Sucesso(doc.Res) Then
-            dp.DocumentoProcessado(id)
-        Else
-            dp.DocumentoCancelarProcessamento(doc)
-        End If
-        Return doc
+    Public Function Abre(tipo As Importer.CustumerProviders, ParamArray definicoes As String()) As IDataProvider
+        Dim dp As IDataProvider = New Importer().Create(tipo)
+        Dim ligacao As String() = {"BDServer=" & GcHlpDb.mDbServer, "BDDataBase=" & GcHlpDb.mDbDataBase,
+                                   "BDUser=" & GcHlpDb.mDbUserId, "BDPassword=" & GcHlpDb.mDbPassword}
+        Exemplo.Program.Configura(dp, ligacao.Concat(definicoes).ToArray())
+        Assert.True(Exemplo.Program.Sucesso(dp.ConnectionsOpen()))
+        Return dp
     End Function
 
 End Module

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports elveVo
+Imports Exemplo.Program
 Imports lanreTo
 Imports Xunit
 
@@ -18,19 +19,10 @@ Public Class ExcelTests
         Return Path.Combine(Root, "tests", "data", nome)
     End Function
 
-    Private Shared Function Abre(dp As IDataProvider, livro As String, folha As String) As IDataProvider
-        Liga(dp)
-        dp.DataSource = livro
-        dp.Book = folha
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Return dp
-    End Function
-
     Private Shared Function Taltevik(folha As String) As IDataProvider
-        Dim dp As New DTRSTaltevikCompras With {.ExtraParam01 = "Codigo", .ExtraParam02 = "RefFornecedor", .ExtraParam03 = "Qtd",
-            .ExtraParam04 = "Preco", .ExtraParam05 = "Desc", .ExtraParam06 = "VFA", .ExtraParam07 = "1", .ExtraParam08 = "COMPRAS",
-            .ExtraParam09 = "F1", .ExtraParam10 = "<NOVO>", .ExtraParam11 = "W1"}
-        Return Abre(dp, Livro("taltevik.xlsx"), folha)
+        Return Abre(Importer.CustumerProviders.RsTaltevikCompras, "DataSource=" & Livro("taltevik.xlsx"), "Book=" & folha,
+                    "ExtraParam01=Codigo", "ExtraParam02=RefFornecedor", "ExtraParam03=Qtd", "ExtraParam04=Preco", "ExtraParam05=Desc",
+                    "ExtraParam06=VFA", "ExtraParam07=1", "ExtraParam08=COMPRAS", "ExtraParam09=F1", "ExtraParam10=<NOVO>", "ExtraParam11=W1")
     End Function
 
     <Fact>
@@ -62,10 +54,9 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub Pelletra_ImportsTheCountWithLotsAndTheirExpiry()
-        Dim dp As New DTPelletraInventario With {.ExtraParam01 = "Artigo", .ExtraParam02 = "Qtd", .ExtraParam03 = "Preco",
-            .ExtraParam04 = "Armazem", .ExtraParam05 = "Lote", .ExtraParam06 = "LoteF", .ExtraParam07 = "Validade",
-            .ExtraParam08 = "INV", .ExtraParam09 = "1", .ExtraParam10 = "ARM", .ExtraParam11 = "31-12-2026"}
-        Abre(dp, Livro("pelletra.xlsx"), "Book")
+        Dim dp As IDataProvider = Abre(Importer.CustumerProviders.PelletraIAB, "DataSource=" & Livro("pelletra.xlsx"), "Book=Book",
+            "ExtraParam01=Artigo", "ExtraParam02=Qtd", "ExtraParam03=Preco", "ExtraParam04=Armazem", "ExtraParam05=Lote",
+            "ExtraParam06=LoteF", "ExtraParam07=Validade", "ExtraParam08=INV", "ExtraParam09=1", "ExtraParam10=ARM", "ExtraParam11=31-12-2026")
 
         Dim doc As IsiDocComercial = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
         dp.ConnectionsClose()
@@ -80,8 +71,8 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub Daltanor_ImportsEachOrderWithItsNumberAndWritesTheExtensions()
-        Dim dp As New DTDaltanorEncFromPrimavera With {.DocumentosEquivalencias = {"", "ECL,,,S;FT,1,LOJA,S,N"}}
-        Abre(dp, Livro("daltanor.xlsx"), "")
+        Dim dp As IDataProvider = Abre(Importer.CustumerProviders.DaltanorEncFromPrimavera, "DataSource=" & Livro("daltanor.xlsx"),
+                                       "DocumentosEquivalencias=", "DocumentosEquivalencias=ECL,,,S;FT,1,LOJA,S,N")
 
         Dim docs As List(Of IsiDocComercial) = (From r As DataRow In dp.DocumentosParaImportar.Rows Select Importa(dp, r("Id"))).ToList()
         dp.ConnectionsClose()
@@ -102,8 +93,8 @@ Public Class ExcelTests
     <Fact>
     Public Sub MeldenoControl_ImportsADeliveryWithTheCorrectionLineTheLotAndTheFreeFields()
         Exec("insert into artigos (codigo, nome) values ('AZ', 'Azeitona'), ('ACERTO', 'Acerto')")
-        Dim dp As New DTMeldenoControl With {.ExtraParam01 = "VFC,1", .ExtraParam02 = "LAGAR", .ExtraParam03 = "ACERTO"}
-        Abre(dp, Livro("meldeno.xlsx"), "")
+        Dim dp As IDataProvider = Abre(Importer.CustumerProviders.MeldenoControl, "DataSource=" & Livro("meldeno.xlsx"),
+                                       "ExtraParam01=VFC,1", "ExtraParam02=LAGAR", "ExtraParam03=ACERTO")
 
         Dim doc As IsiDocComercial = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
         dp.ConnectionsClose()

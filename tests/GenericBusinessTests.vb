@@ -1,4 +1,5 @@
 Imports elveVo
+Imports Exemplo.Program
 Imports isiXGCOCore2017
 Imports lanreTo
 Imports Xunit
@@ -44,21 +45,12 @@ Public Class GenericBusinessTests
     End Function
 
     Private Shared Function Vendas() As IDataProvider
-        Dim dp As New DTGenericVendasBusiness
-        Liga(dp)
-        dp.DocumentosEquivalencias = {"", ",,,S;FT,1,LOJA,S", "ECL,1,,S;GT,1,LOJA,N"}
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Return dp
+        Return Abre(Importer.CustumerProviders.GenericVendasBusiness, "DocumentosEquivalencias=",
+                    "DocumentosEquivalencias=,,,S;FT,1,LOJA,S", "DocumentosEquivalencias=ECL,1,,S;GT,1,LOJA,N")
     End Function
 
     Private Shared Function Mobile() As IDataProvider
-        Dim dp As New DTIsiMobileBusiness
-        Liga(dp)
-        dp.ExtraParam03 = "W9"
-        dp.ExtraParam05 = "M5"
-        dp.ExtraParam06 = "S"
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Return dp
+        Return Abre(Importer.CustumerProviders.MobileBusiness, "ExtraParam03=W9", "ExtraParam05=M5", "ExtraParam06=S")
     End Function
 
     Private Shared Function ImportaUnico(dp As IDataProvider) As IsiDocComercial

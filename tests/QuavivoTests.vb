@@ -1,5 +1,6 @@
 Imports System.IO
 Imports elveVo
+Imports Exemplo.Program
 Imports lanreTo
 Imports Xunit
 
@@ -28,16 +29,10 @@ Public Class QuavivoTests
             campos({"P", "", "", "", artigo, "Descrição", "", "", "", "", "", "UN", "", "3", "0", "", quantidade.ToString()})})
     End Sub
 
-    Private Function Importa(dp As IDataProvider, destino As String, equivalencia As String, terceiro As String) As IsiDocComercial
-        Liga(dp)
-        dp.DataSource = mPasta
-        dp.InitialCatalog = "*.TXT"
-        dp.ExtraParam01 = terceiro
-        dp.ExtraParam02 = destino
-        dp.ExtraParam03 = "W9"
-        dp.DocumentosEquivalencias = {equivalencia}
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Dim doc As IsiDocComercial = Driver.Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
+    Private Function ImportaFicheiro(tipo As Importer.CustumerProviders, destino As String, equivalencia As String, terceiro As String) As IsiDocComercial
+        Dim dp As IDataProvider = Abre(tipo, "DataSource=" & mPasta, "InitialCatalog=*.TXT", "ExtraParam01=" & terceiro,
+                                       "ExtraParam02=" & destino, "ExtraParam03=W9", "DocumentosEquivalencias=" & equivalencia)
+        Dim doc As IsiDocComercial = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
         dp.ConnectionsClose()
         Return doc
     End Function
@@ -47,7 +42,7 @@ Public Class QuavivoTests
         Grava("ENC", 2, "C1", LinhaDe("A1", "W1", 10, 4))
         Ficheiro("C1", "501", "A1", 6)
 
-        Dim doc As IsiDocComercial = Importa(New DTQuavivoVendas, "FT,1,LOJA,S,N", "ENC,,,S;FT,1,LOJA,S,N,N", "C1")
+        Dim doc As IsiDocComercial = ImportaFicheiro(Importer.CustumerProviders.QuavivoVendas, "FT,1,LOJA,S,N", "ENC,,,S;FT,1,LOJA,S,N,N", "C1")
 
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Assert.Equal(1, Query("select 1 from gc_cab where tpdoc = 'FT' and tipoterceiro = 2 and terceiro = 'C1' and sector = 'LOJA'").Rows.Count)
@@ -62,7 +57,7 @@ Public Class QuavivoTests
         Grava("ENC", 1, "F1", LinhaDe("A1", "W1", 10, 4))
         Ficheiro("F1", "502", "A1", 10)
 
-        Dim doc As IsiDocComercial = Importa(New DTQuavivoCompras, "VFA,1,COMPRAS,S,N", "ENC,,,C;VFA,1,,S,N,N", "F1")
+        Dim doc As IsiDocComercial = ImportaFicheiro(Importer.CustumerProviders.QuavivoCompras, "VFA,1,COMPRAS,S,N", "ENC,,,C;VFA,1,,S,N,N", "F1")
 
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Assert.Equal(1, Query("select 1 from gc_cab where tpdoc = 'VFA' and tipoterceiro = 1 and terceiro = 'F1'").Rows.Count)
@@ -76,7 +71,7 @@ Public Class QuavivoTests
         Grava("ENC", 2, "C1", LinhaDe("A1", "W1", 10, 4))
         Ficheiro("C1", "501", "A2", 1)
 
-        Dim doc As IsiDocComercial = Importa(New DTQuavivoVendas, "FT,1,LOJA,S,N", "ENC,,,S;FT,1,LOJA,S,N,N", "C1")
+        Dim doc As IsiDocComercial = ImportaFicheiro(Importer.CustumerProviders.QuavivoVendas, "FT,1,LOJA,S,N", "ENC,,,S;FT,1,LOJA,S,N,N", "C1")
 
         Assert.Equal("Artigo < A2 > indicado na linha 0, não existe no documento origem.", doc.Res.Mensagem)
         Assert.Equal({mFicheiro}, Ficheiros(mPasta))

@@ -1,4 +1,5 @@
 Imports elveVo
+Imports Exemplo.Program
 Imports lanreTo
 Imports Xunit
 
@@ -21,12 +22,10 @@ Public Class TellelioTests
 
     <Fact>
     Public Sub ImportsAShopDocumentWithItsNumberCreatingCustomerAndArticle()
-        Dim dp As New DTTellelio With {.DocumentosEquivalencias = {"", "FA,1,,S;FT,1,,S,N,N"}, .ExtraParam01 = "FA;GT", .ExtraParam02 = "",
-            .ExtraParam03 = "W1", .ExtraParam05 = "CB", .ExtraParam06 = "FB", .ExtraParam07 = "ABV", .ExtraParam08 = "ABC", .ExtraParam09 = "",
-            .ExtraParam10 = "I,LJI;V,LJV", .ExtraParam11 = "M4", .DataSource = GcHlpDb.mDbServer, .Book = GcHlpDb.mDbDataBase,
-            .User = GcHlpDb.mDbUserId, .Password = GcHlpDb.mDbPassword}
-        Liga(dp)
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
+        Dim dp As IDataProvider = Abre(Importer.CustumerProviders.TellelioComprasVendas, "DocumentosEquivalencias=",
+            "DocumentosEquivalencias=FA,1,,S;FT,1,,S,N,N", "ExtraParam01=FA;GT", "ExtraParam02=", "ExtraParam03=W1", "ExtraParam05=CB",
+            "ExtraParam06=FB", "ExtraParam07=ABV", "ExtraParam08=ABC", "ExtraParam09=", "ExtraParam10=I,LJI;V,LJV", "ExtraParam11=M4",
+            "DataSource=" & GcHlpDb.mDbServer, "Book=" & GcHlpDb.mDbDataBase, "User=" & GcHlpDb.mDbUserId, "Password=" & GcHlpDb.mDbPassword)
 
         Dim lista As DataTable = dp.DocumentosParaImportar
         Dim fatura As IsiDocComercial = Importa(dp, lista.Rows(0)("Id"))

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports elveVo
+Imports Exemplo.Program
 Imports lanreTo
 Imports Xunit
 
@@ -15,17 +16,9 @@ Public Class XmlInvoiceTests
         Exec("insert into series (tipodoc, serie) values ('FT', 1)")
     End Sub
 
-    Private Function Abre(dp As IDataProvider, equivalencia As String) As IDataProvider
-        Liga(dp)
-        dp.ExtraParam01 = "BASE"
-        dp.ExtraParam02 = "C0"
-        dp.ExtraParam03 = "W1"
-        dp.ExtraParam04 = "PORTES"
-        dp.ExtraParam05 = "AJ"
-        dp.ExtraParam07 = ""
-        dp.DocumentosEquivalencias = {equivalencia}
-        Assert.True(Sucesso(dp.ConnectionsOpen()))
-        Return dp
+    Private Shared Function AbreXml(tipo As Importer.CustumerProviders, equivalencia As String, ParamArray definicoes As String()) As IDataProvider
+        Return Abre(tipo, {"ExtraParam01=BASE", "ExtraParam02=C0", "ExtraParam03=W1", "ExtraParam04=PORTES", "ExtraParam05=AJ",
+                           "ExtraParam07=", "DocumentosEquivalencias=" & equivalencia}.Concat(definicoes).ToArray())
     End Function
 
     ''' <summary>One invoice of the shop: one product for customer K100, who is not in the ERP.</summary>
@@ -43,10 +36,7 @@ Public Class XmlInvoiceTests
     End Sub
 
     Private Function DraroFen() As IDataProvider
-        Dim dp As IDataProvider = Abre(New DTDraroFen, "RECHNUNG,,,S;FT,1,LOJA,S,N,N")
-        dp.DataSource = mPasta
-        dp.InitialCatalog = "*.xml"
-        Return dp
+        Return AbreXml(Importer.CustumerProviders.DraroFen, "RECHNUNG,,,S;FT,1,LOJA,S,N,N", "DataSource=" & mPasta, "InitialCatalog=*.xml")
     End Function
 
     <Fact>
@@ -97,8 +87,7 @@ Public Class XmlInvoiceTests
             "</MasterFiles><SourceDocuments><SalesInvoices>" &
             Invoice("FT A/1", "N", "1", "P1", "100.00", "123.50") & Invoice("FT A/10", "N", "2", "P2", "50.00", "61.50") &
             Invoice("FT A/11", "A", "1", "P1", "10.00", "12.30") & "</SalesInvoices></SourceDocuments></AuditFile>")
-        Dim dp As IDataProvider = Abre(New DTMeldenoSaft, "FT,,,S;FT,1,LOJA,S,N,N")
-        dp.DataSource = saft
+        Dim dp As IDataProvider = AbreXml(Importer.CustumerProviders.MeldenoSaft, "FT,,,S;FT,1,LOJA,S,N,N", "DataSource=" & saft)
 
         Dim docs As New List(Of IsiDocComercial)
         For Each r As DataRow In dp.DocumentosParaImportar.Rows
