@@ -102,8 +102,13 @@ Public Module GcHlpDb
 
     ''' <summary>Runs a statement on the ERP database; a failure comes back as an error Result.</summary>
     Private Function Executa(sql As String, ParamArray valores As Object()) As Result
+        Return Resultado(Sub() ExecutaSql(sql, valores))
+    End Function
+
+    ''' <summary>Runs the action; an exception comes back as an error Result.</summary>
+    Private Function Resultado(acao As Action) As Result
         Try
-            ExecutaSql(sql, valores)
+            acao()
             Return New Result()
         Catch ex As Exception
             Return New Result(Result.EnumResultType.Error, ex.Message)
@@ -198,12 +203,7 @@ Public Module GcHlpDb
     End Function
 
     Public Function DocGcCabCpLivresAdd(row As DataRow) As Result
-        Try
-            InsereLinha("gc_cab_cplivres", row)
-            Return New Result()
-        Catch ex As Exception
-            Return New Result(Result.EnumResultType.Error, ex.Message)
-        End Try
+        Return Resultado(Sub() InsereLinha("gc_cab_cplivres", row))
     End Function
 
     Public Function DocGcCabCpLivresDel(tipo As String, numero As Long, serie As Integer, ano As Integer) As Result
