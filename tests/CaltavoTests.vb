@@ -33,17 +33,40 @@ Public Class CaltavoTests
         Return doc
     End Function
 
+    ''' <summary>
+    ''' A second count file for the same order (the name's first letter is not read), listed after
+    ''' mFicheiro, whose one line names a location that does not exist.
+    ''' </summary>
+    Private ReadOnly mFicheiroMau As String = "Y" & mFicheiro.Substring(1)
+
+    Private Sub ContagemMa(linha As String)
+        File.WriteAllText(Path.Combine(mPasta, mFicheiroMau), "Cod|N_Lote|V_Lote|Rolo|Local|Quant" & vbCrLf & linha & vbCrLf)
+    End Sub
+
+    ''' <summary>Every listed file in one run, in name order, as the program imports them.</summary>
+    Private Function ImportaTodos(dp As IDataProvider) As IsiDocComercial()
+        Dim docs As IsiDocComercial() = dp.DocumentosParaImportar.Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("FileName"))) _
+            .Select(Function(r) Importa(dp, r("Id"))).ToArray()
+        dp.ConnectionsClose()
+        Return docs
+    End Function
+
     Private Function MateriaPrima() As IDataProvider
         Return AbreNaPasta(Importer.CustumerProviders.CaltaVoEncMateriaPrima, "ExtraParam01=F1", "ExtraParam02=GT,1,PROD,S,N")
     End Function
 
-    <Fact>
-    Public Sub MateriaPrima_MakesTheDocumentFromTheOrderAndMovesTheLocationStock()
+    ''' <summary>Order ENC 1/1 of 10 P1 at 4, and a count of 6 of them.</summary>
+    Private Sub MateriaPrimaDados()
         Exec("insert into artigos (codigo, nome, preco) values ('P1', 'Fio', 1)")
         Exec("insert into codbarras (codbarras, artigo) values ('2280301', 'P1')")
         Exec("insert into stocks (artigo, armazem, quantidade) values ('P1', 'W1', 100)")
         Grava("ENC", 1, "F1", LinhaDe("P1", "W1", 10, 4))
         Contagem("2280301|USI_1510|VL|1|2T-08-01|6")
+    End Sub
+
+    <Fact>
+    Public Sub MateriaPrima_MakesTheDocumentFromTheOrderAndMovesTheLocationStock()
+        MateriaPrimaDados()
 
         Dim doc As IsiDocComercial = ImportaFicheiro(MateriaPrima())
 
@@ -70,7 +93,23 @@ Public Class CaltavoTests
     End Sub
 
     <Fact>
-    Public Sub Producao_MakesTheConsumptionAndTheEntryAndConvertsTheServedOrder()
+    Public Sub MateriaPrima_CancellingABadFileLeavesTheOrderAsTheGoodFileLeftIt()
+        MateriaPrimaDados()
+        ContagemMa("2280301|USI_1511|VL|1|NADA|3")
+
+        Dim docs As IsiDocComercial() = ImportaTodos(MateriaPrima())
+
+        Assert.True(Sucesso(docs(0).Res), docs(0).Res.Mensagem)
+        Assert.Equal("O Local < NADA > indicado na linha 2 do ficheiro de Contagens, não existe.", docs(1).Res.Mensagem)
+        Assert.Equal(4.0, Query("select quant from gc_lin where tpdocum = 'ENC'").Rows(0)(0))
+        Assert.Equal({mFicheiro & "_BAK", mFicheiroMau}, Ficheiros(mPasta))
+    End Sub
+
+    ''' <summary>
+    ''' Order ENC 1/1 for 3 PA (2 C1 and 0.5 C2 each, C2 in lots) and 2 PB (1 C1), and the count
+    ''' that serves all of it.
+    ''' </summary>
+    Private Function ProducaoDados() As IDataProvider
         Exec("insert into artigos (codigo, nome, preco, custoteo, lotes) values ('PA', 'Peça A', 0, 0, false), ('PB', 'Peça B', 0, 0, false), " &
              "('C1', 'Chapa', 3, 3, false), ('C2', 'Cola', 10, 10, true)")
         Exec("insert into codbarras (codbarras, artigo) values ('222', 'PA'), ('333', 'PB')")
@@ -80,10 +119,13 @@ Public Class CaltavoTests
              "('C2', 'NOVO', 'VN', 'W2', '2026-02-01', 50), ('C2', 'VELHO', 'VV', 'W2', '2026-01-01', 50)")
         Grava("ENC", 2, "C9", LinhaDe("PA", "W1", 3, 0), LinhaDe("PB", "W1", 2, 0))
         Contagem("222|L1||1|2T-08-01|3", "333|L2||1|2T-08-01|2")
-        Dim dp As IDataProvider = AbreNaPasta(Importer.CustumerProviders.CaltaVoEncProducao, "ExtraParam01=W1", "ExtraParam02=W2",
-                                              "ExtraParam03=EPA,1,PROD,S,N", "ExtraParam04=SCO,1,PROD,S,N")
+        Return AbreNaPasta(Importer.CustumerProviders.CaltaVoEncProducao, "ExtraParam01=W1", "ExtraParam02=W2",
+                           "ExtraParam03=EPA,1,PROD,S,N", "ExtraParam04=SCO,1,PROD,S,N")
+    End Function
 
-        Dim doc As IsiDocComercial = ImportaFicheiro(dp)
+    <Fact>
+    Public Sub Producao_MakesTheConsumptionAndTheEntryAndConvertsTheServedOrder()
+        Dim doc As IsiDocComercial = ImportaFicheiro(ProducaoDados())
 
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Dim consumo As DataTable = Query("select artigo, quant, armazem from gc_lin where tpdocum = 'SCO' order by numlinha")
@@ -97,6 +139,20 @@ Public Class CaltavoTests
         Assert.Equal(3.0, Query("select quantidade from caltavo_local_exist where artigo = 'PA' and armazem = 'W1'").Rows(0)(0))
         Assert.Equal(2, Query("select 1 from caltavo_local_movim where tpdoc = 'EPA' and quantidade > 0").Rows.Count)
         Assert.Equal({mFicheiro & "_BAK"}, Ficheiros(mPasta))
+    End Sub
+
+    <Fact>
+    Public Sub Producao_CancellingABadFileKeepsTheGoodFilesDocumentsAndConvertedOrder()
+        Dim dp As IDataProvider = ProducaoDados()
+        ContagemMa("222|L3||1|NADA|1")
+
+        Dim docs As IsiDocComercial() = ImportaTodos(dp)
+
+        Assert.True(Sucesso(docs(0).Res), docs(0).Res.Mensagem)
+        Assert.False(Sucesso(docs(1).Res))
+        Assert.Equal({"EPA", "SCO"}, Query("select tpdoc from gc_cab where tpdoc <> 'ENC' order by tpdoc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(-1, Query("select convertido from gc_cab where tpdoc = 'ENC'").Rows(0)(0))
+        Assert.Equal({mFicheiro & "_BAK", mFicheiroMau}, Ficheiros(mPasta))
     End Sub
 
 End Class

@@ -76,7 +76,8 @@ Public Class DTCaltavoEncMatPrima
     Dim mDocOriginalCpLiv As DataTable
 
     ''' <summary>
-    ''' Once set to True, DocumentoCancelarProcessamento adds quantities back to the original lines.
+    ''' True once the document being processed has taken its quantities from the original lines;
+    ''' then DocumentoCancelarProcessamento adds them back. DocumentoEmProcessamento clears it.
     ''' </summary>
     Dim mAlterouLinhasOriginal As Boolean = False
     Dim mSysLog As isiXGCOCore2017.Logger = Nothing
@@ -408,6 +409,9 @@ Public Class DTCaltavoEncMatPrima
     Public Function DocumentoEmProcessamento(id As String) As isiXGCOCore2017.Result Implements IDataProvider.DocumentoEmProcessamento
         Dim ret As New Result
         Dim d As DataRow = Nothing
+
+        ' Each document starts anew, so a cancel undoes only what its own document did.
+        mAlterouLinhasOriginal = False
 
         Try
             d = DocToImportFindById(id)

@@ -397,6 +397,10 @@ Public Class DTCaltavoEncProducao
         Dim cRet As New Result(Result.EnumResultType.Information)
         Dim myRow As DataRow = Nothing
 
+        ' Each document starts anew, so a cancel undoes only what its own document did.
+        mCinDoc = Nothing
+        mAlterouLinhasOriginal = False
+
         Try
             ' Procura o documento que está a ser processado e faz o rename do ficheiro
             myRow = DocToImportFindById(id)

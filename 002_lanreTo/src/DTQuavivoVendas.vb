@@ -421,6 +421,9 @@ Public Class DTQuavivoVendas
       Dim row As DataRow = Nothing
       Dim flnamesplit As String()
 
+      ' Each document starts anew, so only its own change to the order marks the order converted.
+      mAlterouLinhasOriginal = False
+
       Try
          row = DocToImportFindById(id)
          If Not IsNothing(row) Then
