@@ -468,6 +468,10 @@ Public Class DTQuavivoVendas
             Dim docOrig As IsiDocComKey = CustFile_GetDocOriginal(drow("FileName"))
             If docOrig.Tipo = Result.EnumResultType.Sucesso Then
                isiDoc.DocsOriginais.Add(docOrig)
+               ' The order is loaded before CustFile_LoadToIsiDoc copies its header values, and stays
+               ' loaded until DocumentoPosProcessar or DocumentoCancelarProcessamento releases it.
+               mDocCom = New DocumentoComercial(mApiXGCO)
+               mDocOriginal = mDocCom.Load(docOrig.TipoDocumento, docOrig.Numero, docOrig.Serie, docOrig.Ano, res)
             Else
                res.Tipo = Result.EnumResultType.Erro
                res.Mensagem = errDocOrigId & vbCrLf & docOrig.Mensagem
@@ -520,9 +524,7 @@ Public Class DTQuavivoVendas
       Try
          If Not IsNothing(doc) Then
             If doc.DocsOriginais.Count > 0 Then
-               mDocCom = New DocumentoComercial(mApiXGCO)
-               ' Only the first listed original document is used.
-               mDocOriginal = mDocCom.Load(doc.DocsOriginais(0).TipoDocumento, doc.DocsOriginais(0).Numero, doc.DocsOriginais(0).Serie, doc.DocsOriginais(0).Ano, res)
+               ' Only the first listed original document is used, as DocumentoParaImportar loaded it.
                If res.Tipo = Result.EnumResultType.Sucesso Then
                   doc.DocsOriginais(0).Data = mDocOriginal.cab.data
                   mDocOriginalLines = GcHlpDb.DocGcLinGenericGet(doc.DocsOriginais(0).TipoDocumento, doc.DocsOriginais(0).Numero, doc.DocsOriginais(0).Serie, doc.DocsOriginais(0).Ano)
@@ -553,44 +555,33 @@ Public Class DTQuavivoVendas
 
    Sub DocumentoImportar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoImportar
       Dim res As New Result(Result.EnumResultType.Sucesso, "")
-      Dim keyeq As IsiDocComKeyPar = Nothing
       Try
-         ' The header built from the file is overwritten here. The destination now comes from
-         ' mExtraParam02 and the third party from mExtraParam01.
-         keyeq = CustFile_DocACriar(mExtraParam02)
-         If IsNothing(keyeq) Then
-            res.Tipo = Result.EnumResultType.Erro
-            res.Mensagem = String.Format(errNoEqvParaDoc, isiDoc.Header.ExternalId)
-         Else
-            With isiDoc.Header
-               .TipoMovimento = "T"
-               .Terceiro = mExtraParam01
-               .TipoDocumento = keyeq.Destino.TipoDocumento
-               .Serie = keyeq.Destino.Serie
-               .Sector = keyeq.Destino.Sector
-               .Data = Format(Now(), "dd-MM-yyyy")
-               .TipoPreco = 6
-               .Moeda = "EUR"
-               .IVAIncluido = 0
-               .DataCarga = Format(Now(), "dd-MM-yyyy")
-               .DataDescarga = Format(Now(), "dd-MM-yyyy")
-               .Origem = NextOrigemDocumento.OrigemInternaVenda
-            End With
-            For Each lin As IsiDocComLine In isiDoc.Lines
-               lin.TipoDeLinha = 1
-               lin.UseDefaultDesconto = True
-               lin.UseDefaultDescricao = True
-               ' The unit price is kept from the line, where CustFile_ValidaLinhas put the
-               ' original order line's price. Discount, description, VAT and unit fall back to
-               ' defaults.
-               lin.UseDefaultPrecoUnitario = False
-               lin.UseDefaultTaxaIva = True
-               lin.UseDefaultUnidade = True
-            Next
-            ' mDocCom is created in DocumentoPreProcessar, so this fails with an exception when no
-            ' original document was loaded there.
-            res = mDocCom.InsertFromIsiDoc(isiDoc, mDocOriginalLines)
-         End If
+         ' The third party and the destination stay as CustFile_LoadToIsiDoc took them from the
+         ' file's A record and from the equivalence of its T record's type.
+         With isiDoc.Header
+            .TipoMovimento = "T"
+            .Data = Format(Now(), "dd-MM-yyyy")
+            .TipoPreco = 6
+            .Moeda = "EUR"
+            .IVAIncluido = 0
+            .DataCarga = Format(Now(), "dd-MM-yyyy")
+            .DataDescarga = Format(Now(), "dd-MM-yyyy")
+            .Origem = NextOrigemDocumento.OrigemInternaVenda
+         End With
+         For Each lin As IsiDocComLine In isiDoc.Lines
+            lin.TipoDeLinha = 1
+            lin.UseDefaultDesconto = True
+            lin.UseDefaultDescricao = True
+            ' The unit price is kept from the line, where CustFile_ValidaLinhas put the
+            ' original order line's price. Discount, description, VAT and unit fall back to
+            ' defaults.
+            lin.UseDefaultPrecoUnitario = False
+            lin.UseDefaultTaxaIva = True
+            lin.UseDefaultUnidade = True
+         Next
+         ' mDocCom is created in DocumentoParaImportar, so this fails with an exception when no
+         ' original document was loaded there.
+         res = mDocCom.InsertFromIsiDoc(isiDoc, mDocOriginalLines)
       Catch e As Exception
          res.Tipo = Result.EnumResultType.Erro
          res.Mensagem = "DTCaltavoEncMatPrima::DocumentoImportar Erro: " & e.Message
@@ -866,9 +857,8 @@ Public Class DTQuavivoVendas
                   .Origem = NextOrigemDocumento.OrigemInternaVenda
                   .NossoNoDocumento = 0
 
-                  ' The header is filled from the original document only when one is listed and
-                  ' mDocOriginal is already loaded. A listed original with mDocOriginal still
-                  ' Nothing gets neither this nor the customer defaults below.
+                  ' The header is filled from the original document, which DocumentoParaImportar
+                  ' loaded before this; without one listed, from the third party's record below.
                   If resdoc.DocsOriginais.Count > 0 Then
                      If Not IsNothing(mDocOriginal) Then
                         .CodigoPostalDescarga = mDocOriginal.Cab.CodigoPostalDescarga
