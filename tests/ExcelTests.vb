@@ -9,7 +9,7 @@ Public Class ExcelTests
 
     Public Sub New()
         Prepare()
-        Exec("insert into artigos (codigo, nome) values ('A1', 'Artigo 1'), ('A2', 'Artigo 2'), ('X1', 'Parafuso'), ('Y1', 'Porca')")
+        Exec("insert into artigos (codigo, nome) values ('A1', 'Artigo 1'), ('A2', 'Artigo 2'), ('X1', 'Parafuso'), ('Y1', 'Porca'), ('Z1', 'Anilha')")
         Exec("insert into refsfornecedor (fornecedor, referencia, artigo) values ('F1', 'REF-B', 'A2')")
         Exec("insert into series (tipodoc, serie) values ('VFA', 1), ('INV', 1), ('FT', 1), ('VFC', 1)")
         Exec("insert into clientes (codigo, nome, vendedor, ncontrib) values ('C1', 'Cliente 1', 'V1', '501')")
@@ -53,7 +53,7 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
-    Public Sub Pelletra_ImportsTheCountWithLotsAndTheirExpiry()
+    Public Sub Pelletra_ImportsTheCountWithLotsAndTheirExpiryAndArticlesWithout()
         Dim dp As IDataProvider = Abre(Importer.CustumerProviders.PelletraIAB, "DataSource=" & Livro("pelletra.xlsx"), "Book=Book",
             "ExtraParam01=Artigo", "ExtraParam02=Qtd", "ExtraParam03=Preco", "ExtraParam04=Armazem", "ExtraParam05=Lote",
             "ExtraParam06=LoteF", "ExtraParam07=Validade", "ExtraParam08=INV", "ExtraParam09=1", "ExtraParam10=ARM", "ExtraParam11=31-12-2026")
@@ -64,8 +64,9 @@ Public Class ExcelTests
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Assert.Equal(1, Query("select 1 from gc_cab where tpdoc = 'INV' and data = '2026-12-31' and terceiro = 'ARM' and sector = 'ARM'").Rows.Count)
         Dim lns As DataTable = Query("select l.artigo, l.armazem, l.quant, l.prunit, t.codlote, t.vosslote, t.datavalidade from gc_lin l " &
-                                     "join gc_lin_lotes t on t.tpdocum = l.tpdocum and t.nnumdoc = l.nnumdoc and t.numlinha = l.numlinha order by l.numlinha")
-        Assert.Equal({"X1 W1 5 2,5 L1 LF1 31-01-2027", "Y1 W1 3 7 LY1 LFY1 28-02-2027", "Y1 W2 4 7 LY2 LFY2 31-03-2027"},
+                                     "left join gc_lin_lotes t on t.tpdocum = l.tpdocum and t.nnumdoc = l.nnumdoc and t.numlinha = l.numlinha order by l.numlinha")
+        Assert.Equal({"X1 W1 5 2,5 L1 LF1 31-01-2027", "Y1 W1 3 7 LY1 LFY1 28-02-2027", "Y1 W2 4 7 LY2 LFY2 31-03-2027",
+                      "Y1 W3 2 7   ", "Z1 W1 6 1,5   "},
                      lns.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
     End Sub
 

@@ -32,12 +32,15 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub Create_GivesDTEmptyForAnUnknownValue_WhoseExtraParamsAcceptValues()
+    Public Sub Create_GivesDTEmptyForAnUnknownValue_WhoseExtraParamsAcceptValuesAndWhichLogs()
+        Prepare()
         Dim dp As IDataProvider = New Importer().Create(CType(13, Importer.CustumerProviders))
 
         Assert.IsType(Of DTEmpty)(dp)
         Exemplo.Program.Configura(dp, Enumerable.Range(1, 11).Select(Function(i) "ExtraParam" & i.ToString("00") & "=x").ToArray())
         Assert.Throws(Of NotImplementedException)(Function() dp.ExtraParam01)
+        dp.SysLog("Fornecedor de dados desconhecido.", isiXGCOCore2017.Logger.LogEntryType.Error)
+        Assert.Equal(1, Query("select 1 from sys_log where tipo = 'Error' and texto = 'Fornecedor de dados desconhecido.'").Rows.Count)
     End Sub
 
 End Class

@@ -360,9 +360,11 @@ Public Class DTEmpty
 
     ''' <summary>
     ''' The only member that does work: it forwards the text and entry type to the logger and passes
-    ''' True as the third argument.
+    ''' True as the third argument. The logger is made on GcHlpDb's connection string at the first
+    ''' entry, since ConnectionsOpen does not set one here.
     ''' </summary>
     Public Sub SysLog(texto As String, tipo As Logger.LogEntryType) Implements IDataProvider.SysLog
+        If IsNothing(mSysLog) Then mSysLog = New Logger(GcHlpDb.DbSysBuildConnectionString(), "Empty", "Sistema")
         mSysLog.WriteEntry(texto, tipo, True)
     End Sub
 End Class

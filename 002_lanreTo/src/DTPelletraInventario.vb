@@ -713,7 +713,7 @@ Public Class DTPelletraInventario
                                 .TaxaDesconto = 0
                                 .NossoLote = lnart(mExtraParam05).ToString
                                 .VossoLote = lnart(mExtraParam06).ToString
-                                .DataValidadeLote = Format(lnart(mExtraParam07), "yyyy-MM-dd")
+                                .DataValidadeLote = If(IsDBNull(lnart(mExtraParam07)), "", Format(lnart(mExtraParam07), "yyyy-MM-dd"))
                             End With
                             Lns.Add(ln)
                         End If
@@ -736,7 +736,7 @@ Public Class DTPelletraInventario
                         .TaxaDesconto = 0
                         .NossoLote = lnart(mExtraParam05).ToString
                         .VossoLote = lnart(mExtraParam06).ToString
-                        .DataValidadeLote = Format(lnart(mExtraParam07), "yyyy-MM-dd")
+                        .DataValidadeLote = If(IsDBNull(lnart(mExtraParam07)), "", Format(lnart(mExtraParam07), "yyyy-MM-dd"))
                     End With
                     Lns.Add(ln)
                 End If
