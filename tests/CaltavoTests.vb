@@ -43,14 +43,6 @@ Public Class CaltavoTests
         File.WriteAllText(Path.Combine(mPasta, mFicheiroMau), "Cod|N_Lote|V_Lote|Rolo|Local|Quant" & vbCrLf & linha & vbCrLf)
     End Sub
 
-    ''' <summary>Every listed file in one run, in name order, as the program imports them.</summary>
-    Private Function ImportaTodos(dp As IDataProvider) As IsiDocComercial()
-        Dim docs As IsiDocComercial() = dp.DocumentosParaImportar.Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("FileName"))) _
-            .Select(Function(r) Importa(dp, r("Id"))).ToArray()
-        dp.ConnectionsClose()
-        Return docs
-    End Function
-
     Private Function MateriaPrima() As IDataProvider
         Return AbreNaPasta(Importer.CustumerProviders.CaltaVoEncMateriaPrima, "ExtraParam01=F1", "ExtraParam02=GT,1,PROD,S,N")
     End Function

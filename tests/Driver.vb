@@ -17,4 +17,12 @@ Public Module Driver
         Return dp
     End Function
 
+    ''' <summary>Every listed document in one run, in file-name order, as the program imports them; then the close.</summary>
+    Public Function ImportaTodos(dp As IDataProvider) As IsiDocComercial()
+        Dim docs As IsiDocComercial() = dp.DocumentosParaImportar.Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("FileName"))) _
+            .Select(Function(r) Exemplo.Program.Importa(dp, r("Id"))).ToArray()
+        dp.ConnectionsClose()
+        Return docs
+    End Function
+
 End Module

@@ -33,12 +33,8 @@ Public Class QuavivoTests
     ''' ExtraParam02 the base third party.
     ''' </summary>
     Private Function ImportaTodos(tipo As Importer.CustumerProviders, baseTerceiro As String, equivalencia As String) As IsiDocComercial()
-        Dim dp As IDataProvider = Abre(tipo, "DataSource=" & mPasta, "InitialCatalog=*.TXT", "ExtraParam01=A0",
-                                       "ExtraParam02=" & baseTerceiro, "ExtraParam03=W9", "DocumentosEquivalencias=" & equivalencia)
-        Dim docs As IsiDocComercial() = dp.DocumentosParaImportar.Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("FileName"))) _
-            .Select(Function(r) Importa(dp, r("Id"))).ToArray()
-        dp.ConnectionsClose()
-        Return docs
+        Return Driver.ImportaTodos(Abre(tipo, "DataSource=" & mPasta, "InitialCatalog=*.TXT", "ExtraParam01=A0",
+                                        "ExtraParam02=" & baseTerceiro, "ExtraParam03=W9", "DocumentosEquivalencias=" & equivalencia))
     End Function
 
     ''' <summary>

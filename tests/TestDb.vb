@@ -93,10 +93,7 @@ Public Module TestDb
     Public Sub Exec(sql As String, ParamArray values As Object())
         Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())
             cn.Open()
-            Using cmd As New NpgsqlCommand(sql, cn)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
-                Next
+            Using cmd As NpgsqlCommand = Comando(cn, sql, values)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
@@ -106,14 +103,20 @@ Public Module TestDb
         Dim dt As New DataTable
         Using cn As New NpgsqlConnection(elveVo.GcHlpDb.DbSysBuildConnectionString())
             cn.Open()
-            Using cmd As New NpgsqlCommand(sql, cn)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
-                Next
+            Using cmd As NpgsqlCommand = Comando(cn, sql, values)
                 dt.Load(cmd.ExecuteReader())
             End Using
         End Using
         Return dt
+    End Function
+
+    ''' <summary>The command with values as the parameters @p0, @p1, ...; Nothing is NULL.</summary>
+    Private Function Comando(cn As NpgsqlConnection, sql As String, values As Object()) As NpgsqlCommand
+        Dim cmd As New NpgsqlCommand(sql, cn)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
+        Next
+        Return cmd
     End Function
 
 End Module
