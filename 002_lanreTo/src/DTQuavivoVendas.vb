@@ -1370,32 +1370,6 @@ Public Class DTQuavivoVendas
       Return eq
    End Function
 
-   Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
-      Dim data As IsiDocComKeyPar = Nothing
-      Dim sVal() As String
-
-      ' Expects exactly 5 comma fields: type, series, sector and the Finaliza and Imprime flags.
-      ' An empty series becomes 0. A wrong count throws instead of returning a result.
-      sVal = param.Split(",")
-      If sVal.Length <> 5 Then
-         Throw New Exception("Documento destino para Saída de Consumo, está mal definido.")
-      Else
-         data = New IsiDocComKeyPar
-
-         data.Destino.TipoDocumento = sVal(0).Trim
-         data.Destino.Serie = IIf(sVal(1).Trim = "", 0, sVal(1).Trim)
-         data.Destino.Sector = sVal(2).Trim
-         If sVal(3).Trim.ToUpper = "S" Then
-            data.Destino.Finaliza = True
-         End If
-         If sVal(4).Trim.ToUpper = "S" Then
-            data.Destino.Imprime = True
-         End If
-      End If
-
-      Return data
-   End Function
-
 #End Region
 
     Private Function DocToImportFindById(id As String) As DataRow
