@@ -202,7 +202,7 @@ Public Class DocumentoComercial
 
                 End If
 
-                If isidoc.Header.SaftAjustaTotais = True Then
+                If isidoc.Header.SaftAjustaTotais = True And mResult.Tipo = Result.EnumResultType.NoError Then
                     mResultAux = DocNxtAjustaTotais(docCom, isidoc)
                     mResult.Tipo = mResultAux.Tipo
                     mResult.Mensagem = mResultAux.Mensagem
