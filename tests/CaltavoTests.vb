@@ -147,4 +147,43 @@ Public Class CaltavoTests
         Assert.Equal({mFicheiro & "_BAK", mFicheiroMau}, Ficheiros(mPasta))
     End Sub
 
+    Private Function LinhasDaEncomenda() As Double()
+        Return Query("select quant from gc_lin where tpdocum = 'ENC' order by numlinha").Rows.Cast(Of DataRow).Select(Function(r) CDbl(r(0))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Producao_MoreThanTheOrderHoldsIsAnErrorAndNothingIsLeft()
+        Dim dp As IDataProvider = ProducaoDados()
+        Contagem("222|L1||1|2T-08-01|5")
+
+        Dim doc As IsiDocComercial = ImportaFicheiro(dp)
+
+        Assert.Equal("A quantidade 5 importada do artigo PA, é superior á quantidade 3 existente no documento ENC-1-1-" & Today.Year & ".", doc.Res.Mensagem)
+        Assert.Equal(1, Query("select 1 from gc_cab").Rows.Count)
+        Assert.Equal({3.0, 2.0}, LinhasDaEncomenda())
+        Assert.Equal({mFicheiro}, Ficheiros(mPasta))
+    End Sub
+
+    <Fact>
+    Public Sub Producao_CancelAfterPostProcessingGivesTheOrderBackAndReportsAFailedDelete()
+        Dim dp As IDataProvider = ProducaoDados()
+        Dim id As String = dp.DocumentosParaImportar.Rows(0)("Id")
+        dp.DocumentoEmProcessamento(id)
+        Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
+        dp.DocumentoPreProcessar(doc)
+        dp.DocumentoImportar(doc)
+        dp.DocumentoPosProcessar(doc)
+        Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
+
+        Dim res As isiXGCOCore2017.Result = Nothing
+        SemApagar("EPA", Sub() res = dp.DocumentoCancelarProcessamento(doc))
+        dp.ConnectionsClose()
+
+        Assert.False(Sucesso(res))
+        Assert.Contains("documento fechado", res.Mensagem)
+        Assert.Equal({"ENC", "EPA"}, Query("select tpdoc from gc_cab order by tpdoc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({3.0, 2.0}, LinhasDaEncomenda())
+        Assert.Equal(0, Query("select convertido from gc_cab where tpdoc = 'ENC'").Rows(0)(0))
+    End Sub
+
 End Class

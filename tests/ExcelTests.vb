@@ -92,20 +92,32 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub Daltanor_And_MeldenoControl_AMissingWorkbookIsAnError()
+        For Each tipo As Importer.CustumerProviders In {Importer.CustumerProviders.DaltanorEncFromPrimavera, Importer.CustumerProviders.MeldenoControl}
+            Dim dp As IDataProvider = Abre(tipo, "DataSource=" & Livro("nada.xlsx"))
+            Assert.Throws(Of FileNotFoundException)(Function() dp.DocumentosParaImportar)
+            dp.ConnectionsClose()
+        Next
+    End Sub
+
+    ''' <summary>The delivery VFC 101 of supplier 42 spans two rows of the sheet.</summary>
+    <Fact>
     Public Sub MeldenoControl_ImportsADeliveryWithTheCorrectionLineTheLotAndTheFreeFields()
         Exec("insert into artigos (codigo, nome) values ('AZ', 'Azeitona'), ('ACERTO', 'Acerto')")
         Dim dp As IDataProvider = Abre(Importer.CustumerProviders.MeldenoControl, "DataSource=" & Livro("meldeno.xlsx"),
                                        "ExtraParam01=VFC,1", "ExtraParam02=LAGAR", "ExtraParam03=ACERTO")
 
-        Dim doc As IsiDocComercial = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
+        Dim docs As IsiDocComercial() = (From r As DataRow In dp.DocumentosParaImportar.Rows Select Importa(dp, r("Id"))).ToArray()
         dp.ConnectionsClose()
 
+        Dim doc As IsiDocComercial = Assert.Single(docs)
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
         Assert.Equal(1, Query("select 1 from gc_cab where tpdoc = 'VFC' and nnumdoc = 101 and data = '2026-03-05' and terceiro = '00042' and sector = 'LAGAR'").Rows.Count)
         Dim lns As DataTable = Query("select artigo, armazem, unidade, quant, prunit from gc_lin where tpdocum = 'VFC' order by numlinha")
         Assert.Equal("AZ 001 KG 300 0,033", String.Join(" ", lns.Rows(0).ItemArray))
         Assert.Equal("ACERTO", lns.Rows(1)("artigo"))
         Assert.Equal(10.0, 300 * 0.033 + CDbl(lns.Rows(1)("prunit")), 6)
+        Assert.Equal("AZ 001 KG 100 0,05", String.Join(" ", lns.Rows(2).ItemArray))
         Assert.Equal(1, Query("select 1 from gc_lin_lotes where tpdocum = 'VFC' and numlinha = 1 and codlote = '0,3' and vosslote = '45,5' and quantidade = 300").Rows.Count)
         Assert.Equal(1, Query("select 1 from gc_cab_cplivres where tipodoc = 'VFC' and ndoc = 101 and cl01 = '0,3' and cl02 = '45,5'").Rows.Count)
     End Sub

@@ -166,4 +166,33 @@ Public Class GenericBusinessTests
         dp.ConnectionsClose()
     End Sub
 
+    ''' <summary>
+    ''' Each provider imports a batch into FT 1/1, then cancels it while the database refuses the
+    ''' delete: the failure is returned and the batch is not listed again.
+    ''' </summary>
+    <Fact>
+    Public Sub Vendas_And_Mobile_ACancelWhoseDeleteFailsKeepsTheBatchOut()
+        Exec("insert into tiposdoc (codigo, tpfstc) values ('FT', 0)")
+        Leitura("2026-03-15 10:00", "A1", 2, "dest_tpdoc", "FT", "dest_serie", 1)
+        For Each abre As Func(Of IDataProvider) In New Func(Of IDataProvider)() {AddressOf Vendas, AddressOf Mobile}
+            Dim dp As IDataProvider = abre()
+            Dim id As String = dp.DocumentosParaImportar.Rows(0)("Id")
+            dp.DocumentoEmProcessamento(id)
+            Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
+            dp.DocumentoPreProcessar(doc)
+            dp.DocumentoImportar(doc)
+            Assert.Equal(1L, doc.Header.NossoNoDocumento)
+
+            Dim res As Result = Nothing
+            SemApagar("FT", Sub() res = dp.DocumentoCancelarProcessamento(doc))
+
+            Assert.False(Sucesso(res))
+            Assert.Contains("documento fechado", res.Mensagem)
+            Assert.Equal(1, Estado())
+            Assert.Equal(0, dp.DocumentosParaImportar.Rows.Count)
+            dp.ConnectionsClose()
+            Exec("delete from gc_lin; delete from gc_cab; update leituras set estadoimportacao = 0")
+        Next
+    End Sub
+
 End Class

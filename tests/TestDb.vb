@@ -78,6 +78,17 @@ Public Module TestDb
             .UseDefaultDescricao = True, .UseDefaultTaxaIva = True, .UseDefaultUnidade = True}
     End Function
 
+    ''' <summary>Runs the action while the database refuses to delete documents of that type, as for a closed one.</summary>
+    Public Sub SemApagar(tipo As String, acao As Action)
+        Exec("create function recusa_apagar() returns trigger language plpgsql as $$ begin raise exception 'documento fechado'; end $$; " &
+             "create trigger recusa_apagar before delete on gc_cab for each row when (old.tpdoc = '" & tipo & "') execute function recusa_apagar()")
+        Try
+            acao()
+        Finally
+            Exec("drop function recusa_apagar() cascade")
+        End Try
+    End Sub
+
     ''' <summary>A new empty folder for a provider's files.</summary>
     Public Function Pasta() As String
         Dim p As String = Path.Combine(Path.GetTempPath(), "lanreTo-" & Guid.NewGuid().ToString("N"))

@@ -653,13 +653,11 @@ Public Class DTCaltavoEncMatPrima
 
                     'listar quantidade disponível para esse artigo
                     If quantPorAfectar > 0 Then
-                        Dim quantDisp As Double = 0
-                        For Each lineOrig In sel
-                            quantDisp += lineOrig("QUANT")
-                        Next
+                        ' What the original lines held for the article is what the loop above took.
+                        Dim quantDisp As Double = lin.QuantidadeOriginal - quantPorAfectar
 
                         ret.Tipo = Result.EnumResultType.Err
-                        ret.Mensagem = String.Format(errNoQntSuficiente, lin.Quantidade, lin.Artigo, quantDisp, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
+                        ret.Mensagem = String.Format(errNoQntSuficiente, lin.QuantidadeOriginal, lin.Artigo, quantDisp, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
                     End If
 
                 Next

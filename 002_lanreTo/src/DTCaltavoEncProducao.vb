@@ -790,13 +790,10 @@ Public Class DTCaltavoEncProducao
 
                     If QntOri > 0 Then
                         ' Não existe quantidade para satisfazer os artigos existentes no documento que falta converter.
-                        tot = 0
-
-                        For Each dr In drw
-                            tot += dr("QUANT")
-                        Next
+                        ' What the original lines held for the article is what the loop above took.
+                        tot = velvovoLin.QuantidadeOriginal - QntOri
                         cRet.Tipo = Result.EnumResultType.Erro
-                        cRet.Mensagem = String.Format(errNoQntSuficiente, velvovoLin.Quantidade, velvovoLin.Artigo, tot, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
+                        cRet.Mensagem = String.Format(errNoQntSuficiente, velvovoLin.QuantidadeOriginal, velvovoLin.Artigo, tot, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
                     End If
                 Next
 
@@ -853,6 +850,9 @@ Public Class DTCaltavoEncProducao
                     Call GcHlpDb.CaltaVoLocalExistQuantUpd(velvovoLin.Artigo, velvovoLin.NossoLote, velvovoLin.VossoLote, velvovoLin.CaltaVoLocal, velvovoLin.CaltaVoRolo, velvovoLin.Armazem, velvovoLin.QuantidadeOriginal)
                     Call GcHlpDb.CaltaVoLocalMovimIns(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano, velvovoLin.NumeroDaLinhaIns, velvovoLin.Artigo, velvovoLin.NossoLote, velvovoLin.VossoLote, velvovoLin.CaltaVoLocal, velvovoLin.CaltaVoRolo, velvovoLin.QuantidadeOriginal)
                 Next
+            Else
+                velvovoDoc.Res.Tipo = cRet.Tipo
+                velvovoDoc.Res.Mensagem = cRet.Mensagem
             End If
 
         Catch ex As Exception
@@ -866,9 +866,9 @@ Public Class DTCaltavoEncProducao
     End Sub
 
     ''' <summary>
-    ''' Undoes an import. It deletes the entry document, then the consumption document, resets the
-    ''' converted mark, releases the original and renames the file back from "_PROC" so the next
-    ''' listing finds it again.
+    ''' Undoes an import. It deletes the entry document, then the consumption document, gives the
+    ''' original's lines back what post-processing took and resets the converted mark, releases the
+    ''' original and renames the file back from "_PROC" so the next listing finds it again.
     ''' </summary>
     Public Function DocumentoCancelarProcessamento(velvovoDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim myResult As Result = New Result()
@@ -888,12 +888,28 @@ Public Class DTCaltavoEncProducao
             If Not IsNothing(mCinDoc) Then
                 If mCinDoc.Header.NossoNoDocumento <> Nothing Then
                     With mCinDoc.Header
-                        myResult = mDocCom.Delete(.TipoDocumento, .NossoNoDocumento, .Serie, .Ano)
+                        ' A failed delete of the entry document above stays the result.
+                        Dim cinResult As Result = mDocCom.Delete(.TipoDocumento, .NossoNoDocumento, .Serie, .Ano)
+                        If myResult.Tipo = Result.EnumResultType.Information Then myResult = cinResult
                     End With
                 End If
             End If
 
             If mAlterouLinhasOriginal Then
+                ' The quantities that DocumentoPosProcessar took from the original's lines go back,
+                ' each line up to its QTDORIG.
+                Dim dt As DataTable = GcHlpDb.DocGcLinGenericGet(velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
+                For Each velvovoLin As IsiDocComLine In velvovoDoc.Lines
+                    Dim QntOri As Double = velvovoLin.QuantidadeOriginal
+                    For Each dr As DataRow In dt.Select("ARTIGO='" & velvovoLin.Artigo & "' ")
+                        Dim devolve As Double = Math.Min(QntOri, dr("QTDORIG") - dr("QUANT"))
+                        If devolve > 0 Then
+                            dr("QUANT") += devolve
+                            QntOri -= devolve
+                            GcHlpDb.DocGcLinQuantUpd(CStr(dr("TPDOCUM")), dr("NNUMDOC"), CInt(dr("SERIE")), CInt(dr("ANO")), CInt(dr("NUMLINHA")), CDbl(dr("QUANT")))
+                        End If
+                    Next
+                Next
                 GcHlpDb.DocGcCabConvertidoUpd(velvovoDoc.DocsOriginais(0).TipoDocumento,
                                                   velvovoDoc.DocsOriginais(0).Numero,
                                                   velvovoDoc.DocsOriginais(0).Serie,

@@ -197,8 +197,7 @@ Public Class DTDaltanorEncFromPrimavera
             Dim dv As DataView
             ' Each read of this property rebuilds both the document list and the spreadsheet
             ' table and numbers IDs from 1 again, so an ID only refers to the most recent
-            ' read. Any failure while reading is swallowed, and the list comes back empty or
-            ' partly filled.
+            ' read. A failure while reading reaches the caller, not an empty or partial list.
             mDocToImport = BuildDocumentsList()
             Try
                 Dim xls As New XclDataReader
@@ -232,6 +231,7 @@ Public Class DTDaltanorEncFromPrimavera
                     Next
                 End If
             Catch ex As Exception
+                Throw
             End Try
             Return mDocToImport
         End Get

@@ -452,7 +452,7 @@ Public Class DTDraroFen
             xmlProcFile.XmlResolver = Nothing
             ' This reads the "_PROC" name, so DocumentoEmProcessamento must already have renamed
             ' the file for this id. The plain name is no longer on disk at this point.
-            xmlProcFile.Load(drDocToImp("Filename") & "_PROC")
+            If res.Tipo = Result.EnumResultType.Sucesso Then xmlProcFile.Load(drDocToImp("Filename") & "_PROC")
 
             'Cabecalho
             If res.Tipo = Result.EnumResultType.Sucesso Then res = CustFile_GetHeader(xmlProcFile, doc.Header)
@@ -1072,7 +1072,7 @@ Public Class DTDraroFen
                         lin.Armazem = mExtraParam03
                         lin.Artigo = strPostalAddress
                         lin.Descricao = drSrv("ItemKind")
-                        If Not (d.Header.DocReference Is Nothing) Or
+                        If Not (d.Header.DocReference Is Nothing) And
                             d.Header.DocReference <> "" Then
                             d.Header.Reason = drSrv("ItemName").ToString
                             d.Header.Observacoes = drSrv("ItemName").ToString

@@ -629,16 +629,16 @@ Public Class DTGenericVendasBusiness
             End If
 
             'Apagar Campos Livres
-            If Not IsNothing(mDocOriginalCpLiv) AndAlso mDocOriginalCpLiv.Rows.Count > 0 Then
+            If resultado.Tipo = Result.EnumResultType.Exito AndAlso Not IsNothing(mDocOriginalCpLiv) AndAlso mDocOriginalCpLiv.Rows.Count > 0 Then
                 resultado = DocGcCabCpLivresDel(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano)
             End If
 
             rDoc = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(rDoc) Then
                 ' Resetting the state to Importar makes the reading appear again in
-                ' DocumentosParaImportar. Each step overwrites resultado, so the caller sees
-                ' the result of this step, not of the delete.
-                resultado = GenericBusinessLeiturasEstadoSet(rDoc.Item("Terminal"), rDoc.Item("Datasync"), EstadoLeitura.Importar)
+                ' DocumentosParaImportar. A document that could not be deleted keeps its reading
+                ' out of the list, and the caller sees that failure.
+                If resultado.Tipo = Result.EnumResultType.Exito Then resultado = GenericBusinessLeiturasEstadoSet(rDoc.Item("Terminal"), rDoc.Item("Datasync"), EstadoLeitura.Importar)
             Else
                 resultado.Tipo = Result.EnumResultType.Warning
                 resultado.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
@@ -777,10 +777,9 @@ Public Class DTGenericVendasBusiness
                                 .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
                                 If mDocOriginal.Cab.DataCarga = "" Then
                                     ' With no load date on the original, loading is set to
-                                    ' today with a time 30 minutes from now. For example,
-                                    ' 14:50 gives "15:20". At 23:45 the time becomes "00:15"
-                                    ' while the date stays today's.
-                                    .DataCarga = Date.Now().ToString("dd-MM-yyyy")
+                                    ' 30 minutes from now. For example, 14:50 gives "15:20".
+                                    ' At 23:45 it gives "00:15" on tomorrow's date.
+                                    .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
                                     .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                                 Else
                                     .DataCarga = mDocOriginal.Cab.DataCarga
@@ -830,7 +829,7 @@ Public Class DTGenericVendasBusiness
 
                                 End If
                             End If
-                            .DataCarga = Date.Now().ToString("dd-MM-yyyy")
+                            .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
                             .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                             ' These fixed values apply only when there is no original
                             ' document. With one, they come from the original's header.
@@ -1007,17 +1006,20 @@ Public Class DTGenericVendasBusiness
     Private Function LibertarEstruturasEntreDocumentos() As isiXGCOCore2017.Result
         Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
         ' This is called after each document, on success and on cancel. The tables are cleared
-        ' and disposed but the fields still reference them.
+        ' and disposed and the fields emptied, so the next document starts without them.
         If Not IsNothing(mDocOriginal) Then
             mDocCom.Release(mDocOriginal)
+            mDocOriginal = Nothing
         End If
         If Not IsNothing(mDocOriginalCpLiv) Then
             mDocOriginalCpLiv.Clear()
             mDocOriginalCpLiv.Dispose()
+            mDocOriginalCpLiv = Nothing
         End If
         If Not IsNothing(mDocOriginalLines) Then
             mDocOriginalLines.Clear()
             mDocOriginalLines.Dispose()
+            mDocOriginalLines = Nothing
         End If
         Return resultado
     End Function

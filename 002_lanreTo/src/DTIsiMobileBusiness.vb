@@ -610,7 +610,8 @@ Public Class DTIsiMobileBusiness
     ''' <summary>
     ''' Undoes a partial import in this order: delete the created document, delete the
     ''' extra-field row copied from the original, then put the batch back to the aprovada state
-    ''' so it can be picked up again. res is overwritten by each step, so the returned value
+    ''' so it can be picked up again. A document that could not be deleted keeps its extra fields
+    ''' and its batch out of the list, and that failure is returned; otherwise the returned value
     ''' reports the last step that ran.
     ''' </summary>
     Public Function DocumentoCancelarProcessamento(isiDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
@@ -629,7 +630,7 @@ Public Class DTIsiMobileBusiness
 
             ' An extra-field row exists for the new document only when the original had one,
             ' because DocumentoPosProcessar copies it only in that case.
-            If Not IsNothing(mDocOriginalCpLiv) Then
+            If Not IsNothing(mDocOriginalCpLiv) And res.Tipo = Result.EnumResultType.sucesso Then
                 If mDocOriginalCpLiv.Rows.Count > 0 Then
                     res = GcHlpDb.DocGcCabCpLivresDel(isiDoc.Header.TipoDocumento, isiDoc.Header.NossoNoDocumento, isiDoc.Header.Serie, isiDoc.Header.Ano)
                 End If
@@ -638,7 +639,7 @@ Public Class DTIsiMobileBusiness
             drDoc = DocToImportFindById(isiDoc.Header.ExternalId)
 
             If Not IsNothing(drDoc) Then
-                res = GcHlpDb.GenericBusinessLeiturasEstadoSet(drDoc("Terminal"), drDoc("Datasync"), GcHlpDb.EstadoLeitura.aprovada)
+                If res.Tipo = Result.EnumResultType.sucesso Then res = GcHlpDb.GenericBusinessLeiturasEstadoSet(drDoc("Terminal"), drDoc("Datasync"), GcHlpDb.EstadoLeitura.aprovada)
             Else
                 res.Tipo = Result.EnumResultType.erro
                 res.Mensagem = String.Format(errDocIdInvalido, isiDoc.Header.ExternalId)
@@ -750,10 +751,9 @@ Public Class DTIsiMobileBusiness
                         .Vendedor = mDocOriginal.Cab.Vendedor
                         .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
                         If mDocOriginal.Cab.DataCarga = "" Then
-                            .DataCarga = DateTime.Now.ToString("dd-MM-yyyy")
-                            ' The load time is the current time plus 30 minutes, while the
-                            ' date stays today's. At 23:45 this gives 00:15 on the same
-                            ' DataCarga.
+                            .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
+                            ' The load moment is the current time plus 30 minutes. At 23:45
+                            ' this gives 00:15 on tomorrow's DataCarga.
                             .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                         Else
                             .DataCarga = mDocOriginal.Cab.DataCarga
@@ -790,7 +790,7 @@ Public Class DTIsiMobileBusiness
                             .NumeroContribuinte = dr.Item("NCONTRIB")
                         End If
                     End If
-                    .DataCarga = DateTime.Now.ToString("dd-MM-yyyy")
+                    .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
                     .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                     .TipoPreco = 6
                     .Moeda = "EUR"
@@ -1013,15 +1013,18 @@ Public Class DTIsiMobileBusiness
 
         If Not IsNothing(mDocOriginal) Then
             mDocCom.Release(mDocOriginal)
+            mDocOriginal = Nothing
         End If
         If Not IsNothing(mDocOriginalCpLiv) Then
             mDocOriginalCpLiv.Clear()
             mDocOriginalCpLiv.Dispose()
+            mDocOriginalCpLiv = Nothing
         End If
 
         If Not IsNothing(mDocOriginalLines) Then
             mDocOriginalLines.Clear()
             mDocOriginalLines.Dispose()
+            mDocOriginalLines = Nothing
         End If
 
         Return res

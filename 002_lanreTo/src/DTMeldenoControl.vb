@@ -178,7 +178,8 @@ Public Class DTMeldenoControl
     End Property
     ''' <summary>
     ''' Each read rebuilds the list and reloads the spreadsheet into mXlsToImport. Reading this
-    ''' property therefore resets the data that the later document calls filter on.
+    ''' property therefore resets the data that the later document calls filter on. A failure
+    ''' while reading reaches the caller.
     ''' </summary>
     ReadOnly Property DocumentosParaImportar As DataTable Implements IDataProvider.DocumentosParaImportar
         Get
@@ -195,9 +196,9 @@ Public Class DTMeldenoControl
                     ' Sorting before numbering gives IDs in date and document order.
                     xDv.Sort = "Data, [No# Docum#]"
                     mXlsToImport = xDv.ToTable
-                    ' One list entry is made per spreadsheet row, so a delivery spread over
-                    ' several rows is listed once for each row. IDs start at 1.
-                    For Each xRow As DataRow In mXlsToImport.Rows
+                    ' One list entry is made per supplier and document, so a delivery spread
+                    ' over several rows is listed once. IDs start at 1.
+                    For Each xRow As DataRow In xDv.ToTable(True, "Fornecedor", "No# Docum#").Rows
                         Dim xNewRow As DataRow = mDocToImport.NewRow
                         xNewRow("ID") = xId
                         xNewRow("DocOrNumero") = xRow("No# Docum#").ToString
@@ -208,7 +209,7 @@ Public Class DTMeldenoControl
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
             Return mDocToImport
         End Get

@@ -635,17 +635,14 @@ Public Class DTQuavivoVendas
                   End If
                Next
                ' Quantity is left over only when the original has less open quantity than was
-               ' imported. qntdisp is summed after the decrements above, so it reports what
-               ' remains in memory. With rows of 5 and 10 and an import of 20 it reports 0.
+               ' imported. qntdisp is what the loop above took. With rows of 5 and 10 and an
+               ' import of 20 it reports 15.
                If quantimp > 0 Then
-                  Dim qntdisp As Double = 0
-                  For Each drow In dlist
-                     qntdisp += drow("QUANT")
-                  Next
+                  Dim qntdisp As Double = lisi.QuantidadeOriginal - quantimp
                   res.Tipo = Result.EnumResultType.Erro
                   ' Every failing line overwrites the message, so only the last shortage is
                   ' reported. The loop still runs to the end.
-                  res.Mensagem = String.Format(errNoQntSuficiente, lisi.Quantidade, lisi.Artigo, qntdisp, isiDoc.DocsOriginais(0).TipoDocumento, isiDoc.DocsOriginais(0).Numero, isiDoc.DocsOriginais(0).Serie, isiDoc.DocsOriginais(0).Ano)
+                  res.Mensagem = String.Format(errNoQntSuficiente, lisi.QuantidadeOriginal, lisi.Artigo, qntdisp, isiDoc.DocsOriginais(0).TipoDocumento, isiDoc.DocsOriginais(0).Numero, isiDoc.DocsOriginais(0).Serie, isiDoc.DocsOriginais(0).Ano)
                End If
             Next
             ' The original's lines are written back only when every imported line fit. On any
@@ -876,10 +873,10 @@ Public Class DTQuavivoVendas
                         .DescontoCabecalho = mDocOriginal.Cab.DescontoCabecalho
                         .Vendedor = mDocOriginal.Cab.Vendedor
                         .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
-                        ' When the original has no load date, loading is set to today and to 30
-                        ' minutes from now.
+                        ' When the original has no load date, loading is set to 30 minutes from
+                        ' now.
                         If mDocOriginal.Cab.DataCarga = "" Then
-                           .DataCarga = Now.ToString("dd-MM-yyyy")
+                           .DataCarga = DateAdd("n", 30, Now()).ToString("dd-MM-yyyy")
                            .HoraCarga = Format(DateAdd("n", 30, Now()), "HH:mm")
                         Else
                            .DataCarga = mDocOriginal.Cab.DataCarga
@@ -931,7 +928,7 @@ Public Class DTQuavivoVendas
                         End If
                      End If
 
-                     .DataCarga = Now.ToString("dd-MM-yyyy")
+                     .DataCarga = DateAdd("n", 30, Now()).ToString("dd-MM-yyyy")
                      .HoraCarga = Format(DateAdd("n", 30, Now()), "HH:mm")
                      .TipoPreco = 6
                      .Moeda = "EUR"

@@ -530,10 +530,10 @@ Public Class DTRSTaltevikCompras
                 ' Attention to details
                 For Each isiLin As IsiDocComLine In isiDoc.Lines
                     ' This loop also covers the leading comment line and overrides flags set in
-                    ' CustFile_GetLines. Discount and price are always taken from the line, and
-                    ' VAT and unit always come from defaults.
+                    ' CustFile_GetLines. Price is always taken from the line, discount too unless
+                    ' no discount column is set, and VAT and unit always come from defaults.
                     isiLin.TipoDeLinha = 1
-                    isiLin.UseDefaultDesconto = False
+                    isiLin.UseDefaultDesconto = mExtraParam05 = ""
                     isiLin.UseDefaultPrecoUnitario = False
                     isiLin.UseDefaultTaxaIva = True
                     isiLin.UseDefaultUnidade = True
@@ -779,9 +779,8 @@ Public Class DTRSTaltevikCompras
                         End If
                         .UseDefaultPrecoUnitario = False
                         .Quantidade = fQnt
-                        ' With no discount column the rate is 0 and the default flag is set here,
-                        ' but DocumentoImportar later sets UseDefaultDesconto to False on every
-                        ' line.
+                        ' With no discount column the rate is 0 and the article's default
+                        ' discount is used, as DocumentoImportar sets it again on every line.
                         If mExtraParam05 = "" Then
                             .TaxaDesconto = 0
                             .UseDefaultDesconto = True

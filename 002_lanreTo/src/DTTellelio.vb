@@ -741,9 +741,9 @@ Public Class DTTellelio
                         .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
                         'Se a Carga estiver vazia usar a data actual 
                         If mDocOriginal.Cab.DataCarga = "" Then
-                            .DataCarga = Date.Now.ToString("dd-MM-yyyy")
-                            ' When the original has no load date, today is used and the load time
-                            ' is now plus 30 minutes.
+                            .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
+                            ' When the original has no load date, the load moment is now plus 30
+                            ' minutes.
                             .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                         Else
                             .DataCarga = mDocOriginal.Cab.DataCarga
@@ -1175,13 +1175,16 @@ Public Class DTTellelio
     Private Function LibertarEstruturasEntreDocumentos() As Result
         Dim r As New Result(Result.EnumResultType.Ok)
         If Not IsNothing(mDocOriginal) Then mDocCom.Release(mDocOriginal)
+        mDocOriginal = Nothing
         If Not IsNothing(mDocOriginalCpLiv) Then
             mDocOriginalCpLiv.Clear()
             mDocOriginalCpLiv.Dispose()
+            mDocOriginalCpLiv = Nothing
         End If
         If Not IsNothing(mDocOriginalLines) Then
             mDocOriginalLines.Clear()
             mDocOriginalLines.Dispose()
+            mDocOriginalLines = Nothing
         End If
         Return r
     End Function
