@@ -611,7 +611,7 @@ Public Class DTQuavivoVendas
                ' 8, the first row drops to 0 and the second to 7. Rows already reduced by an
                ' earlier imported line of the same article keep their reduced value, because
                ' dtGcLin is shared by the whole loop.
-               dlist = dtGcLin.Select("ARTIGO='" & lisi.Artigo & "' ")
+               dlist = dtGcLin.Select("ARTIGO='" & Replace(lisi.Artigo, "'", "''") & "' ")
                For Each drow In dlist
                   If quantimp > 0 Then
                      If drow("QUANT") > 0 Then
@@ -1304,7 +1304,7 @@ Public Class DTQuavivoVendas
                                     vbCrLf & String.Format(errNaoComposto, artLin.Artigo, artLin.LinhaDeContagem))
             End If
 
-            dlist = mDocOriginalLines.Select("ARTIGO='" + artLin.Artigo + "'")
+            dlist = mDocOriginalLines.Select("ARTIGO='" + Replace(artLin.Artigo, "'", "''") + "'")
             If dlist.Count = 0 Then
                resp.Tipo = Result.EnumResultType.Erro
                resp.Mensagem &= IIf(resp.Mensagem.Length = 0, _

@@ -408,7 +408,7 @@ Public Class DTTellelio
         Dim row As DataRow = Nothing
         Try
             row = DocToImportFindById(id)
-            ' A missing id sets an error result; the header lines that follow read from the row.
+            ' A missing id sets an error result; only a found row fills the header.
             If IsNothing(row) Then
                 'Erro!
                 r.Tipo = Result.EnumResultType.Erro
@@ -416,8 +416,10 @@ Public Class DTTellelio
             End If
             'Construir o cabeçalho -> extrair do Documento Original
             isiDoc.Header.ExternalId = id
-            isiDoc.Header.Data = row.Item("DataSync").ToString.Substring(0, 10)
-            isiDoc.Header.NossoNoDocumento = row.Item("DocOrNumero")
+            If r.Tipo = Result.EnumResultType.Ok Then
+                isiDoc.Header.Data = row.Item("DataSync").ToString.Substring(0, 10)
+                isiDoc.Header.NossoNoDocumento = row.Item("DocOrNumero")
+            End If
             'Construir as linhas
             If r.Tipo = Result.EnumResultType.Ok Then
                 r = CustFile_GetLines(row.Item("DocOrTipo").ToString, row.Item("DocOrSerie").ToString, row.Item("DocOrNumero").ToString, row.Item("DescontoLinhas").ToString, isiDoc)
