@@ -167,11 +167,7 @@ Public Class CaltavoTests
     <Fact>
     Public Sub Producao_CancelAfterPostProcessingGivesTheOrderBackAndReportsAFailedDelete()
         Dim dp As IDataProvider = ProducaoDados()
-        Dim id As String = dp.DocumentosParaImportar.Rows(0)("Id")
-        dp.DocumentoEmProcessamento(id)
-        Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
-        dp.DocumentoPreProcessar(doc)
-        dp.DocumentoImportar(doc)
+        Dim doc As IsiDocComercial = AteImportar(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
         dp.DocumentoPosProcessar(doc)
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
 

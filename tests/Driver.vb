@@ -25,4 +25,13 @@ Public Module Driver
         Return docs
     End Function
 
+    ''' <summary>The program's steps for one listed document up to DocumentoImportar, leaving the rest to the test.</summary>
+    Public Function AteImportar(dp As IDataProvider, id As String) As IsiDocComercial
+        dp.DocumentoEmProcessamento(id)
+        Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
+        dp.DocumentoPreProcessar(doc)
+        dp.DocumentoImportar(doc)
+        Return doc
+    End Function
+
 End Module

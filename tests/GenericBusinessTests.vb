@@ -176,11 +176,7 @@ Public Class GenericBusinessTests
         Leitura("2026-03-15 10:00", "A1", 2, "dest_tpdoc", "FT", "dest_serie", 1)
         For Each abre As Func(Of IDataProvider) In New Func(Of IDataProvider)() {AddressOf Vendas, AddressOf Mobile}
             Dim dp As IDataProvider = abre()
-            Dim id As String = dp.DocumentosParaImportar.Rows(0)("Id")
-            dp.DocumentoEmProcessamento(id)
-            Dim doc As IsiDocComercial = dp.DocumentoParaImportar(id)
-            dp.DocumentoPreProcessar(doc)
-            dp.DocumentoImportar(doc)
+            Dim doc As IsiDocComercial = AteImportar(dp, dp.DocumentosParaImportar.Rows(0)("Id"))
             Assert.Equal(1L, doc.Header.NossoNoDocumento)
 
             Dim res As Result = Nothing
