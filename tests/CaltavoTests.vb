@@ -172,7 +172,7 @@ Public Class CaltavoTests
         Assert.True(Sucesso(doc.Res), doc.Res.Mensagem)
 
         Dim res As isiXGCOCore2017.Result = Nothing
-        SemApagar("EPA", Sub() res = dp.DocumentoCancelarProcessamento(doc))
+        Recusa("delete", "EPA", Sub() res = dp.DocumentoCancelarProcessamento(doc))
         dp.ConnectionsClose()
 
         Assert.False(Sucesso(res))

@@ -168,7 +168,8 @@ Public Class GenericBusinessTests
 
     ''' <summary>
     ''' Each provider imports a batch into FT 1/1, then cancels it while the database refuses the
-    ''' delete: the failure is returned and the batch is not listed again.
+    ''' delete: the failure is returned and the batch is not listed again. A batch whose document
+    ''' could not be saved is listed again after its cancel, whose delete finds no document.
     ''' </summary>
     <Fact>
     Public Sub Vendas_And_Mobile_ACancelWhoseDeleteFailsKeepsTheBatchOut()
@@ -180,14 +181,19 @@ Public Class GenericBusinessTests
             Assert.Equal(1L, doc.Header.NossoNoDocumento)
 
             Dim res As Result = Nothing
-            SemApagar("FT", Sub() res = dp.DocumentoCancelarProcessamento(doc))
+            Recusa("delete", "FT", Sub() res = dp.DocumentoCancelarProcessamento(doc))
 
             Assert.False(Sucesso(res))
             Assert.Contains("documento fechado", res.Mensagem)
             Assert.Equal(1, Estado())
             Assert.Equal(0, dp.DocumentosParaImportar.Rows.Count)
-            dp.ConnectionsClose()
             Exec("delete from gc_lin; delete from gc_cab; update leituras set estadoimportacao = 0")
+
+            Recusa("insert", "FT", Sub() doc = Importa(dp, dp.DocumentosParaImportar.Rows(0)("Id")))
+
+            Assert.Contains("documento fechado", doc.Res.Mensagem)
+            Assert.Equal(0, Estado())
+            dp.ConnectionsClose()
         Next
     End Sub
 

@@ -78,14 +78,15 @@ Public Module TestDb
             .UseDefaultDescricao = True, .UseDefaultTaxaIva = True, .UseDefaultUnidade = True}
     End Function
 
-    ''' <summary>Runs the action while the database refuses to delete documents of that type, as for a closed one.</summary>
-    Public Sub SemApagar(tipo As String, acao As Action)
-        Exec("create function recusa_apagar() returns trigger language plpgsql as $$ begin raise exception 'documento fechado'; end $$; " &
-             "create trigger recusa_apagar before delete on gc_cab for each row when (old.tpdoc = '" & tipo & "') execute function recusa_apagar()")
+    ''' <summary>Runs the action while the database refuses to delete (or insert) documents of that type, as for a closed one.</summary>
+    Public Sub Recusa(operacao As String, tipo As String, acao As Action)
+        Exec("create function recusa() returns trigger language plpgsql as $$ begin raise exception 'documento fechado'; end $$; " &
+             "create trigger recusa before " & operacao & " on gc_cab for each row when (" & If(operacao = "delete", "old", "new") &
+             ".tpdoc = '" & tipo & "') execute function recusa()")
         Try
             acao()
         Finally
-            Exec("drop function recusa_apagar() cascade")
+            Exec("drop function recusa() cascade")
         End Try
     End Sub
 

@@ -636,9 +636,9 @@ Public Class DTGenericVendasBusiness
             rDoc = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(rDoc) Then
                 ' Resetting the state to Importar makes the reading appear again in
-                ' DocumentosParaImportar. A document that could not be deleted keeps its reading
-                ' out of the list, and the caller sees that failure.
-                If resultado.Tipo = Result.EnumResultType.Exito Then resultado = GenericBusinessLeiturasEstadoSet(rDoc.Item("Terminal"), rDoc.Item("Datasync"), EstadoLeitura.Importar)
+                ' DocumentosParaImportar. A document that was made and could not be deleted keeps
+                ' its reading out of the list, and the caller sees that failure.
+                If resultado.Tipo = Result.EnumResultType.Exito Or Not velvovoDoc.Header.CriouDocumento Then resultado = GenericBusinessLeiturasEstadoSet(rDoc.Item("Terminal"), rDoc.Item("Datasync"), EstadoLeitura.Importar)
             Else
                 resultado.Tipo = Result.EnumResultType.Warning
                 resultado.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)

@@ -610,9 +610,9 @@ Public Class DTIsiMobileBusiness
     ''' <summary>
     ''' Undoes a partial import in this order: delete the created document, delete the
     ''' extra-field row copied from the original, then put the batch back to the aprovada state
-    ''' so it can be picked up again. A document that could not be deleted keeps its extra fields
-    ''' and its batch out of the list, and that failure is returned; otherwise the returned value
-    ''' reports the last step that ran.
+    ''' so it can be picked up again. A document that was made and could not be deleted keeps its
+    ''' extra fields and its batch out of the list, and that failure is returned; otherwise the
+    ''' returned value reports the last step that ran.
     ''' </summary>
     Public Function DocumentoCancelarProcessamento(isiDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim res As Result = New Result(Result.EnumResultType.sucesso, "")
@@ -639,7 +639,7 @@ Public Class DTIsiMobileBusiness
             drDoc = DocToImportFindById(isiDoc.Header.ExternalId)
 
             If Not IsNothing(drDoc) Then
-                If res.Tipo = Result.EnumResultType.sucesso Then res = GcHlpDb.GenericBusinessLeiturasEstadoSet(drDoc("Terminal"), drDoc("Datasync"), GcHlpDb.EstadoLeitura.aprovada)
+                If res.Tipo = Result.EnumResultType.sucesso Or Not isiDoc.Header.CriouDocumento Then res = GcHlpDb.GenericBusinessLeiturasEstadoSet(drDoc("Terminal"), drDoc("Datasync"), GcHlpDb.EstadoLeitura.aprovada)
             Else
                 res.Tipo = Result.EnumResultType.erro
                 res.Mensagem = String.Format(errDocIdInvalido, isiDoc.Header.ExternalId)
