@@ -14,7 +14,6 @@ Public Class DocumentoComercial
         Dim mResult As New Result(Result.EnumResultType.NoError, String.Empty)
         Dim mResultAux As New Result(Result.EnumResultType.NoError, String.Empty)
         Dim docCom As Object = Nothing
-        Dim docComLin As Object = Nothing
         Dim docLin As IsiDocComLine = Nothing
         Dim strDocOriginal As String = String.Empty
         Dim criandoDoc As Boolean = False
@@ -78,7 +77,7 @@ Public Class DocumentoComercial
                         docCom.cab.DtPrestacao = IIf(IsNothing(.DTPRESTACAO), "", .DTPRESTACAO)
                         docCom.Origem = .Origem
 
-                        Dim nxtvalida As Int64 = docCom.Validar
+                        docCom.Validar()
 
                     End With
                     ' Series with ORIGEM "1" get Finalizado when externally numbered and
@@ -131,7 +130,6 @@ Public Class DocumentoComercial
 
                 Dim lastArtCod As String = String.Empty
                 Dim lastArtArm As String = String.Empty
-                Dim lastArtNumOr As Integer = 0
                 Dim iNxtNumLin As Integer = 0
                 'Inserro as linhas e agrupo linhas com o mesmo artigo no mesmo armazem
                 Dim idxLn As Integer = 0
@@ -174,7 +172,6 @@ Public Class DocumentoComercial
                         End If
                         lastArtCod = docLin.Artigo
                         lastArtArm = docLin.Armazem
-                        lastArtNumOr = docLin.NumeroDaLinha
                     End If
                     ' For an article line with zero quantity, nothing is added, so this keeps the
                     ' number of the previous document line, or 0 if none was added yet.
@@ -194,7 +191,7 @@ Public Class DocumentoComercial
                 ' is added to the existing header discount as a percentage of the total with VAT.
                 ' For example, 10 on a total of 200 adds 5 points.
                 If isidoc.Header.Abatimentos > 0 Then
-                    Dim nxtvalida As Int64 = docCom.Validar
+                    docCom.Validar()
 
                     'ACRESCENTAO BONIFICAO COMO DESCONTO EM CABEALHO
 
@@ -254,7 +251,6 @@ Public Class DocumentoComercial
             ' Runs on every path, including after an exception, so the document object is handed
             ' back to the API.
             mXGCOApi.GenericReleaseApiObject(docCom)
-            mXGCOApi.GenericReleaseApiObject(docComLin)
         End Try
 
         If mResultAux.Mensagem.Length > 0 Then
@@ -574,7 +570,7 @@ Public Class DocumentoComercial
                 End If
 
                 docComLinLot.campos.Armazem = sArmazem
-                If oDoc.cab.TipoTerceiro <> 2 Then  'OUTROS PT.. O FORNECEDOR de Matérias NAO TEM direito a qualquer Produto
+                If oDoc.cab.TipoTerceiro <> IsiDocComHeader.EnumTipoTerceiro.Cliente Then  'OUTROS PT.. O FORNECEDOR de Matérias NAO TEM direito a qualquer Produto
                     docComLinLot.campos.DataEntrada = oDoc.cab.Data
                     docComLinLot.campos.Fornecedor = oDoc.cab.Terceiro
 
@@ -591,7 +587,7 @@ Public Class DocumentoComercial
                 docComLinLot.QuantidadeMovimentada = dQntToMov
                 docComLinLot.NumeroLinhaDocComercial = iNumLinDocCom
 
-                Dim iResLote As Integer = oDoc.AdicionaLote(docComLinLot)
+                oDoc.AdicionaLote(docComLinLot)
                 mXGCOApi.GenericReleaseApiObject(docComLinLot)
 
             Else
@@ -615,8 +611,8 @@ Public Class DocumentoComercial
                 docComLinNumSer.campos.Noserie = sNumSerie
 
 
-                docComLinNumSer.TipoDeLinha = 1
-                Dim iResNumSerie As Integer = oDoc.AdicionaNumeroSerie(docComLinNumSer)
+                docComLinNumSer.TipoDeLinha = BaseXGCOApi.NextTiposLinha.Movimento
+                oDoc.AdicionaNumeroSerie(docComLinNumSer)
                 mXGCOApi.GenericReleaseApiObject(docComLinNumSer)
 
             Else
@@ -637,7 +633,7 @@ Public Class DocumentoComercial
         Dim mRet As New Result(Result.EnumResultType.NoError, String.Empty)
         Try
             '******    ANTES DE VALIDAR O DOCUMENTO RECALCULA OS TOTAIS DE MODO A ACERTAR COM OS TOTAIS DO SAFT ********
-            Dim nxtvalida As Int64 = oDoc.Validar
+            oDoc.Validar()
 
             ' Exact Double comparison, so any difference at all triggers an adjustment.
             If isidoc.Header.SaftDocTotGrossTotal <> oDoc.TotalDocumentoComIVA Then
@@ -650,7 +646,7 @@ Public Class DocumentoComercial
                     'aplicamos un desconto gerencial
                     Dim desAjuste As Double = oDoc.TotalDocumentoComIVA - isidoc.Header.SaftDocTotGrossTotal
                     oDoc.cab.DescontoCabecalho = oDoc.cab.DescontoCabecalho + ((desAjuste * 100) / oDoc.TotalDocumentoComIVA)
-                    nxtvalida = oDoc.Validar
+                    oDoc.Validar()
                     'pode não ser o necessario, porque também pode ser necessario ajustar uma linha 
                     If oDoc.TotalDocumentoComIVA < isidoc.Header.SaftDocTotGrossTotal Then
                         'creamos un ajuste linea
@@ -659,7 +655,7 @@ Public Class DocumentoComercial
                     End If
 
                 End If
-                nxtvalida = oDoc.Validar
+                oDoc.Validar()
                 ' Replaces any message from DocNxtLinAjusteAdd but keeps its Tipo.
                 mRet.Mensagem = "TotComIva Next " & oDoc.TotalDocumentoComIVA.ToString & " TotComIva Saft " & isidoc.Header.SaftDocTotGrossTotal.ToString
 
@@ -681,7 +677,6 @@ Public Class DocumentoComercial
     ''' untouched, so the caller should initialise it. The caller releases the object with Release.
     ''' </summary>
     Public Function Load(ByVal Tipodoc As String, ByVal NumDoc As Long, ByVal Serie As Integer, ByVal Ano As Integer, ByRef result As Result) As Object
-        Dim mRet As New Result(Result.EnumResultType.NoError, String.Empty)
         Dim oDoc As Object = mXGCOApi.DocComercialLer(Tipodoc, NumDoc, Serie, Ano)
         If IsNothing(oDoc) Then
             result = mXGCOApi.Estado
@@ -694,7 +689,6 @@ Public Class DocumentoComercial
     End Sub
 
     Public Function Delete(ByVal Tipodoc As String, ByVal NumDoc As Long, ByVal Serie As Integer, ByVal Ano As Integer) As Result
-        Dim mRet As New Result(Result.EnumResultType.NoError, String.Empty)
         Return mXGCOApi.DocComercialDelete(Tipodoc, NumDoc, Serie, Ano)
     End Function
 

@@ -3,7 +3,7 @@ Public Class IsiDocComercial
     ''' <summary>
     ''' Created here, so Res is never Nothing, even before any processing stores a status.
     ''' </summary>
-    Private mRes As New Result(0, "")
+    Private mRes As New Result(Result.EnumResultType.NoError, "")
     Private mHdr As New IsiDocComHeader
     Private mLns As New List(Of IsiDocComLine)
     ''' <summary>
