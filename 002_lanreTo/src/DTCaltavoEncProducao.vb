@@ -498,7 +498,7 @@ Public Class DTCaltavoEncProducao
             tmp = Split(CStr(myRow(1)), IO.Path.DirectorySeparatorChar, -1)
             ' "<name>_PROC" becomes "<name>_BAK". There is no handler here, so a rename failure
             ' reaches the caller.
-            My.Computer.FileSystem.RenameFile(CStr(myRow(1) & "_PROC"), tmp(UBound(tmp)) & "_BAK")
+            My.Computer.FileSystem.RenameFile(myRow(1) & "_PROC", tmp(UBound(tmp)) & "_BAK")
         End If
 
         Return cRet
@@ -926,7 +926,7 @@ Public Class DTCaltavoEncProducao
             If Not IsNothing(myRow) Then
                 tmp = Split(CStr(myRow("FileName")), IO.Path.DirectorySeparatorChar, -1)
                 ' The "_PROC" file gets its original bare name back in the same folder.
-                My.Computer.FileSystem.RenameFile(CStr(myRow("FileName") & "_PROC"), tmp(UBound(tmp)))
+                My.Computer.FileSystem.RenameFile(myRow("FileName") & "_PROC", tmp(UBound(tmp)))
             Else
                 myResult.Tipo = Result.EnumResultType.Erro
                 myResult.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)

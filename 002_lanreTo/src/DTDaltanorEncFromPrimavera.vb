@@ -518,7 +518,6 @@ Public Class DTDaltanorEncFromPrimavera
     End Function
 
     Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim res As New Result
 
         Try
             'Cria uma instância em memória do objeto de documentos. Mantém persistente até ser limpo...
@@ -723,10 +722,10 @@ Public Class DTDaltanorEncFromPrimavera
             ' Both branches give "T".
             cKey.DirecaoMovimento = IIf(cKey.TipoDocumento = "EMP", "T", "T")
         Catch ex As Exception
-            CType(cKey, Result).Tipo = Result.EnumResultType.UserError
-            CType(cKey, Result).Mensagem = ex.Message
+            cKey.Tipo = Result.EnumResultType.UserError
+            cKey.Mensagem = ex.Message
             If Not IsNothing(ex.InnerException) Then
-                CType(cKey, Result).Mensagem = CType(cKey, Result).Mensagem & vbCrLf & ex.InnerException.Message
+                cKey.Mensagem = cKey.Mensagem & vbCrLf & ex.InnerException.Message
             End If
         End Try
         Return cKey
@@ -738,8 +737,6 @@ Public Class DTDaltanorEncFromPrimavera
 
         Dim drow As DataRow
         Dim pvdocequiv As IsiDocComKeyPar = Nothing
-        Dim pvdtdocequiv As DataTable = Nothing
-        Dim pvdrdocorig As DataRow = Nothing
 
         Try
 
@@ -842,8 +839,6 @@ Public Class DTDaltanorEncFromPrimavera
         Dim lin As IsiDocComLine = Nothing
         Dim dquant As Double = 0
         Dim dprec As Double = 0
-        Dim desc As String = String.Empty
-        Dim descval As Double = 0
         Dim linhaDeContagem As Integer = 0
 
         Try
@@ -918,8 +913,6 @@ Public Class DTDaltanorEncFromPrimavera
     ''' problems. An exception replaces what was gathered with the exception message.
     ''' </summary>
     Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As Result
-        Dim p1 As Integer
-        Dim p2 As Integer
         Dim res As New Result
         Dim locs As DataTable = Nothing
         Dim arrDrow() As DataRow

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Xml
 Imports elveVo.BaseXGCOApi
-Imports elveVo.Interop.GcpBE900
 Imports elveVo
 Imports isiXGCOCore2017
 
@@ -506,7 +505,6 @@ Public Class DTDraroFen
     End Function
 
     Public Sub DocumentoPreProcessar(ByVal doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim res As New Result(Result.EnumResultType.Sucesso, "")
 
         Try
             mDocCom = New DocumentoComercial(mApiXGCO)
@@ -701,9 +699,6 @@ Public Class DTDraroFen
     End Function
     Private Function DocComercialBuildHeader(ByVal isiDoc As IsiDocComercial) As Result
         Dim res As New Result(Result.EnumResultType.Sucesso, "")
-        Dim sOriEntidade As String = String.Empty
-        Dim sOriDocTipo As String = String.Empty
-        Dim sOriDocCamposChave As String = String.Empty
 
 
         Return res

@@ -331,7 +331,6 @@ Public Class DTGenericVendasBusiness
         Set(value As String())
             Dim sConjuntoDocEquivOrigDest() As String
             Dim sDocOrigem() As String
-            Dim sDocDestino() As String
             Dim iConj As Integer = 0
             Dim x As elveVo.IsiDocComKeyPar = Nothing
 
@@ -582,7 +581,6 @@ Public Class DTGenericVendasBusiness
     End Sub
 
     Public Sub DocumentoPosProcessar(velvovoDoc As elveVo.IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
-        Dim resultado As New Result(Result.EnumResultType.Exito, "")
 
         Try
             'Copiar os campos livres do documento original.
@@ -1025,7 +1023,6 @@ Public Class DTGenericVendasBusiness
     End Function
 
     Private Function LibertarEstruturasEntreExecucoes() As isiXGCOCore2017.Result
-        Const nomeDaFuncao As String = "LibertarEstruturasEntreDataProviders"
         Dim resultado As New isiXGCOCore2017.Result(Result.EnumResultType.Exito, "")
 
         Return resultado

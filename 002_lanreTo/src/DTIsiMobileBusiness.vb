@@ -570,7 +570,6 @@ Public Class DTIsiMobileBusiness
     ''' DocumentoPreProcessar to have loaded mDocOriginalCpLiv for the same document.
     ''' </summary>
     Public Sub DocumentoPosProcessar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
-        Dim res As Result = New Result(Result.EnumResultType.sucesso, "")
         Dim dtDocCpLivres As DataTable
         Dim drOriginal As DataRow
         Dim colCpLivres As DataColumn

@@ -446,7 +446,6 @@ Public Class DTMeldenoControl
         Return New Result(Result.EnumResultType.NoError, "")
     End Function
     Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim xResult As New Result(Result.EnumResultType.NoError, "")
         Try
             If Not IsNothing(doc) Then
 
@@ -662,10 +661,10 @@ Public Class DTMeldenoControl
             xVelvovoDocKey.DirecaoMovimento = IIf(xVelvovoDocKey.TipoDocumento = "EMP", "T", "T")
 
         Catch ex As Exception
-            CType(xVelvovoDocKey, Result).Tipo = Result.EnumResultType.Error
-            CType(xVelvovoDocKey, Result).Mensagem = ex.Message
+            xVelvovoDocKey.Tipo = Result.EnumResultType.Error
+            xVelvovoDocKey.Mensagem = ex.Message
             If Not IsNothing(ex.InnerException) Then
-                CType(xVelvovoDocKey, Result).Mensagem = CType(xVelvovoDocKey, Result).Mensagem & vbNewLine & ex.InnerException.Message
+                xVelvovoDocKey.Mensagem = xVelvovoDocKey.Mensagem & vbNewLine & ex.InnerException.Message
             End If
 
         End Try
@@ -682,7 +681,6 @@ Public Class DTMeldenoControl
         Dim xLn As IsiDocComLine = Nothing
         Dim xQt As Double = 0
         Dim xArtigo As String = String.Empty
-        Dim xTara As String = String.Empty
         Dim xUnidade As String = String.Empty
         Dim xPreco As String = String.Empty
         Dim xArmazem As String = String.Empty
@@ -834,7 +832,6 @@ Public Class DTMeldenoControl
     ''' </summary>
     Private Function CustFile_Prunitario(val As Double, qnt As Double, ByRef newpru As Double) As Double
 
-        Dim newval As Double = val
         ' Example: total 10.00 over 300 units gives 0.0333..., truncated to 0.033; 0.033 × 300 =
         ' 9.90, so a correction of about 0.10 is needed.
         Dim newprunitario As Double = val / qnt

@@ -512,7 +512,6 @@ Public Class DTMeldenoSaft
     End Function
 
     Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim res As New Result(Result.EnumResultType.Sucesso, "")
         Try
             ' A new DocumentoComercial is built for every document, using the API object opened in
             ' ConnectionsOpen.
@@ -675,9 +674,6 @@ Public Class DTMeldenoSaft
     Private Function DocComercialBuildHeader(isiDoc As IsiDocComercial) As Result
         Dim res As New Result(Result.EnumResultType.Sucesso, "")
 
-        Dim serieDoc As String = String.Empty
-        Dim descDoc As String = String.Empty
-        Dim obsDoc As String = String.Empty
 
         Return res
     End Function
@@ -1304,10 +1300,8 @@ Public Class DTMeldenoSaft
 
     Public Function CustFile_SalesInvoiceGetLines(nodes As XmlNodeList, d As IsiDocComercial) As Result
         Dim res As New Result(Result.EnumResultType.Sucesso, "")
-        Dim table As New DataTable
         Dim lineCounter As Integer = 0
         Dim isiDocLine As IsiDocComLine = Nothing
-        Dim auxRes As New Result(Result.EnumResultType.Sucesso, "")
         Dim internalLineNumber As Integer = 0
         Dim codArtigo As String = String.Empty
         Dim descArtigo As String = String.Empty
@@ -1561,8 +1555,6 @@ Public Class DTMeldenoSaft
         Dim nodeTemp As XmlNode
         Dim nodeTempChild As XmlNode
         Dim nodeDataTemp As XmlNode
-        Dim nodeValueTemp As XmlNode
-        Dim nodeTax As XmlNode
         Dim tableRow As DataRow
         Dim seq As Integer = 0
 

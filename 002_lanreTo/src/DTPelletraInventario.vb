@@ -483,7 +483,6 @@ Public Class DTPelletraInventario
     ''' stays Nothing when doc is Nothing.
     ''' </summary>
     Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim res As New Result
 
         Try
 
@@ -539,7 +538,6 @@ Public Class DTPelletraInventario
     End Sub
 
     Public Sub DocumentoPosProcessar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
-        Dim res As New Result
 
         Try
             ' Release runs only when mDocOriginal has been set.
@@ -670,9 +668,6 @@ Public Class DTPelletraInventario
     Function CustFile_GetLines(ByVal sFileName As String, Lns As List(Of IsiDocComLine)) As Result
         Dim res As New Result
         Dim ln As IsiDocComLine = Nothing
-        Dim qnt As Double = 0
-        Dim art As String = String.Empty
-        Dim loc As String = String.Empty
         Dim prunit As Double = 0
 
         Try

@@ -465,11 +465,6 @@ Public Class DTRSTaltevikCompras
     End Function
 
     Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
-        Dim myRes As New Result
-        Dim docOrText As String
-        Dim intOrSerie As Integer
-        Dim dLinha As DataRow
-        Dim intOrNum As Double
 
         Try
             If Not IsNothing(doc) Then
@@ -553,9 +548,6 @@ Public Class DTRSTaltevikCompras
     End Sub
 
     Public Sub DocumentoPosProcessar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
-        Dim OK As Boolean
-        Dim UltNum As Integer
-        Dim myRes As New Result
 
         Try
             If Not IsNothing(mDocOriginal) Then
@@ -679,7 +671,6 @@ Public Class DTRSTaltevikCompras
     ''' <remarks>O ficheiro de leitura é aberto sem cabeçalho, as colunas são acedidas pelo Index</remarks>
     Public Function CustFile_GetLines(sFileName As String, Lns As List(Of IsiDocComLine)) As Result
         Dim res As New Result
-        Dim myName As String
         Dim dtLeituras As DataTable
         Dim dtRow As DataRow
 
@@ -689,13 +680,11 @@ Public Class DTRSTaltevikCompras
 
         Dim fQnt As Double
         Dim strArtigo As String = ""
-        Dim strCodBarras As String = ""
         Dim sExcepcao As String = ""
         Dim lineNum As Integer = 0
 
         Try
-            myName = sFileName
-            dtLeituras = (New XclDataReader With {.FileName = myName}).ReadDataFile(mBook)
+            dtLeituras = (New XclDataReader With {.FileName = sFileName}).ReadDataFile(mBook)
             ' Adiciona Linhas a ficheiro XGCO
             For Each dtRow In dtLeituras.Rows
                 lineNum += 1
@@ -844,7 +833,6 @@ Public Class DTRSTaltevikCompras
         Dim res As New Result
         Dim dtArt As DataTable = Nothing
         Dim drLnsLocs() As DataRow
-        Dim strExcepcao As String
         Dim drLnsMovs As DataRow()
 
         Try

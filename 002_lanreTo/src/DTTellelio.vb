@@ -996,7 +996,6 @@ Public Class DTTellelio
         Dim res As New Result(Result.EnumResultType.Ok)
         Dim objd As IsiDocComLine = Nothing
         Dim dt As DataTable = Nothing
-        Dim k As IsiDocComKey = New IsiDocComKey
         Dim i As Integer = 0
         Dim stDesc As String = String.Empty
         Dim stCliente As String = String.Empty
