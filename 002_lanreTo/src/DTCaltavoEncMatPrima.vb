@@ -586,7 +586,7 @@ Public Class DTCaltavoEncMatPrima
                 End With
 
                 For Each l As IsiDocComLine In velvovoDoc.Lines
-                    l.TipoDeLinha = 1
+                    l.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     l.UseDefaultDesconto = True
                     l.UseDefaultDescricao = True
                     ' False keeps the unit price CustFile_ValidaLinhas copied from the original

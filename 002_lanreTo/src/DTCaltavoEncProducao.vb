@@ -618,7 +618,7 @@ Public Class DTCaltavoEncProducao
                 velvovoLin.QuantidadeOriginal = dr.Item("Quant")
                 velvovoLin.LinhaDeContagem = -1
                 velvovoLin.Armazem = mExtraParam02
-                velvovoLin.TipoDeLinha = 1
+                velvovoLin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                 velvovoLin.UseDefaultDesconto = True
                 velvovoLin.UseDefaultDescricao = True
                 velvovoLin.UseDefaultPrecoUnitario = True
@@ -708,7 +708,7 @@ Public Class DTCaltavoEncProducao
                 For Each velvovoLin In velvovoDoc.Lines
                     ' The finished goods go to the ExtraParam01 warehouse. The default price is
                     ' off so the component cost from CustFile_ValidaLinhas is used.
-                    velvovoLin.TipoDeLinha = 1
+                    velvovoLin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     velvovoLin.Armazem = mExtraParam01
                     velvovoLin.UseDefaultDesconto = True
                     velvovoLin.UseDefaultDescricao = True

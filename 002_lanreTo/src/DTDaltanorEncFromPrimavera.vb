@@ -543,7 +543,7 @@ Public Class DTDaltanorEncFromPrimavera
             For Each lin As IsiDocComLine In velvovoDoc.Lines
                 ' Price and discount come from the spreadsheet, so their defaults are switched
                 ' off; VAT rate and unit are left to the defaults.
-                lin.TipoDeLinha = 1
+                lin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                 lin.UseDefaultDesconto = False
                 lin.UseDefaultPrecoUnitario = False
                 lin.UseDefaultTaxaIva = True
@@ -732,7 +732,7 @@ Public Class DTDaltanorEncFromPrimavera
     End Function
 
     Private Function CustFile_BuildHeader(Data As String, TipoDoc As String, Numdoc As String, velvovoDoc As IsiDocComercial) As Result
-        Dim res As New Result(0, String.Empty)
+        Dim res As New Result(Result.EnumResultType.Clean, String.Empty)
         Dim pvienty As String = String.Empty
 
         Dim drow As DataRow
@@ -749,7 +749,7 @@ Public Class DTDaltanorEncFromPrimavera
                 With velvovoDoc.Header
                     'Gestão calcula e desconsidera o contador de numeração implicito...
                     .TipoMovimento = "S"
-                    .TipoTerceiro = 2
+                    .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente
                     pvienty = velvovoDoc.Header.TipoMovimento.ToUpper
                     'pretender o cliente inserido aqui?
                     .Terceiro = drow("Entidade").ToString
@@ -835,7 +835,7 @@ Public Class DTDaltanorEncFromPrimavera
     ''' not the sorted order used for the IDs.
     ''' </summary>
     Public Function CustFile_GetLines(Data As String, TipoDoc As String, Numdoc As String, Lns As List(Of IsiDocComLine)) As Result
-        Dim res As New Result(0, String.Empty)
+        Dim res As New Result(Result.EnumResultType.Clean, String.Empty)
         Dim lin As IsiDocComLine = Nothing
         Dim dquant As Double = 0
         Dim dprec As Double = 0
@@ -870,7 +870,7 @@ Public Class DTDaltanorEncFromPrimavera
                     .Desconto = ""
                     .DescontoValor = 0
                     .Descricao = ""
-                    .Estado = 1
+                    .Estado = EstadoLinha.Estado1
                     .UseDefaultDescricao = True
                     .Factor = 1
                     .LinhaOriginal = 0
@@ -881,7 +881,7 @@ Public Class DTDaltanorEncFromPrimavera
                     .OrSerie = 0
                     .TaxaIva = 0
                     .UseDefaultTaxaIva = True
-                    .TipoDeLinha = 1
+                    .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     .UseDefaultUnidade = True
                     .ValorDescontoLinha = 0
                     .Vendedor = ""

@@ -982,7 +982,7 @@ Public Class DTDraroFen
                         lin.Artigo = drR("DisplayNumber")
                         lin.Descricao = drR("ItemKind")
                         lin.UseDefaultDescricao = False
-                        lin.Estado = 1
+                        lin.Estado = EstadoLinha.Estado1
                         lin.NumeroDaLinha = nLineCount
                         lin.NumeroOriginal = nLineCount
 
@@ -1014,7 +1014,7 @@ Public Class DTDraroFen
                             lin.Artigo = mExtraParam04
                             lin.Descricao = drS("ItemKind")
                             lin.UseDefaultDescricao = False
-                            lin.Estado = 1
+                            lin.Estado = EstadoLinha.Estado1
                             lin.NumeroDaLinha = nLineCount
                             lin.NumeroOriginal = nLineCount
                             lin.PrecoUnitario = Math.Abs(drS("PrGross")) - Math.Abs(drS("PrTaxVal"))
@@ -1073,7 +1073,7 @@ Public Class DTDraroFen
                             d.Header.Observacoes = drSrv("ItemName").ToString
                         End If
                         lin.UseDefaultDescricao = False
-                        lin.Estado = 1
+                        lin.Estado = EstadoLinha.Estado1
                         lin.PrecoUnitario = Math.Abs(drSrv("PrGross")) - Math.Abs(drSrv("PrTaxVal"))
                         lin.UseDefaultPrecoUnitario = False
                         lin.Quantidade = 1
@@ -1113,7 +1113,7 @@ Public Class DTDraroFen
                     lin.Artigo = strPostalAddress
                     lin.Descricao = drTxtC("PlainText")
                     lin.UseDefaultDescricao = False
-                    lin.Estado = 1
+                    lin.Estado = EstadoLinha.Estado1
                     lin.UseDefaultPrecoUnitario = False
                     lin.Quantidade = 0
                     lin.UseDefaultTaxaIva = False
@@ -1139,7 +1139,7 @@ Public Class DTDraroFen
                     ' -0.94 appends " ( -4.06 )", written in the current culture's number format.
                     lin.Descricao = dr3("ItemKind") & " ( -" & Math.Abs(dr3("PrGross")) - Math.Abs(dr3("PrTaxVal")) & " )"
                     lin.UseDefaultDescricao = False
-                    lin.Estado = 1
+                    lin.Estado = EstadoLinha.Estado1
                     lin.PrecoUnitario = 0
                     lin.UseDefaultPrecoUnitario = False
                     lin.Quantidade = 1

@@ -393,7 +393,7 @@ Public Class DTGenericVendasBusiness
 
             ' Não adianta manter o datatable preenchido pois é filtrado por estado de importado
             Try
-                mDocToImport = GenericBusinessLeiturasNotImportedGet(strFilterByStatus, 0)
+                mDocToImport = GenericBusinessLeiturasNotImportedGet(strFilterByStatus, EstadoLeitura.Importar)
             Catch ex As Exception
                 mDocToImport = BuildDocumentsList()
                 Exit Try

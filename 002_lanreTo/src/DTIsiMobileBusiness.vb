@@ -360,7 +360,7 @@ Public Class DTIsiMobileBusiness
     Public ReadOnly Property DocumentosParaImportar As DataTable Implements IDataProvider.DocumentosParaImportar
         Get
             Try
-                mDocToImport = GcHlpDb.GenericBusinessLeiturasNotImportedGet("'S','E'", 0)
+                mDocToImport = GcHlpDb.GenericBusinessLeiturasNotImportedGet("'S','E'", GcHlpDb.EstadoLeitura.Importar)
             Catch ex As Exception
                 ' If the query fails, an empty table with the same columns is used. Lookups
                 ' then find no batch and report errDocIdInvalido instead of throwing.
@@ -775,13 +775,13 @@ Public Class DTIsiMobileBusiness
                 Else
                     ' TipoTerceiro 1 looks up suppliers and 2 looks up clients. Any other
                     ' value looks up neither.
-                    If .TipoTerceiro = 1 Then
+                    If .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Fornecedor Then
                         dt = GcHlpDb.FornecedoresGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Todos)
                         If dt.Rows.Count > 0 Then
                             dr = dt.Rows.Item(0)
                             .NumeroContribuinte = dr.Item("NCONTRIB")
                         End If
-                    ElseIf .TipoTerceiro = 2 Then
+                    ElseIf .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente Then
                         dt = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Todos)
                         If dt.Rows.Count > 0 Then
                             dr = dt.Rows.Item(0)
@@ -941,7 +941,7 @@ Public Class DTIsiMobileBusiness
                         .UseDefaultDesconto = False
                         .TaxaIva = 0
                         .UseDefaultTaxaIva = True
-                        .TipoDeLinha = 1
+                        .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         .UseDefaultUnidade = True
                         .ValorDescontoLinha = 0
                         .Vendedor = newLn.Vendedor

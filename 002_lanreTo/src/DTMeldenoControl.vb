@@ -511,7 +511,7 @@ Public Class DTMeldenoControl
             'Lines
             For Each line In velvovoDoc.Lines
                 With line
-                    .TipoDeLinha = 1
+                    .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     .UseDefaultDesconto = False
                     .UseDefaultPrecoUnitario = False
                     .UseDefaultTaxaIva = True
@@ -719,7 +719,7 @@ Public Class DTMeldenoControl
                         .Desconto = ""
                         .DescontoValor = 0
                         .Descricao = ""
-                        .Estado = 1
+                        .Estado = EstadoLinha.Estado1
                         .UseDefaultDescricao = True
                         .Factor = 1
                         .LinhaOriginal = 0
@@ -747,7 +747,7 @@ Public Class DTMeldenoControl
                         .UseDefaultDesconto = True
                         .TaxaIva = 0
                         .UseDefaultTaxaIva = True
-                        .TipoDeLinha = 1
+                        .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         .Unidade = xUnidade
                         .UseDefaultUnidade = False
                         .ValorDescontoLinha = 0
@@ -776,7 +776,7 @@ Public Class DTMeldenoControl
                         xLnE.Artigo = mExtraParam03
                         xLnE.Desconto = ""
                         xLnE.DescontoValor = 0
-                        xLnE.Estado = 1
+                        xLnE.Estado = EstadoLinha.Estado1
                         xLnE.UseDefaultDescricao = True
                         xLnE.Factor = 1
                         xLnE.LinhaOriginal = 0
@@ -794,7 +794,7 @@ Public Class DTMeldenoControl
                         xLnE.UseDefaultDesconto = True
                         xLnE.TaxaIva = 0
                         xLnE.UseDefaultTaxaIva = True
-                        xLnE.TipoDeLinha = 1
+                        xLnE.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         xLnE.Unidade = xUnidade
                         xLnE.UseDefaultUnidade = False
                         xLnE.ValorDescontoLinha = 0

@@ -918,7 +918,7 @@ Public Class DTMeldenoSaft
                         corLinha.Artigo = tRow("DisplayNumber")
                         corLinha.Descricao = tRow("ItemKind")
                         corLinha.UseDefaultDescricao = False
-                        corLinha.Estado = 1
+                        corLinha.Estado = EstadoLinha.Estado1
                         corLinha.NumeroDaLinha = lnContagem
                         corLinha.NumeroOriginal = lnContagem
                         ' Net price is |gross| minus |tax|. Gross 12.30 with tax 2.30 gives 10.00.
@@ -930,7 +930,7 @@ Public Class DTMeldenoSaft
                         ' The file holds the rate as a fraction. 0.23 becomes 23.
                         corLinha.TaxaIva = GcHlpDb.NotNull(tRow("PrTaxRate"), 0) * 100
                         corLinha.UseDefaultTaxaIva = False
-                        corLinha.TipoDeLinha = 1
+                        corLinha.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         corLinha.UseDefaultUnidade = True
                         corLinha.LinhaDeContagem = lnContagem
                         d.Lines.Add(corLinha)
@@ -944,7 +944,7 @@ Public Class DTMeldenoSaft
                             corLinha.Artigo = mExtraParam04
                             corLinha.Descricao = tRowNota("ItemKind")
                             corLinha.UseDefaultDescricao = False
-                            corLinha.Estado = 1
+                            corLinha.Estado = EstadoLinha.Estado1
                             corLinha.NumeroDaLinha = lnContagem
                             corLinha.NumeroOriginal = lnContagem
                             corLinha.PrecoUnitario = Math.Abs(tRowNota("PrGross")) - Math.Abs(tRowNota("PrTaxVal"))  ' Preço sem Iva
@@ -953,7 +953,7 @@ Public Class DTMeldenoSaft
                             corLinha.UseDefaultDesconto = False
                             corLinha.TaxaIva = GcHlpDb.NotNull(tRowNota("PrTaxRate"), 0) * 100
                             corLinha.UseDefaultTaxaIva = False
-                            corLinha.TipoDeLinha = 1
+                            corLinha.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                             corLinha.UseDefaultUnidade = True
                             corLinha.LinhaDeContagem = lnContagem
                             d.Lines.Add(corLinha)
@@ -992,7 +992,7 @@ Public Class DTMeldenoSaft
                         corLinha.Artigo = codInSys
                         corLinha.Descricao = tRow("ItemKind")
                         corLinha.UseDefaultDescricao = False
-                        corLinha.Estado = 1
+                        corLinha.Estado = EstadoLinha.Estado1
                         corLinha.PrecoUnitario = Math.Abs(tRow("PrGross")) - Math.Abs(tRow("PrTaxVal"))  ' Preço sem Iva
                         corLinha.UseDefaultPrecoUnitario = False
                         corLinha.Quantidade = 1
@@ -1001,7 +1001,7 @@ Public Class DTMeldenoSaft
                         ' A negative gross marks a discount line (type 3), while its price above
                         ' is still positive.
                         If tRow("PrGross") >= 0 Then
-                            corLinha.TipoDeLinha = 1
+                            corLinha.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         Else
                             corLinha.TipoDeLinha = 3    ' Linha de desconto
                         End If
@@ -1030,11 +1030,11 @@ Public Class DTMeldenoSaft
                     corLinha.Artigo = codInSys
                     corLinha.Descricao = tRow("PlainText")
                     corLinha.UseDefaultDescricao = False
-                    corLinha.Estado = 1
+                    corLinha.Estado = EstadoLinha.Estado1
                     corLinha.UseDefaultPrecoUnitario = False
                     corLinha.Quantidade = 0
                     corLinha.UseDefaultTaxaIva = False
-                    corLinha.TipoDeLinha = 1
+                    corLinha.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     corLinha.UseDefaultUnidade = True
                     corLinha.NumeroDaLinha = lnContagem
                     corLinha.NumeroOriginal = lnContagem
@@ -1053,13 +1053,13 @@ Public Class DTMeldenoSaft
                     ' gross value goes to the header's Abatimentos instead.
                     corLinha.Descricao = tRow("ItemKind") & " ( -" & (Math.Abs(tRow("PrGross")) - Math.Abs(tRow("PrTaxVal"))) & " )"
                     corLinha.UseDefaultDescricao = False
-                    corLinha.Estado = 1
+                    corLinha.Estado = EstadoLinha.Estado1
                     corLinha.PrecoUnitario = 0  ' Preço sem Iva
                     corLinha.UseDefaultPrecoUnitario = False
                     corLinha.Quantidade = 1
                     corLinha.TaxaIva = 0
                     corLinha.UseDefaultTaxaIva = False
-                    corLinha.TipoDeLinha = 1
+                    corLinha.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     corLinha.UseDefaultUnidade = True
                     corLinha.NumeroDaLinha = lnContagem
                     corLinha.NumeroOriginal = lnContagem
@@ -1375,9 +1375,9 @@ Public Class DTMeldenoSaft
                                 lineCounter += 1
                                 isiDocLine = New IsiDocComLine
 
-                                isiDocLine.TipoDeLinha = 1
+                                isiDocLine.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                                 isiDocLine.LinhaDeContagem = lineCounter
-                                isiDocLine.Estado = 1
+                                isiDocLine.Estado = EstadoLinha.Estado1
                                 isiDocLine.Armazem = mExtraParam03
                                 isiDocLine.UseDefaultDescricao = False
                                 isiDocLine.UseDefaultPrecoUnitario = False
@@ -1405,9 +1405,9 @@ Public Class DTMeldenoSaft
                                 lineCounter += 1
                                 isiDocLine = New IsiDocComLine
 
-                                isiDocLine.TipoDeLinha = 1
+                                isiDocLine.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                                 isiDocLine.LinhaDeContagem = lineCounter
-                                isiDocLine.Estado = 1
+                                isiDocLine.Estado = EstadoLinha.Estado1
                                 isiDocLine.Armazem = mExtraParam03
                                 isiDocLine.UseDefaultDescricao = False
                                 isiDocLine.UseDefaultPrecoUnitario = False
@@ -1431,9 +1431,9 @@ Public Class DTMeldenoSaft
                                     lineCounter += 1
                                     isiDocLine = New IsiDocComLine
 
-                                    isiDocLine.TipoDeLinha = 1
+                                    isiDocLine.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                                     isiDocLine.LinhaDeContagem = lineCounter
-                                    isiDocLine.Estado = 1
+                                    isiDocLine.Estado = EstadoLinha.Estado1
                                     isiDocLine.Armazem = mExtraParam03
                                     isiDocLine.UseDefaultDescricao = False
                                     isiDocLine.UseDefaultPrecoUnitario = False

@@ -696,7 +696,7 @@ Public Class DTPelletraInventario
                             With ln
                                 .Artigo = lnart(mExtraParam01).ToString
                                 .Armazem = lnart(mExtraParam04).ToString
-                                .Estado = 1
+                                .Estado = EstadoLinha.Estado1
                                 .UseDefaultDescricao = True
                                 .PrecoUnitario = prunit
                                 .UseDefaultPrecoUnitario = False
@@ -719,7 +719,7 @@ Public Class DTPelletraInventario
                     With ln
                         .Artigo = lnart(mExtraParam01).ToString
                         .Armazem = lnart(mExtraParam04).ToString
-                        .Estado = 1
+                        .Estado = EstadoLinha.Estado1
                         .UseDefaultDescricao = True
                         Double.TryParse(lnart(mExtraParam03).ToString, .PrecoUnitario)
                         .UseDefaultPrecoUnitario = False

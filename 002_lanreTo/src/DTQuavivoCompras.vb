@@ -7,7 +7,7 @@ Public Class DTQuavivoCompras
 
    Protected Overrides ReadOnly Property TipoTerceiro As Integer
       Get
-         Return 1
+         Return elveVo.IsiDocComHeader.EnumTipoTerceiro.Fornecedor
       End Get
    End Property
 

@@ -48,10 +48,10 @@ Public Class DTQuavivoVendas
    Dim mAlterouLinhasOriginal As Boolean = False
    Dim mSysLog As Logger = Nothing
 
-   ''' <summary>The type of the A record's third party: a customer (2). DTQuavivoCompras makes it a supplier.</summary>
+   ''' <summary>The type of the A record's third party: a customer. DTQuavivoCompras makes it a supplier.</summary>
    Protected Overridable ReadOnly Property TipoTerceiro As Integer
       Get
-         Return 2
+         Return IsiDocComHeader.EnumTipoTerceiro.Cliente
       End Get
    End Property
 
@@ -64,8 +64,8 @@ Public Class DTQuavivoVendas
 
    ''' <summary>The third parties of the A record's type that the filter selects.</summary>
    Private Function TerceirosGenericQuery(filtro As String) As DataTable
-      If TipoTerceiro = 1 Then Return GcHlpDb.FornecedoresGenericQuery(filtro, "", 0)
-      Return GcHlpDb.ClientesGenericQuery(filtro, "", 0)
+      If TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Fornecedor Then Return GcHlpDb.FornecedoresGenericQuery(filtro, "", GcHlpDb.Atributos.Nenhum)
+      Return GcHlpDb.ClientesGenericQuery(filtro, "", GcHlpDb.Atributos.Nenhum)
    End Function
 
 #Region "Propriedades"
@@ -569,7 +569,7 @@ Public Class DTQuavivoVendas
             .Origem = NextOrigemDocumento.OrigemInternaVenda
          End With
          For Each lin As IsiDocComLine In isiDoc.Lines
-            lin.TipoDeLinha = 1
+            lin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
             lin.UseDefaultDesconto = True
             lin.UseDefaultDescricao = True
             ' The unit price is kept from the line, where CustFile_ValidaLinhas put the
@@ -901,10 +901,10 @@ Public Class DTQuavivoVendas
                      ' Takes discount, salesman and NIF from the third party's record. A discount
                      ' that does not parse becomes 0.
                      Dim rowTer As DataRow
-                     If .TipoTerceiro = 1 Then
+                     If .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Fornecedor Then
                         Dim dtTerc As DataTable
                         ' Single quotes are doubled so the code can sit inside the quoted filter.
-                        dtTerc = GcHlpDb.FornecedoresGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", 0)
+                        dtTerc = GcHlpDb.FornecedoresGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
                         If dtTerc.Rows.Count > 0 Then
                            rowTer = dtTerc.Rows(0)
                            If Not Double.TryParse(rowTer("DESCCOM"), .DescontoCabecalho) Then
@@ -913,10 +913,10 @@ Public Class DTQuavivoVendas
                            .NumeroContribuinte = rowTer("NCONTRIB")
                         End If
                      Else
-                        If .TipoTerceiro = 2 Then
+                        If .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente Then
                            Dim dtTerc As DataTable
 
-                           dtTerc = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", 0)
+                           dtTerc = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
                            If dtTerc.Rows.Count > 0 Then
                               rowTer = dtTerc.Rows(0)
                               If Not Double.TryParse(rowTer("DESCCOMP"), .DescontoCabecalho) Then
@@ -993,7 +993,7 @@ Public Class DTQuavivoVendas
                lin.QuantidadeOriginal = lin.Quantidade
                Double.TryParse(tLinFields(14), lin.TaxaDesconto)
                lin.TaxaIva = 0
-               lin.TipoDeLinha = 1
+               lin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                lin.Unidade = tLinFields(11)
                lin.UseDefaultDesconto = False
                lin.UseDefaultDescricao = False
@@ -1125,7 +1125,7 @@ Public Class DTQuavivoVendas
             If res.Tipo = Result.EnumResultType.Sucesso Then
                ' The new customer number is the current maximum plus one. For example, MAXIMO 120
                ' gives 121, and no row or an unparsable value gives 1.
-               Dim dtUltimoCliente As DataTable = GcHlpDb.TerceirosUltimoNumero(TipoTerceiro = 2)
+               Dim dtUltimoCliente As DataTable = GcHlpDb.TerceirosUltimoNumero(TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente)
                intUltimoCliente = 0
                If dtUltimoCliente.Rows.Count > 0 Then
                   Int32.TryParse(dtUltimoCliente.Rows(0)("MAXIMO").ToString, intUltimoCliente)
@@ -1134,7 +1134,7 @@ Public Class DTQuavivoVendas
                drow.Item("Numero") = intUltimoCliente
 
                drow.Item("CODIGO") = cli(9)
-               GcHlpDb.TerceirosInsereNovo(drow, TipoTerceiro = 2)
+               GcHlpDb.TerceirosInsereNovo(drow, TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente)
             End If
          End If
 
@@ -1153,7 +1153,7 @@ Public Class DTQuavivoVendas
       Dim dtArtigo As DataTable
 
       Try
-         dtArtigo = GcHlpDb.ArtigosGenericQuery("CODIGO='" + Replace(codigo, "'", "''") + "'", "", 0)
+         dtArtigo = GcHlpDb.ArtigosGenericQuery("CODIGO='" + Replace(codigo, "'", "''") + "'", "", GcHlpDb.Atributos.Nenhum)
          If dtArtigo.Rows.Count <= 0 Then
             res.Tipo = Result.EnumResultType.Erro
             res.Mensagem = "Artigo <" & codigo & "> não existe."
@@ -1174,7 +1174,7 @@ Public Class DTQuavivoVendas
       Dim drow As DataRow
 
       Try
-         dtArtBase = GcHlpDb.ArtigosGenericQuery("CODIGO='" + mExtraParam01.Trim + "'", "", 0)
+         dtArtBase = GcHlpDb.ArtigosGenericQuery("CODIGO='" + mExtraParam01.Trim + "'", "", GcHlpDb.Atributos.Nenhum)
          If dtArtBase.Rows.Count = 0 Then
             res.Tipo = Result.EnumResultType.Erro
             res.Mensagem = "CustFile_CriarArtigo Erro: O artigo base <" + mExtraParam01 + ">. Não existe."

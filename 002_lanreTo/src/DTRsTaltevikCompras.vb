@@ -527,7 +527,7 @@ Public Class DTRSTaltevikCompras
                     ' This loop also covers the leading comment line and overrides flags set in
                     ' CustFile_GetLines. Price is always taken from the line, discount too unless
                     ' no discount column is set, and VAT and unit always come from defaults.
-                    isiLin.TipoDeLinha = 1
+                    isiLin.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                     isiLin.UseDefaultDesconto = mExtraParam05 = ""
                     isiLin.UseDefaultPrecoUnitario = False
                     isiLin.UseDefaultTaxaIva = True
@@ -723,7 +723,7 @@ Public Class DTRSTaltevikCompras
                     Else
                         ' Single quotes are doubled so that a code containing one stays literal
                         ' inside the filter.
-                        dtArmz = GcHlpDb.ArtigosGenericQuery("CODIGO='" & strArtigo.Replace("'", "''") & "' ", "", 0)
+                        dtArmz = GcHlpDb.ArtigosGenericQuery("CODIGO='" & strArtigo.Replace("'", "''") & "' ", "", GcHlpDb.Atributos.Nenhum)
                         If dtArmz.Rows.Count = 0 Then
                             ' An unknown code is handled like an unknown supplier reference: the
                             ' row is dropped and the message is appended.
@@ -779,7 +779,7 @@ Public Class DTRSTaltevikCompras
                         End If
                         .TaxaIva = 0
                         .UseDefaultTaxaIva = True
-                        .TipoDeLinha = 1
+                        .TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         .UseDefaultUnidade = True
                         .ValorDescontoLinha = 0
                         .Vendedor = ""
@@ -807,7 +807,7 @@ Public Class DTRSTaltevikCompras
                         lnComment.UseDefaultPrecoUnitario = False
                         lnComment.Quantidade = 0
                         lnComment.UseDefaultTaxaIva = False
-                        lnComment.TipoDeLinha = 1
+                        lnComment.TipoDeLinha = IsiDocComLine.TipoDeLinhas.Artigo
                         lnComment.UseDefaultUnidade = False
                         Lns.Add(lnComment)
                     End If

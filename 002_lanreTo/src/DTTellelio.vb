@@ -761,7 +761,7 @@ Public Class DTTellelio
                     End If
                 Else
                     'Não tem doc original de referência, seguir as informações do terceiro dos campos extra
-                    If .TipoTerceiro = 1 Then 'FORNECEDOR
+                    If .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Fornecedor Then
                         dtTerc = GcHlpDb.FornecedoresGenericQuery("CODIGO='" + SqlTexto(.Terceiro) + "'", "", GcHlpDb.Atributos.All)
                         If dtTerc.Rows.Count > 0 Then
                             rwTerc = dtTerc.Rows(0)
@@ -776,7 +776,7 @@ Public Class DTTellelio
                             ' back to 0 when null.
                             .DescontoCabecalho = GcHlpDb.NotNull(Of Object)(row.Item("DescontoCab"), 0)
                         End If
-                    ElseIf .TipoTerceiro = 2 Then 'CLIENTE
+                    ElseIf .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente Then
                         dtTerc = GcHlpDb.ClientesGenericQuery("CODIGO='" + SqlTexto(.Terceiro) + "'", "", GcHlpDb.Atributos.All)
                         If dtTerc.Rows.Count > 0 Then
                             rwTerc = dtTerc.Rows(0)
@@ -1023,7 +1023,7 @@ Public Class DTTellelio
                     .UseDefaultDescricao = False
                     .Desconto = 0
                     .DescontoValor = 0
-                    .Estado = 1
+                    .Estado = EstadoLinha.Estado1
                     .Factor = 1
                     .LinhaOriginal = 0
                     .LinhaRelacionada = 0
