@@ -733,7 +733,7 @@ Public Class DTDaltanorEncFromPrimavera
 
     Private Function CustFile_BuildHeader(Data As String, TipoDoc As String, Numdoc As String, velvovoDoc As IsiDocComercial) As Result
         Dim res As New Result(Result.EnumResultType.Clean, String.Empty)
-        Dim pvienty As String = String.Empty
+        Dim pvdirecaomov As String = String.Empty
 
         Dim drow As DataRow
         Dim pvdocequiv As IsiDocComKeyPar = Nothing
@@ -750,7 +750,7 @@ Public Class DTDaltanorEncFromPrimavera
                     'Gestão calcula e desconsidera o contador de numeração implicito...
                     .TipoMovimento = "S"
                     .TipoTerceiro = IsiDocComHeader.EnumTipoTerceiro.Cliente
-                    pvienty = velvovoDoc.Header.TipoMovimento.ToUpper
+                    pvdirecaomov = velvovoDoc.Header.TipoMovimento.ToUpper
                     'pretender o cliente inserido aqui?
                     .Terceiro = drow("Entidade").ToString
 
@@ -762,7 +762,7 @@ Public Class DTDaltanorEncFromPrimavera
                     pvdocequiv = Me.mDocsEquival.Find(Function(pp) pp.Origem.TipoDocumento = TipoDoc AndAlso _
                                                       pp.Origem.Serie = 0 AndAlso _
                                                       pp.Origem.Sector = "" AndAlso _
-                                                      pp.Origem.DirecaoMovimento = pvienty _
+                                                      pp.Origem.DirecaoMovimento = pvdirecaomov _
                                                       )
 
                     ' When no equivalence is found the rest of the header is still filled in,

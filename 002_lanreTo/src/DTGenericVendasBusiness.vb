@@ -352,30 +352,30 @@ Public Class DTGenericVendasBusiness
                 If sDocOrigem.Length <> 2 Then
                     Throw New Exception("Conjunto " & iConj.ToString() & " de equivalência de documentos está mal definido.")
                 End If
-                Dim aTropaDocOrig() As String = sDocOrigem(0).Split(",")
-                Dim aTropaDocDest() As String = sDocOrigem(1).Split(",")
-                If aTropaDocOrig.Length <> 4 Then
+                Dim aCamposDocOrig() As String = sDocOrigem(0).Split(",")
+                Dim aCamposDocDest() As String = sDocOrigem(1).Split(",")
+                If aCamposDocOrig.Length <> 4 Then
                     Throw New Exception("Documento origem do Conjunto " & iConj.ToString() & " de equivalência de documentos está mal definido.")
                 End If
-                If aTropaDocDest.Length <> 4 Then
+                If aCamposDocDest.Length <> 4 Then
                     Throw New Exception("Documento destino do Conjunto " & iConj.ToString() & " de equivalência de documentos está mal definido.")
                 End If
                 x = New elveVo.IsiDocComKeyPar
-                x.Origem.TipoDocumento = aTropaDocOrig(0).Trim()
+                x.Origem.TipoDocumento = aCamposDocOrig(0).Trim()
                 ' A blank series becomes 0, which is also the series used for the lookup key
                 ' when there is no original document.
-                x.Origem.Serie = IIf(aTropaDocOrig(1).Trim() = "", 0, aTropaDocOrig(1).Trim())
-                x.Origem.Sector = aTropaDocOrig(2).Trim()
+                x.Origem.Serie = IIf(aCamposDocOrig(1).Trim() = "", 0, aCamposDocOrig(1).Trim())
+                x.Origem.Sector = aCamposDocOrig(2).Trim()
                 ' The direction is upper-cased here because DocComercialBuildHeader compares
                 ' it against an upper-cased TipoMovimento.
-                x.Origem.DirecaoMovimento = aTropaDocOrig(3).ToUpper().Trim()
+                x.Origem.DirecaoMovimento = aCamposDocOrig(3).ToUpper().Trim()
 
-                x.Destino.TipoDocumento = aTropaDocDest(0).Trim()
-                x.Destino.Serie = IIf(aTropaDocDest(1).Trim() = "", 0, aTropaDocDest(1).Trim())
-                x.Destino.Sector = aTropaDocDest(2).Trim()
+                x.Destino.TipoDocumento = aCamposDocDest(0).Trim()
+                x.Destino.Serie = IIf(aCamposDocDest(1).Trim() = "", 0, aCamposDocDest(1).Trim())
+                x.Destino.Sector = aCamposDocDest(2).Trim()
                 ' Finish is true only for "S" in any case after trimming; any other value
                 ' leaves the default.
-                If aTropaDocDest(3).Trim().ToUpper() = "S" Then
+                If aCamposDocDest(3).Trim().ToUpper() = "S" Then
                     x.Destino.Finaliza = True
                 End If
                 mDocsEquival.Add(x)

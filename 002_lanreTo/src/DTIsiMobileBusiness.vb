@@ -822,14 +822,14 @@ Public Class DTIsiMobileBusiness
         Dim newLnAssoc As IsiDocComLine = Nothing
         Dim dt As DataTable = Nothing
         Dim DocOriginais As IsiDocComKey = New IsiDocComKey
-        Dim numLein As Integer = 0
+        Dim numLinha As Integer = 0
 
         Try
             dt = GcHlpDb.GenericBusinessLeiturasGet(sTerminal, sDataSync)
             'Colocar informação de contagens mobile no documento destino.
 
             For Each dr As DataRow In dt.Rows
-                numLein += 1
+                numLinha += 1
                 newLn = New IsiDocComLine
                 With newLn
                     .Armazem = GcHlpDb.NotNull(dr.Item("Armazem"), "")
@@ -866,7 +866,7 @@ Public Class DTIsiMobileBusiness
                     .DataValidadeLote = GcHlpDb.NotNull(dr.Item("DataValidade"), "")
                     .NumeroSerie = GcHlpDb.NotNull(dr.Item("NumeroSerie"), "")
                     .MotivoIsencao = ""
-                    .LinhaDeContagem = numLein
+                    .LinhaDeContagem = numLinha
                     .EcotaxaProcessada = True
                     .CaltaVoRolo = ""
                     .CaltaVoLocal = ""
@@ -882,7 +882,7 @@ Public Class DTIsiMobileBusiness
                     ' Header data comes only from the first row of the batch. Values in later
                     ' rows for the type, third party, destination document and original
                     ' document are ignored.
-                    If numLein = 1 Then
+                    If numLinha = 1 Then
                         'Copiar informação específica do Documento de stock para o destino
                         isiDoc.Header.TipoMovimento = dr.Item("TipoMov")
                         isiDoc.Header.TipoTerceiro = dr.Item("Tpterc")
@@ -919,9 +919,9 @@ Public Class DTIsiMobileBusiness
                 ' number and quantity. Price, description and unit come from the defaults.
                 ' ExtraParam06 is compared case-insensitively and must not be Nothing.
                 If mExtraParam06.ToUpper = "S" And strCodigoArtAssociado <> "" Then
-                    ' numLein counts both read lines and associated lines. Example: row A with
+                    ' numLinha counts both read lines and associated lines. Example: row A with
                     ' an associated article and row B give LinhaDeContagem 1, 2 and 3.
-                    numLein += 1
+                    numLinha += 1
                     newLnAssoc = New IsiDocComLine
                     With newLnAssoc
                         .Armazem = newLn.Armazem
@@ -934,7 +934,7 @@ Public Class DTIsiMobileBusiness
                         .LinhaRelacionada = 0
                         .NumeroDaLinha = newLn.NumeroDaLinha
                         .NumeroOriginal = newLn.NumeroOriginal
-                        .LinhaDeContagem = numLein
+                        .LinhaDeContagem = numLinha
                         .UseDefaultPrecoUnitario = True
                         .Quantidade = newLn.Quantidade
                         .TaxaDesconto = 0

@@ -1204,12 +1204,12 @@ Public Class DTMeldenoSaft
                                         auxDate = shipChild.InnerText
                                         dh.DataDescarga = Format(auxDate, "dd-MM-yyyy")
                                     Case "Address"
-                                        For Each addresChild As XmlNode In shipChild.ChildNodes
-                                            Select Case addresChild.Name
-                                                Case "AddressDetail" : dh.MoradaDescarga = addresChild.InnerText
-                                                Case "City" : dh.LocalDescarga = addresChild.InnerText
-                                                Case "PostalCode" : dh.CodigoPostalDescarga = addresChild.InnerText
-                                                Case "Country" : dh.PaisDescarga = addresChild.InnerText
+                                        For Each addressChild As XmlNode In shipChild.ChildNodes
+                                            Select Case addressChild.Name
+                                                Case "AddressDetail" : dh.MoradaDescarga = addressChild.InnerText
+                                                Case "City" : dh.LocalDescarga = addressChild.InnerText
+                                                Case "PostalCode" : dh.CodigoPostalDescarga = addressChild.InnerText
+                                                Case "Country" : dh.PaisDescarga = addressChild.InnerText
                                             End Select
                                         Next
                                 End Select
@@ -1305,7 +1305,7 @@ Public Class DTMeldenoSaft
         Dim internalLineNumber As Integer = 0
         Dim codArtigo As String = String.Empty
         Dim descArtigo As String = String.Empty
-        Dim desccArtigoExt As String = String.Empty
+        Dim descArtigoExt As String = String.Empty
         Dim lineQnt As Double = 0
         Dim linePrice As Decimal = 0
         Dim taxRate As Double = 0
@@ -1324,7 +1324,7 @@ Public Class DTMeldenoSaft
                         internalLineNumber = 0
                         codArtigo = String.Empty
                         descArtigo = String.Empty
-                        desccArtigoExt = String.Empty
+                        descArtigoExt = String.Empty
                         lineQnt = 0
                         linePrice = 0.0
                         taxRate = 0.0
@@ -1339,7 +1339,7 @@ Public Class DTMeldenoSaft
                                 Case "UnitOfMeasure"
                                 Case "UnitPrice"
                                 Case "TaxPointDate"
-                                Case "Description" : desccArtigoExt = linhasChild.InnerText
+                                Case "Description" : descArtigoExt = linhasChild.InnerText
                                 Case "CreditAmount" : Decimal.TryParse(linhasChild.InnerText.Replace(".", ","), linePrice)
                                 Case "Tax"
                                     For Each taxChild As XmlNode In linhasChild.ChildNodes
@@ -1427,7 +1427,7 @@ Public Class DTMeldenoSaft
                                 d.Lines.Add(isiDocLine)
 
                                 ' Descrição Estendida
-                                While desccArtigoExt.Length > 0
+                                While descArtigoExt.Length > 0
                                     lineCounter += 1
                                     isiDocLine = New IsiDocComLine
 
@@ -1445,16 +1445,16 @@ Public Class DTMeldenoSaft
                                     isiDocLine.NumeroOriginal = isiDocLine.NumeroDaLinha
 
                                     isiDocLine.Artigo = ""
-                                    isiDocLine.Descricao = Left(desccArtigoExt, 80)
+                                    isiDocLine.Descricao = Left(descArtigoExt, 80)
                                     isiDocLine.Quantidade = 0
                                     isiDocLine.PrecoUnitario = 0
                                     isiDocLine.TaxaIva = 0
 
                                     d.Lines.Add(isiDocLine)
-                                    If desccArtigoExt.Length > 80 Then
-                                        desccArtigoExt = Mid(desccArtigoExt, 81)
+                                    If descArtigoExt.Length > 80 Then
+                                        descArtigoExt = Mid(descArtigoExt, 81)
                                     Else
-                                        desccArtigoExt = ""
+                                        descArtigoExt = ""
                                     End If
 
 

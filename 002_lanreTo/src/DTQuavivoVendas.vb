@@ -208,17 +208,17 @@ Public Class DTQuavivoVendas
 
    Public ReadOnly Property DocumentosParaImportar() As DataTable Implements IDataProvider.DocumentosParaImportar
       Get
-         Dim xx As Integer
-         xx = 0
+         Dim Seq As Integer
+         Seq = 0
          mDocToImport = BuildDocumentsList()
          ' InitialCatalog is used as the file-name pattern and DataSource as the folder. Only the
          ' top level is searched.
          For Each FoundFile As String In My.Computer.FileSystem.GetFiles(Me.mDataSource, FileIO.SearchOption.SearchTopLevelOnly, Me.mInitialCatalog)
             ' The counter also counts files that are skipped for not ending in TXT, so ids can
             ' have gaps. They stay stable only while the folder content is unchanged.
-            xx += 1
+            Seq += 1
             If UCase(Right(FoundFile, 3)) = "TXT" Then
-               mDocToImport.Rows.Add(xx.ToString, FoundFile)
+               mDocToImport.Rows.Add(Seq.ToString, FoundFile)
             End If
          Next
          Return mDocToImport
