@@ -1054,7 +1054,7 @@ Public Class DTCaltavoEncProducao
                 ' Fields are pipe-separated in this order: barcode, our lot, their lot, roll,
                 ' location, quantity. A line with fewer than six fields throws, and the result
                 ' becomes that exception's message alone, replacing errors gathered so far.
-                val = sLn.Replace(Convert.ToString(vbCr), "").Split("|"c)
+                val = sLn.Replace(vbCr, "").Split("|"c)
 
                 ' A primeira coluna deve conter o código de barras para pesquisa do artigo
                 dtArt = GcHlpDb.ArtigosByCodBarrasActivo(val(0))
